@@ -35,7 +35,6 @@ Partial Public Class CustomCombatCalls
         Dim featID As Integer
 
         Dim hunrid As Integer
-        Dim i As Integer
 
         Dim i2 As Integer
         Dim x As Integer
@@ -129,12 +128,12 @@ Partial Public Class CustomCombatCalls
             moNR1 = -1
             moNR2 = -1
             If i2 = 1 Then
-                moNR1 = i
+                moNR1 = attnr2
                 moNR2 = defnr
             End If
             If i2 = 2 Then
                 moNR1 = defnr
-                moNR2 = i
+                moNR2 = attnr2
             End If
             If Not IsNothing(cc.IList(moNR1).IunitFeat) Then
                 For x = 0 To cc.IList(moNR1).IunitFeat.Counter

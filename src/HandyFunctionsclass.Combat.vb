@@ -1,14 +1,51 @@
+''' <summary>The look-ups the combat rules call.</summary>
 Partial Public Class HandyFunctionsclass
-    Public Function GetAverageEntrenchAboveAuto(ByVal p1 As Integer, ByVal p2 As Integer) As Integer
-        Throw New NotImplementedException()
+    ''' <summary>
+    ''' Qty-weighted average entrenchment of unit unr's SFs, the entrenchment it holds above none;
+    ''' sfNr, the asking SF, is not read.
+    ''' </summary>
+    Public Function GetAverageEntrenchAboveAuto(ByVal unr As Integer, ByVal sfNr As Integer) As Integer
+        Dim unit As UnitClass = game.Data.UnitObj(unr)
+        Dim total, pieces As Integer
+        For s As Integer = 0 To unit.SFCount
+            total += game.Data.SFObj(unit.SFList(s)).CurrentEntrench * game.Data.SFObj(unit.SFList(s)).Qty
+            pieces += game.Data.SFObj(unit.SFList(s)).Qty
+        Next
+        If pieces = 0 Then Return 0
+        Return CInt(total / pieces)
     End Function
-    Public Function GetHexName(ByVal p1 As Integer, ByVal p2 As Integer, ByVal p3 As Integer, ByVal p4 As Boolean) As String
-        Throw New NotImplementedException()
+
+    ''' <summary>The name of the hex's location, else of its zone (list 123, column 7), else "hex x,y". The last two arguments are not read.</summary>
+    Public Function GetHexName(ByVal x As Integer, ByVal y As Integer, ByVal map As Integer, ByVal extra As Boolean) As String
+        Dim hex As HexClass = game.Data.MapObj(0).HexObj(x, y)
+        If hex.Location > -1 Then Return game.Data.LocObj(hex.Location).Name
+        Dim zone As Integer = hex.GetHexLibVarValue(game.Data.FindLibVar("Zones", "SE_Data"))
+        Dim zoneName As String = ""
+        If zone > 0 Then zoneName = game.Data.StringListObj(GetStringListByID(game.EventRelatedObj.CheckStringlistID("SE_Data", 123, 0, 0))).GetData(0, zone, 7)
+        If zoneName <> "" Then Return zoneName
+        Return "hex " & x.ToString & "," & y.ToString
     End Function
-    Public Function Gethqpow(ByVal p1 As Integer, ByVal p2 As Boolean) As Integer
-        Throw New NotImplementedException()
+
+    ''' <summary>
+    ''' The % chance that HQ hqUnr's commander acts for a unit under it: full for up to 5 units under
+    ''' its command, spread thinner over more; 0 without an HQ. extra is not read.
+    ''' </summary>
+    Public Function Gethqpow(ByVal hqUnr As Integer, ByVal extra As Boolean) As Integer
+        If hqUnr < 0 Then Return 0
+        Dim commanded As Integer = game.Data.UnitObj.Take(game.Data.UnitCounter + 1).Count(Function(u) u.HQ = hqUnr)
+        Return CInt(100 * Math.Min(1, 5 / Math.Max(1, commanded)))
     End Function
-    Public Function GetRomanNumerical(ByVal p1 As Integer) As String
-        Throw New NotImplementedException()
+
+    Public Function GetRomanNumerical(ByVal number As Integer) As String
+        Dim values As Integer() = {1000, 900, 500, 400, 100, 90, 50, 40, 10, 9, 5, 4, 1}
+        Dim numerals As String() = {"M", "CM", "D", "CD", "C", "XC", "L", "XL", "X", "IX", "V", "IV", "I"}
+        Dim result As String = ""
+        For i As Integer = 0 To values.Length - 1
+            Do While number >= values(i)
+                result &= numerals(i)
+                number -= values(i)
+            Loop
+        Next
+        Return result
     End Function
 End Class

@@ -1,15 +1,29 @@
+''' <summary>
+''' STAND-IN: the AI of a minor regime (ai_Arch 2 or 3). No file shows what it does after the
+''' settings and city priorities Shadow_Strategic_AI.Run prepares for it, so Run does nothing.
+''' </summary>
 Public Class Shadow_Minor
-    Public Sub New(ByVal p1 As DC2AIClass)
+    Public ai As DC2AIClass
+
+    Public Sub New(ByVal aiObj As DC2AIClass)
+        ai = aiObj
     End Sub
+
     Public Sub Run()
-        Throw New NotImplementedException()
     End Sub
 End Class
 
+''' <summary>
+''' STAND-IN: the AI of an ai_Arch 4 regime. No file shows what it does after the settings and
+''' city priorities Shadow_Strategic_AI.Run prepares for it, so Run does nothing.
+''' </summary>
 Public Class Shadow_MinorAntAI
-    Public Sub New(ByVal p1 As DC2AIClass)
+    Public ai As DC2AIClass
+
+    Public Sub New(ByVal aiObj As DC2AIClass)
+        ai = aiObj
     End Sub
+
     Public Sub Run()
-        Throw New NotImplementedException()
     End Sub
 End Class

@@ -133,9 +133,9 @@ Partial Public Class Shadow_Strategic_AI
 
                     ' Moods are settled only between two regimes whose type in column 1 is 1.
                     If MainType1 = 1 And MainType2 = 1 Then
-                        ' Decay happens only when pID equals data.Turn. It drops 5 per call and
+                        ' Decay happens only for the regime on turn. It drops 5 per call and
                         ' floors at 0, so 12 becomes 7, then 2, then 0.
-                        If pID = data.Turn Then
+                        If i = data.Turn Then
                             OldValue = Val(data.StringListObj(slotRegRegKeys).GetData3(0, pID, 1, TID, 2, "aiNegativeDip", 3))
                             If OldValue > 0 Then
                                 OldValue = OldValue - 5
@@ -728,7 +728,7 @@ Partial Public Class Shadow_Strategic_AI
                                     Next
                                     c = DrawMod.TGame.HandyFunctionsObj.GetPower(iii, data.Turn, False, False, True, -1, False, False)
                                     c = c / ubUnits
-                                    If DrawMod.TGame.HandyFunctionsObj.GetArtPercent(i, False) > 20 Then c = c / 10
+                                    If DrawMod.TGame.HandyFunctionsObj.GetArtPercent(iii, False) > 20 Then c = c / 10
                                     ActionCardList.Add(iii, c, 0, 0, 0, 0, 0, True, False)
                                 End If
                             End If

@@ -433,7 +433,7 @@ Partial Public Class Shadow_Strategic_AI
                             If combatScore > 300 Then
                                 combatScore = 300
                             End If
-                            battleWeight = list(RegimeCounter).Id(unit) * list(b).Id(enemyUnit)
+                            battleWeight = list(RegimeCounter).Weight(unit) * list(b).Weight(enemyUnit)
 
                             attDefender = attDefender + combatScore * battleWeight
                             attBattleStrength = attBattleStrength + battleWeight
@@ -456,7 +456,7 @@ Partial Public Class Shadow_Strategic_AI
                                 combatScoreDef = 300
                             End If
 
-                            battleWeight = list(RegimeCounter).Id(unit) * list(b).Id(enemyUnit)
+                            battleWeight = list(RegimeCounter).Weight(unit) * list(b).Weight(enemyUnit)
                             defAttacker = defAttacker + combatScoreDef * battleWeight
                             defBattleStrength = defBattleStrength + battleWeight
                             If RegimeCounter = data.Turn Then

@@ -1,43 +1,47 @@
 Partial Public Class Shadow_Strategic_AI
-    Public aiFear As Integer
+    ' Attitude of this AI, percent, 100 = neutral. No file shows where they come from; the creator
+    ' (DC2AIClass.NewStrategicAI) starts them at 100.
     Public aiHawk As Integer
+    Public aiFear As Integer
     Public aiLoyal As Integer
-    Public Air_Cover As Integer
+
+    ' Air planning, set by InitializeAir.
+    Public Air_Yes As Boolean
+    Public Air_JustFlak As Boolean
+    Public Air_None As Boolean
+    Public Air_Flak_AsPercentage_Of_Land As Integer
     Public Air_Economical_AirBased As Integer
     Public Air_Economical_RocketBased As Integer
     Public Air_Economical_ThopterBased As Integer
-    Public Air_Flak_AsPercentage_Of_Land As Integer
-    Public Air_JustFlak As Boolean
-    Public Air_None As Boolean
+    Public Air_Cover As Integer
     Public Air_Support As Integer
-    Public Air_Yes As Boolean
+    Public OurLossDueToTank As Integer
+    Public OurLossDueToAir As Integer
+    Public OurKillDueToTank As Integer
+    Public OurKillDueToAir As Integer
+
+    ' Per SHQ (index into ShqList), ReDim'd by SetStrategicAnalysis.
+    Public friendlyAir As Integer()
     Public enemyAir As Integer(,)
     Public enemyAllEco As Integer()
     Public enemyHexes As Integer()
     Public enemyTotalValueWeAtt As Integer()
     Public enemyTotalValueWeDef As Integer()
-    Public friendlyAir As Integer()
     Public friendlyMilitaryValueUnMod As Integer()
-    Public Function GetWeaponArmourScore(ByVal p1 As Integer, ByVal p2 As Integer) As Single
-        Throw New NotImplementedException()
-    End Function
-    Public iContractCreditsMissing As Integer
-    Public islandEnemyTroops As Integer()
-    Public islandFriendlyTroops As Integer()
-    Public islandPortLevel As Integer()
-    Public islandrealPortAssetId As Integer()
-    Public islandrealPortLevel As Integer()
-    Public iTarget As SimpleList
-    Public iTradeHouseShipShortageFactor As Integer()
-    Public iWar As SimpleList
-    Public Function ModelsChoicesForAI_Air(ByVal p1 As Integer, ByVal p2 As Shadow_Economic_AI, ByVal p3 As Boolean, ByVal p4 As Integer, ByVal p5 As Boolean, ByVal p6 As Integer) As SimpleList
-        Throw New NotImplementedException()
-    End Function
-    Public OurKillDueToAir As Integer
-    Public OurKillDueToTank As Integer
-    Public OurLossDueToAir As Integer
-    Public OurLossDueToTank As Integer
     Public shqEmptyZones As Integer()
+
+    ' Per island, filled by the ocean analysis.
+    Public islandPortLevel As Integer()
+    Public islandrealPortLevel As Integer()
+    Public islandrealPortAssetId As Integer()
+    Public islandFriendlyTroops As Integer()
+    Public islandEnemyTroops As Integer()
+    Public iTradeHouseShipShortageFactor As Integer()
+    Public iContractCreditsMissing As Integer
+    Public iWar As SimpleList
+    Public iTarget As SimpleList
+
+    ' Indexes into data.StringListObj, set by the creator.
     Public slotAiCards As Integer
     Public slotAiTech As Integer
     Public slotAssetPresentation As Integer
@@ -53,4 +57,39 @@ Partial Public Class Shadow_Strategic_AI
     Public slotTraderItems As Integer
     Public slotTraders As Integer
     Public slotTraderZones As Integer
+
+    ''' <summary>
+    ''' Design choices for an air model type (101-129), as pairs of choice slot (Id) and part
+    ''' (Weight), like ModelsChoicesForAI. No file shows a rule of its own for air designs, so the
+    ''' per-slot choice of ModelsChoicesForAI is used; a follow-up version keeps the parts the
+    ''' choice list gives, since no file records the parts of the previous version.
+    ''' </summary>
+    Public Function ModelsChoicesForAI_Air(modelTypeId As Integer, ByRef ecoAi As Shadow_Economic_AI, lowBudgetVersion As Boolean, tStage As Integer, isFirstVersion As Boolean, previousVersion As Integer) As SimpleList
+        Return ModelsChoicesForAI(modelTypeId, ecoAi, lowBudgetVersion, tStage)
+    End Function
+
+    ''' <summary>
+    ''' Multiplier on a design's weight from its weapon type or its armour type (-1 = not given):
+    ''' the type's value in SE_Data 446 (column 1) against the average value of that list, so an
+    ''' average type gives 1. A type not in the list gives 1.
+    ''' </summary>
+    Public Function GetWeaponArmourScore(weaponType As Integer, armourType As Integer) As Single
+        Dim slotValues As Integer = DrawMod.TGame.HandyFunctionsObj.GetStringListByID(DrawMod.TGame.EventRelatedObj.CheckStringlistID("SE_Data", 446, 0, 0))
+        Dim score As Single = 1
+        Dim total, count, row As Integer
+        If slotValues < 0 Then Return 1
+        For row = 0 To data.StringListObj(slotValues).Length
+            If Val(data.StringListObj(slotValues).Data(row, 1)) > 0 Then
+                total += CInt(Val(data.StringListObj(slotValues).Data(row, 1)))
+                count += 1
+            End If
+        Next
+        If count = 0 Then Return 1
+        For Each typeId As Integer In {weaponType, armourType}
+            If typeId > -1 AndAlso Val(data.StringListObj(slotValues).GetData(0, typeId, 1)) > 0 Then
+                score *= CSng(Val(data.StringListObj(slotValues).GetData(0, typeId, 1)) * count / total)
+            End If
+        Next
+        Return score
+    End Function
 End Class

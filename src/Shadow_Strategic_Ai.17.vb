@@ -196,8 +196,8 @@ Partial Public Class Shadow_Strategic_AI
                     iPos = iAll.FindNr(k3, -1, -1, -1, -1, -1)
                     iAll.Data1(iPos) -= (totIslHexes + totAllHexes)
                     iPos = iFriendly.FindNr(k3, -1, -1, -1, -1, -1)
-                    iAll.Data1(iPos) -= (totIslHexes)
-                    iAll.Data5(iPos) -= (totIslHexes)
+                    iFriendly.Data1(iPos) -= (totIslHexes)
+                    iFriendly.Data5(iPos) -= (totIslHexes)
                 Next
             End If
         Next

@@ -1,6 +1,36 @@
+''' <summary>
+''' A rectangular button with a caption. Clicks are handled by the window through the part's ID;
+''' the button only paints itself, lighter while hovered.
+''' </summary>
 Public Class TextButtonPartClass
     Inherits SubPartClass
-    Public Sub New(ByVal p1 As String, ByVal p2 As Integer, ByVal p3 As String, ByVal p4 As Bitmap, ByVal p5 As Integer, ByVal p6 As Integer, ByVal p7 As Boolean, ByVal p8 As Boolean, ByVal p9 As Integer, ByVal p10 As Integer, ByVal p11 As Font, ByVal p12 As Boolean, ByVal p13 As Boolean, ByVal p14 As String, ByVal p15 As Object, ByVal p16 As Boolean, ByVal p17 As Integer, ByVal p18 As Integer, ByVal p19 As Integer, ByVal p20 As Integer)
-        MyBase.New(1, 1)
+    Private Caption As String
+    Private CaptionFont As Font
+    Private Inactive As Boolean
+
+    Public Sub New(ByVal tCaption As String, ByVal width As Integer, ByVal tDescript As String, ByVal backBitmap As Bitmap, ByVal backX As Integer, ByVal backY As Integer, ByVal tInactive As Boolean, ByVal marked As Boolean, ByVal height As Integer, ByVal textSize As Integer, ByVal tFont As Font, ByVal centre As Boolean, ByVal drawFrame As Boolean, ByVal hotkeyText As String, ByVal icon As Object, ByVal other As Boolean, ByVal red As Integer, ByVal green As Integer, ByVal blue As Integer, ByVal alpha As Integer)
+        MyBase.New(width, height)
+        Caption = tCaption
+        Descript = tDescript
+        CaptionFont = tFont
+        Inactive = tInactive
     End Sub
+
+    Public Overrides Function Paint() As Bitmap
+        Return PaintWith(Color.FromArgb(255, 60, 70, 95))
+    End Function
+
+    Public Overrides Function PaintOverlay() As Bitmap
+        Return PaintWith(Color.FromArgb(255, 100, 115, 150))
+    End Function
+
+    Private Function PaintWith(ByVal fill As Color) As Bitmap
+        Dim g As Graphics = Graphics.FromImage(OwnBitmap)
+        g.Clear(fill)
+        g.DrawRectangle(Pens.Silver, 0, 0, OwnBitmap.Width - 1, OwnBitmap.Height - 1)
+        Dim textSize As SizeF = g.MeasureString(Caption, CaptionFont)
+        DrawTextColouredMarc(g, Caption, CaptionFont, CInt((OwnBitmap.Width - textSize.Width) / 2), CInt((OwnBitmap.Height - textSize.Height) / 2), If(Inactive, Color.Gray, Color.White), False)
+        g.Dispose()
+        Return OwnBitmap
+    End Function
 End Class

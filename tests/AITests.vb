@@ -1,0 +1,131 @@
+Imports WindowsApplication1
+
+' The strategic AI on the shipped scenario: slot 2 is the major AI regime (ai_Arch 1), slot 4 the
+' minor one (ai_Arch 2), slot 3 the human player.
+Public Class AITests
+    Private Const MajorSlot As Integer = 2
+    Private Const MinorSlot As Integer = 4
+
+    Private Shared Function NewGame() As GameClass
+        Dim game As New GameClass()
+        DrawMod.TGame = game
+        Return game
+    End Function
+
+    ' Runs the AI of one regime the way EndTurn does; returns Run's result.
+    Private Shared Function RunFor(game As GameClass, slot As Integer) As Integer
+        game.Data.Turn = slot
+        game.DC2AIObj.se1ai = game.DC2AIObj.NewStrategicAI()
+        Return game.DC2AIObj.se1ai.Run()
+    End Function
+
+    Private Shared Function Key(game As GameClass, slot As Integer, name As String) As String
+        Dim s As Shadow_Strategic_AI = game.DC2AIObj.NewStrategicAI()
+        Return game.Data.StringListObj(s.slotRegimeKeys).GetData2(0, game.Data.RegimeObj(slot).id, 1, name, 2)
+    End Function
+
+    Private Shared Sub SetCell(game As GameClass, libId As Integer, keyCol As Integer, keyValue As String, col As Integer, value As String)
+        Dim list As StringListClass = game.Data.StringListObj(game.HandyFunctionsObj.GetStringListByID(game.EventRelatedObj.CheckStringlistID("SE_Data", libId, 0, 0)))
+        list.Data(list.FindRow(keyCol, keyValue), col) = value
+    End Sub
+
+    <Fact>
+    Public Sub EndTurn_RunsEachAIRegime_WritesKeysAndLog_AdvancesRound()
+        Dim game As GameClass = NewGame()
+        Dim round As Integer = game.Data.Round
+        Dim start As DateTime = DateTime.Now.AddSeconds(-1)
+        Dim text As String = game.DC2AIObj.EndTurn()
+        Assert.Contains(game.Data.RegimeObj(MajorSlot).Name, text)
+        Assert.Contains(game.Data.RegimeObj(MinorSlot).Name, text)
+        For Each name In {"pathEco_American", "pathWar_Offensive", "pathTech_Military", "incomeTax", "salesTax"}
+            Assert.False(String.IsNullOrEmpty(Key(game, MajorSlot, name)), name)
+        Next
+        Dim logFolder As String = game.AppPath & "logs"
+        Assert.Contains(logFolder, text)
+        Assert.Contains(IO.Directory.GetFiles(logFolder), Function(f) IO.File.GetLastWriteTime(f) >= start)
+        Assert.Equal(round + 1, game.Data.Round)
+        Assert.False(game.Data.RegimeObj(game.Data.Turn).AI)
+    End Sub
+
+    ' One End Turn leaves each planning step's result for Alpha (AI.md §3).
+    <Fact>
+    Public Sub EndTurn_StepsLeaveTheirResults()
+        Dim game As GameClass = NewGame()
+        Dim units As Integer = game.Data.UnitCounter
+        game.DC2AIObj.EndTurn()
+        Dim s As Shadow_Strategic_AI = game.DC2AIObj.NewStrategicAI()
+        Dim list = Function(libName As String, libId As Integer) game.Data.StringListObj(game.HandyFunctionsObj.GetStringListByID(game.EventRelatedObj.CheckStringlistID(libName, libId, 0, 0)))
+        ' GetSHQgroups...: a reinforcement request from the SHQ's hex (1,2).
+        Assert.Equal("1", list("SE_Present", 165).GetData(0, "X", 1))
+        ' LeaderStuff: governors (role 10) rolled for Alpha's two zones.
+        Assert.Equal(2, Enumerable.Range(0, game.Data.StringListObj(s.slotChar).Length + 1).Count(Function(r) game.Data.StringListObj(s.slotChar).Data(r, 6) = "10"))
+        ' InitializeAir: an air HQ added under the SHQ.
+        Assert.True(game.Data.UnitCounter > units)
+        Assert.Contains("Air HQ", game.Data.UnitObj(game.Data.UnitCounter).Name)
+        ' PlayCards: 6 PP gained (fourth root of the 870 pop + workers, plus 1), one 60 PP card played.
+        Assert.Equal(100 + 6 - 60, game.Data.RegimeObj(MajorSlot).ResPts)
+        ' DoOceansAnalysis: a private port (asset type 591) built on Alpha's coast (each of its ~10
+        ' candidate hexes passes a 2 in 3 draw).
+        Assert.True(list("SE_Data", 148).FindRow(1, "591") > -1)
+        ' BuyTechModelsOobs: a model project for model type 5.
+        Assert.True(game.Data.StringListObj(s.slotRegimeModels).FindRow2(1, "5", 2, "102") > -1)
+        ' FireICBMs: the rocket group's strike was fought as a battle.
+        Assert.NotNull(game.TempCombat)
+    End Sub
+
+    ' Difficulty (game key 42) sets every AI regime's help, RuleVar 995 and the major's taxes.
+    <Theory>
+    <InlineData(0, 0, 0, 20)>
+    <InlineData(10, 0, 2, 30)>
+    <InlineData(20, 10, 2, 40)>
+    <InlineData(30, 20, 1, 40)>
+    <InlineData(40, 20, 1, 50)>
+    Public Sub Difficulty_SetsAIHelpAndTaxes(level As Integer, help As Integer, rule995 As Integer, tax As Integer)
+        Dim game As GameClass = NewGame()
+        SetCell(game, 156, 0, "42", 2, level.ToString())
+        Assert.Equal(0, RunFor(game, MajorSlot))
+        Assert.Equal(help, game.Data.RegimeObj(MinorSlot).AIHelpMove)
+        Assert.Equal(help, game.Data.RegimeObj(MajorSlot).AIHelpCombat)
+        Assert.Equal(0, game.Data.RegimeObj(3).AIHelpMove)
+        Assert.Equal(rule995, game.Data.RuleVar(995))
+        Assert.Equal(tax.ToString(), Key(game, MajorSlot, "incomeTax"))
+        Assert.Equal(tax.ToString(), Key(game, MajorSlot, "salesTax"))
+    End Sub
+
+    ' After the planning steps RuleVar 943 follows the offensive path: SetPaths moves last turn's
+    ' path (set here) to 13, 47 or 97, which give 0.75 (over 10), 0.9 (over 30) and 1.2 (over 80).
+    <Theory>
+    <InlineData(0, 0.75F)>
+    <InlineData(40, 0.9F)>
+    <InlineData(100, 1.2F)>
+    Public Sub OffensivePath_SetsRuleVar943(lastOffensive As Integer, expected As Single)
+        Dim game As GameClass = NewGame()
+        Dim keys As StringListClass = game.Data.StringListObj(game.DC2AIObj.NewStrategicAI().slotRegimeKeys)
+        For Each eco In {"pathEco_American", "pathEco_German", "pathEco_Soviet"} ' not all 0, or SetPaths starts over
+            keys.SetData2(0, "102", 1, eco, 2, "33", True)
+        Next
+        keys.SetData2(0, "102", 1, "pathWar_Offensive", 2, lastOffensive.ToString(), True)
+        RunFor(game, MajorSlot)
+        Assert.Equal(expected, game.Data.RuleVar(943))
+    End Sub
+
+    ' The arch (column 1 of the regime list) picks the branch: 2 minor (city priorities, minor rule
+    ' vars), 4 ends with 1, and a major without victory score stops before planning.
+    <Fact>
+    Public Sub ArchBranches()
+        Dim game As GameClass = NewGame()
+        Dim town As HexClass = game.Data.MapObj(0).HexObj(7, 6) ' Minoria's Minor Town, city level 1
+        Dim vp As Integer = town.VP
+        Assert.Equal(0, RunFor(game, MinorSlot))
+        Assert.Equal(1.33F, game.Data.RuleVar(943))
+        Assert.Equal((10 + 3 * 1) * 2, game.Data.RegimeObj(MinorSlot).AIVP(0).Value(7, 6))
+        Assert.Equal(vp + 6, town.VP) ' a quarter of 26, CInt(6.5) = 6
+
+        SetCell(game, 143, 0, "104", 1, "4")
+        Assert.Equal(1, RunFor(game, MinorSlot))
+
+        SetCell(game, 210, 1, "victoryScore", 2, "0") ' Alpha's is the first victoryScore row
+        Assert.Equal(1, RunFor(game, MajorSlot))
+        Assert.Null(Key(game, MajorSlot, "incomeTax"))
+    End Sub
+End Class
