@@ -10,6 +10,8 @@ Public Class BaseWindowClass
     Public Const EndTurnCommand As Integer = 11
     Public Const MapX As Integer = 20, MapY As Integer = 50, MessageY As Integer = 470, MessageLines As Integer = 7
     Public Messages As New List(Of String)
+    ''' <summary>First message line shown: the start of the newest text; the mouse wheel moves it.</summary>
+    Public MessageTop As Integer
     Public RegisterId, AttackId, EndTurnId As Integer
     Private Shared Captions As String() = {"Register", "Attack", "End Turn"}
     Private Shared RegimeColours As Color() = {Color.FromArgb(180, 60, 50), Color.FromArgb(60, 140, 60), Color.FromArgb(200, 160, 40), Color.FromArgb(140, 80, 170), Color.FromArgb(60, 150, 160), Color.FromArgb(170, 110, 60)}
@@ -75,9 +77,8 @@ Public Class BaseWindowClass
             DrawTextColouredMarc(g, Captions(row), game.MarcFont4, 692 - CInt(g.MeasureString(Captions(row), game.MarcFont4).Width / 2), 128 + row * 100, Color.White, False)
         Next
         g.FillRectangle(Brushes.Black, MapX, MessageY, 760, 115)
-        Dim first As Integer = Math.Max(0, Messages.Count - MessageLines)
-        For i As Integer = first To Messages.Count - 1
-            DrawTextColouredMarc(g, Messages(i), game.MarcFont3, MapX + 6, MessageY + 4 + (i - first) * 16, Color.White, False)
+        For i As Integer = MessageTop To Math.Min(Messages.Count, MessageTop + MessageLines) - 1
+            DrawTextColouredMarc(g, Messages(i), game.MarcFont3, MapX + 6, MessageY + 4 + (i - MessageTop) * 16, Color.White, False)
         Next
         g.Dispose()
         If Not IsNothing(BackBitmap) Then BackBitmap.Dispose()
@@ -90,12 +91,19 @@ Public Class BaseWindowClass
 
     ''' <summary>Adds a text to the message area, line by line, long lines wrapped.</summary>
     Public Sub AddMessage(ByVal text As String)
+        MessageTop = Messages.Count
         For Each line As String In text.Replace(vbCr, "").Split(vbLf(0))
             Do
                 Messages.Add(Left(line, 110))
                 line = Mid(line, 111)
             Loop While line <> ""
         Next
+        DrawScreen()
+    End Sub
+
+    ''' <summary>Scrolls the message area by lines (negative = up).</summary>
+    Public Sub ScrollMessages(ByVal lines As Integer)
+        MessageTop = Math.Max(0, Math.Min(Messages.Count - 1, MessageTop + lines))
         DrawScreen()
     End Sub
 

@@ -141,6 +141,10 @@ Public Class MainForm
         MouseMoveTo(e.X, e.Y)
     End Sub
 
+    Protected Overrides Sub OnMouseWheel(ByVal e As MouseEventArgs)
+        If IsNothing(Popup) Then BaseWindow.ScrollMessages(-3 * Math.Sign(e.Delta)) : Invalidate()
+    End Sub
+
     Protected Overrides Sub OnMouseLeave(ByVal e As EventArgs)
         MouseMoveTo(-1, -1)
     End Sub
