@@ -35,6 +35,8 @@ Public Class MainForm
     End Function
 
     Public Sub MouseClickAt(ByVal x As Integer, ByVal y As Integer, ByVal button As Integer)
+        ' Text typed before the click reaches the field that was selected when it was typed.
+        Tick()
         Process(TopWindow().HandleMouseClick(x - OffsetX(), y - OffsetY(), button))
     End Sub
 
