@@ -48,12 +48,12 @@ Public Class AIEventsTests
     Public Sub AddedHqs_AreTheLastUnit_OnTheirHex_WithTheirHistoricalType()
         Dim game As GameClass = NewGame()
         Dim d As DataClass = game.Data
-        game.EventRelatedObj.Helper_AddShq(2, 4, 3)
+        game.EventRelatedObj.Helper_AddShq(3, 4, 3)
         Assert.Equal(8, d.HistoricalUnitObj(d.UnitObj(d.UnitCounter).Historical).Type)
         Assert.Contains(d.UnitCounter, d.MapObj(0).HexObj(4, 3).UnitList)
-        game.EventRelatedObj.Helper_AddAirOHQ(2, 1, 2)
+        game.EventRelatedObj.Helper_AddAirOHQ(3, 1, 2)
         Dim his As HistoricalClass = d.HistoricalUnitObj(d.UnitObj(d.UnitCounter).Historical)
-        Assert.True(d.UnitObj(d.UnitCounter).IsHQ And his.Type = 5 And his.TempVar1 = 1 And d.UnitObj(d.UnitCounter).Regime = 2)
+        Assert.True(d.UnitObj(d.UnitCounter).IsHQ And his.Type = 5 And his.TempVar1 = 1 And d.UnitObj(d.UnitCounter).Regime = 3)
         Assert.Equal(1, d.HistoricalUnitObj.Select(Function(h) h.ID).Count(Function(id) id = his.ID))
     End Sub
 
@@ -62,12 +62,12 @@ Public Class AIEventsTests
     Public Sub ScrapCommence_TakesQtyFromTheSubformation_DropsItWhenEmpty()
         Dim game As GameClass = NewGame()
         Dim d As DataClass = game.Data
-        Dim unit As UnitClass = d.UnitObj(3)
+        Dim unit As UnitClass = d.UnitObj(4)
         Dim sfNr As Integer = unit.SFList(0)
         For Each qty In {1, 1}
             game.EditObj.UDSClearInput()
             game.EditObj.UDSAddInput("SFNR", sfNr)
-            game.EditObj.UDSAddInput("UNR", 3)
+            game.EditObj.UDSAddInput("UNR", 4)
             game.EditObj.UDSAddInput("QTY", qty)
             game.EventRelatedObj.Hardcoded_Gui_Scrap_Commence(0)
             game.EventRelatedObj.IO_AddClear()

@@ -1,9 +1,9 @@
 Imports WindowsApplication1
 
-' The strategic AI on the shipped scenario: slot 2 is the major AI regime (ai_Arch 1), slot 4 the
-' minor one (ai_Arch 2), slot 3 the human player.
+' The strategic AI on the shipped scenario: slot 3 is the major AI regime (ai_Arch 1), slot 4 the
+' minor one (ai_Arch 2), slot 2 the human player.
 Public Class AITests
-    Private Const MajorSlot As Integer = 2
+    Private Const MajorSlot As Integer = 3
     Private Const MinorSlot As Integer = 4
 
     Private Shared Function NewGame() As GameClass
@@ -42,7 +42,10 @@ Public Class AITests
         Next
         Dim logFolder As String = game.AppPath & "logs"
         Assert.Contains(logFolder, text)
-        Assert.Contains(IO.Directory.GetFiles(logFolder), Function(f) IO.File.GetLastWriteTime(f) >= start)
+        ' Alpha moves on turn 3, which switches the step logs on.
+        For Each stepLog In {"8001_DoOceansAnalysis_Troops", "9901_AI_FireICBMs"}
+            Assert.True(IO.File.GetLastWriteTime(IO.Path.Combine(logFolder, stepLog & ".txt")) >= start, stepLog)
+        Next
         Assert.Equal(round + 1, game.Data.Round)
         Assert.False(game.Data.RegimeObj(game.Data.Turn).AI)
     End Sub
@@ -65,12 +68,38 @@ Public Class AITests
         ' PlayCards: 6 PP gained (fourth root of the 870 pop + workers, plus 1), one 60 PP card played.
         Assert.Equal(100 + 6 - 60, game.Data.RegimeObj(MajorSlot).ResPts)
         ' DoOceansAnalysis: a private port (asset type 591) built on Alpha's coast (each of its ~10
-        ' candidate hexes passes a 2 in 3 draw).
+        ' candidate hexes passes a 2 in 3 draw), and a sea contract bought from Alpha Port (4,3).
         Assert.True(list("SE_Data", 148).FindRow(1, "591") > -1)
+        Assert.Equal("4", list("SE_Navy", 555).GetData(1, "102", 3))
         ' BuyTechModelsOobs: a model project for model type 5.
         Assert.True(game.Data.StringListObj(s.slotRegimeModels).FindRow2(1, "5", 2, "102") > -1)
         ' FireICBMs: the rocket group's strike was fought as a battle.
         Assert.NotNull(game.TempCombat)
+    End Sub
+
+    ' DoOceansAnalysis lands troops overseas only from a home island whose SHQ stored economic level
+    ' 4 (his var 1025001): then the troops get Beta's coast as target and Alpha buys a sea contract.
+    <Theory>
+    <InlineData(4, True)>
+    <InlineData(3, False)>
+    Public Sub SeaContract_OnlyFromAHomeIslandOfLevel4(level As Integer, bought As Boolean)
+        Dim game As GameClass = NewGame()
+        game.Data.HistoricalUnitObj(1).SetHisVarValue(1025001, level) ' Alpha Supreme HQ
+        RunFor(game, MajorSlot)
+        Dim contracts As StringListClass = game.Data.StringListObj(game.HandyFunctionsObj.GetStringListByID(game.EventRelatedObj.CheckStringlistID("SE_Navy", 555, 0, 0)))
+        Assert.Equal(bought, contracts.FindRow2(1, "102", 2, "2") > -1)
+    End Sub
+
+    ' FireICBMs: the rocket group strikes only while it carries the radioactives (item 4) it needs.
+    <Theory>
+    <InlineData(1, True)>
+    <InlineData(0, False)>
+    Public Sub Missile_FiresOnlyWithItsRadioactives(radioactives As Integer, fired As Boolean)
+        Dim game As GameClass = NewGame()
+        Dim items As SimpleList = game.Data.UnitObj(5).items.list ' Alpha Rocket Group
+        items.Weight(items.FindNr(4, -1, -1, -1, -1, -1)) = radioactives
+        RunFor(game, MajorSlot)
+        Assert.Equal(fired, game.TempCombat IsNot Nothing AndAlso game.TempCombat.TargetX = 12)
     End Sub
 
     ' Difficulty (game key 42) sets every AI regime's help, RuleVar 995 and the major's taxes.
@@ -86,7 +115,7 @@ Public Class AITests
         Assert.Equal(0, RunFor(game, MajorSlot))
         Assert.Equal(help, game.Data.RegimeObj(MinorSlot).AIHelpMove)
         Assert.Equal(help, game.Data.RegimeObj(MajorSlot).AIHelpCombat)
-        Assert.Equal(0, game.Data.RegimeObj(3).AIHelpMove)
+        Assert.Equal(0, game.Data.RegimeObj(2).AIHelpMove)
         Assert.Equal(rule995, game.Data.RuleVar(995))
         Assert.Equal(tax.ToString(), Key(game, MajorSlot, "incomeTax"))
         Assert.Equal(tax.ToString(), Key(game, MajorSlot, "salesTax"))

@@ -114,7 +114,7 @@ Public Class AIToolsTests
     Public Sub PlayCard_PaysAndRemovesThePlayedCard()
         Dim game As GameClass = NewGame()
         Dim d As DataClass = game.Data
-        Dim regime As RegimeClass = d.RegimeObj(2)
+        Dim regime As RegimeClass = d.RegimeObj(3)
         For i = 1 To 2
             d.AddActionCard()
             d.ActionCardObj(d.ActionCardCounter).PPCost = 5 * i
@@ -124,7 +124,7 @@ Public Class AIToolsTests
         Dim pp As Integer = regime.ResPts
         Dim kept As ActionCardClass = d.ActionCardObj(regime.ActionCard(hand))
         Dim cardCount As Integer = d.ActionCardCounter
-        game.ProcessingObj.PlayCard(2, hand - 1, False)
+        game.ProcessingObj.PlayCard(3, hand - 1, False)
         Assert.Equal(hand - 1, regime.ActionCardCounter)
         Assert.Same(kept, d.ActionCardObj(regime.ActionCard(hand - 1)))
         Assert.Equal(cardCount - 1, d.ActionCardCounter)

@@ -9,8 +9,8 @@ Public Class CombatTests
     ''' <summary>A battle of the shipped scenario's Alpha units (1st Rifles, Assault Group) on Border Town (4,1), set up but not fought.</summary>
     Private Shared Function NewBattle(ByVal game As GameClass, ByVal preview As Boolean) As CombatClass
         Dim attackers As New UnitList
-        attackers.add(2, -1, -1, -1)
-        attackers.add(10, -1, -1, -1)
+        attackers.add(3, -1, -1, -1)
+        attackers.add(11, -1, -1, -1)
         Dim target As Coordinate
         target.x = 4 : target.y = 1
         Dim battle As New CombatClass(game, preview)
@@ -21,19 +21,20 @@ Public Class CombatTests
     <Fact>
     Public Sub AttackHexAppliesLossesAndASecondAttackUsesTheChangedUnits()
         ' The first seed whose attack costs pieces but leaves the hex to Beta, so it can be attacked again.
-        Dim game As GameClass, report As String, first As CombatClass, seed As Integer
+        Dim game As GameClass, report As String, first As CombatClass, seed As Integer, names As String()
         Do
             seed += 1
             game = NewGame(seed)
+            names = game.Data.UnitObj.Select(Function(u) u.Name).ToArray() ' destroyed units are removed, the later ones move down
             report = CombatClass.AttackHex(game, 4, 1)
             first = game.TempCombat
-        Loop Until game.Data.MapObj(0).HexObj(4, 1).Regime = 3 AndAlso first.IList.Any(Function(i) i.IKilled > 0)
+        Loop Until game.Data.MapObj(0).HexObj(4, 1).Regime = 2 AndAlso first.IList.Any(Function(i) i.IKilled > 0)
         Assert.StartsWith("Alpha attacks Border Town (4,1).", report)
-        Assert.Equal(9, first.ICounter + 1)
+        Assert.Equal(14, first.ICounter + 1) ' 1 + 3 rifles, 2 x 2 levies against 1 + 4 militia and the post
         For Each sf In first.IList.GroupBy(Function(i) i.ISFNr)
             Dim survivors As Integer = sf.Count(Function(i) i.IKilled = 0 AndAlso Not i.ICapitulate)
             Assert.Equal(survivors, game.Data.SFObj(sf.Key).Qty)
-            If survivors < sf.Count() Then Assert.Contains(game.Data.UnitObj(sf.First().IUnr).Name & " lost " & (sf.Count() - survivors).ToString & " ", report)
+            If survivors < sf.Count() Then Assert.Contains(names(sf.First().IUnr) & " lost " & (sf.Count() - survivors).ToString & " ", report)
         Next
 
         CombatClass.AttackHex(game, 4, 1)
@@ -75,7 +76,7 @@ Public Class CombatTests
         Dim defender As Integer = Array.FindIndex(battle.IList, Function(i) i.IAttacker = 0)
         Dim keys As StringListClass = game.Data.StringListObj(battle.CustomCalls.slotGameKeys)
         Assert.Equal(5, battle.CustomCalls.AIHelpCombatChanger(battle, 0, defender, 5))
-        game.Data.RegimeObj(3).AI = True
+        game.Data.RegimeObj(2).AI = True
         For Each level In {10, 20, 30}
             keys.SetData(0, "42", 2, level, False)
             battle.CustomCalls = New CustomCombatCalls
@@ -91,8 +92,8 @@ Public Class CombatTests
             Array.Clear(sfType.AttackPower, 0, sfType.AttackPower.Length)
             sfType.KillPercent = 0
         Next
-        game.Data.HistoricalUnitObj(2).SetHisVarValue(101, 0)
-        game.Data.HistoricalUnitObj(10).SetHisVarValue(101, 0)
+        game.Data.HistoricalUnitObj(3).SetHisVarValue(101, 0)
+        game.Data.HistoricalUnitObj(11).SetHisVarValue(101, 0)
         Dim battle As CombatClass = NewBattle(game, True)
         Assert.Equal(-1, battle.CustomCalls.AlterCombatLastRound(battle))
         battle.DoBattle()

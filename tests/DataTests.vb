@@ -40,11 +40,11 @@ Public Class DataTests
     Public Sub Scenario_LoadsThroughGameClass()
         Dim game As GameClass = NewGame()
         Dim d As DataClass = game.Data
-        Assert.Equal(2, d.Turn)
+        Assert.Equal(3, d.Turn)
         Assert.Equal(10, d.Round)
         Assert.Equal(4, d.RegimeCounter)
-        Assert.Equal(3, game.HandyFunctionsObj.GetRegimeByID(103))
-        Assert.Equal(0, d.RegimeObj(2).RegimeRel(3))
+        Assert.Equal(2, game.HandyFunctionsObj.GetRegimeByID(103))
+        Assert.Equal(0, d.RegimeObj(3).RegimeRel(2))
         Assert.Equal(15, d.MapObj(0).MapWidth)
         Assert.Equal(9, d.MapObj(0).MapHeight)
         Dim capital As HexClass = d.MapObj(0).HexObj(1, 2)
@@ -52,10 +52,10 @@ Public Class DataTests
         Assert.Equal("Alpha Supreme HQ", d.UnitObj(capital.UnitList(0)).Name)
         Assert.Equal(11, capital.GetHexLibVarValue(d.FindLibVar("zones", "SE_Data")))
         Assert.Equal(0, capital.GetHexLibVarValue(-1))
-        Assert.Equal(2, d.HistoricalUnitObj(1).GiveHisVarValue(1))
-        Assert.Equal(1, game.HandyFunctionsObj.GetUnitByHistorical(1))
-        Assert.Equal(0, d.UnitObj(2).SFCount)
-        Assert.Equal(10, d.UnitObj(0).items.list.FindWeight(1, -1, -1, -1, -1, -1))
+        Assert.Equal(2, d.HistoricalUnitObj(2).GiveHisVarValue(1))
+        Assert.Equal(2, game.HandyFunctionsObj.GetUnitByHistorical(2))
+        Assert.Equal(0, d.UnitObj(3).SFCount)
+        Assert.Equal(10, d.UnitObj(1).items.list.FindWeight(1, -1, -1, -1, -1, -1))
         ' Library id to list ID to slot.
         Dim zonesId As Integer = game.EventRelatedObj.CheckStringlistID("SE_Data", 123, 0, 0)
         Dim slot As Integer = game.HandyFunctionsObj.GetStringListByID(zonesId)
@@ -131,15 +131,15 @@ Public Class DataTests
     Public Sub RemoveUnitAndActionCard_KeepIndexesRight()
         Dim game As GameClass = NewGame()
         Dim d As DataClass = game.Data
-        ' Unit 0 is the SHQ that units 1, 3, 4, 5 and both Alpha locations point to.
+        ' Unit 1 is the SHQ that units 2, 4, 5, 6, 17 and both Alpha locations point to.
         Dim lastUnit As Integer = d.UnitCounter
-        d.RemoveUnit(0, Nothing, False)
+        d.RemoveUnit(1, Nothing, False)
         Assert.Equal(lastUnit - 1, d.UnitCounter)
         Assert.Equal(-1, d.MapObj(0).HexObj(1, 2).UnitCounter)
-        Assert.Equal(-1, d.UnitObj(0).HQ)
-        Assert.Equal(0, d.UnitObj(1).HQ)               ' was 1, the 1st Army
-        Assert.Equal(-1, d.LocObj(0).HQ)
-        Assert.Equal(5, d.MapObj(0).HexObj(4, 1).UnitList(0))
+        Assert.Equal(-1, d.UnitObj(1).HQ)
+        Assert.Equal(1, d.UnitObj(2).HQ)               ' was 2, the 1st Army
+        Assert.Equal(-1, d.LocObj(1).HQ)
+        Assert.Equal(6, d.MapObj(0).HexObj(4, 1).UnitList(0))
         d.AddActionCard() : d.AddActionCard()
         d.RegimeObj(2).AddActionCard(0) : d.RegimeObj(2).AddActionCard(1)
         d.RemoveActionCard(0, False)
