@@ -307,7 +307,8 @@ Partial Public Class EventRelatedClass
     Public Function Helper_RollCharacter(ByVal cultureId As Integer, ByVal regimeSlot As Integer, ByVal libName As String, ByVal v1 As Integer, ByVal v2 As Integer, ByVal text As String, ByVal points As Integer, ByVal level As Integer, ByVal kind As Integer, ByVal f1 As Boolean, ByVal v3 As Integer, ByVal v4 As Integer, ByVal f2 As Boolean, ByVal v5 As Integer, ByVal f3 As Boolean) As Integer
         Dim chars As StringListClass = GameList(libName, 196)
         Dim id As Integer = chars.GetHighestValue(0, False) + 1
-        Dim row As String() = Enumerable.Repeat("", 35).ToArray()
+        ' Every column the game reads as a number (e.g. the combat risk, column 46) starts at 0.
+        Dim row As String() = Enumerable.Repeat("0", chars.Width + 1).ToArray()
         row(0) = id.ToString : row(3) = "Leader" : row(4) = "#" & id : row(5) = game.Data.RegimeObj(regimeSlot).id.ToString : row(6) = "1" : row(16) = game.Data.Round.ToString
         chars.AddRowWithData(row)
         Return id
