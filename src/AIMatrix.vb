@@ -9,7 +9,6 @@
 Public Class AIMatrix
     Public Value As Integer(,)
     Private game As GameClass
-    Private neighbours As Coordinate(,,)
 
     Private Enum SpreadMode
         Distance ' a zero cell takes its lowest neighbour value + 1
@@ -18,24 +17,13 @@ Public Class AIMatrix
     End Enum
 
     Public Sub New(ByVal ai As DC2AIClass)
-        Me.New(ai.game)
+        game = ai.game
+        Value = New Integer(game.Data.MapObj(0).MapWidth, game.Data.MapObj(0).MapHeight) {}
     End Sub
 
-    ' Also used by the scenario loader while DrawMod.TGame is still Nothing: it sizes Value itself, and the game
-    ' is then looked up when first needed.
     Public Sub New()
-        Me.New(DrawMod.TGame)
+        Me.New(DrawMod.TGame.DC2AIObj)
     End Sub
-
-    Private Sub New(ByVal tGame As GameClass)
-        game = tGame
-        If tGame IsNot Nothing Then Value = New Integer(tGame.Data.MapObj(0).MapWidth, tGame.Data.MapObj(0).MapHeight) {}
-    End Sub
-
-    Private Function TheGame() As GameClass
-        If game Is Nothing Then game = DrawMod.TGame
-        Return game
-    End Function
 
     Public Function Clone() As AIMatrix
         Dim copy As AIMatrix = DirectCast(MemberwiseClone(), AIMatrix)
@@ -44,22 +32,7 @@ Public Class AIMatrix
     End Function
 
     Private Function IsSea(ByVal x As Integer, ByVal y As Integer) As Boolean
-        Return TheGame().Data.LandscapeTypeObj(TheGame().Data.MapObj(0).HexObj(x, y).LandscapeType).IsSea
-    End Function
-
-    ' The neighbour of a hex in direction 1-6, from a table made on first use.
-    Private Function Neighbour(ByVal x As Integer, ByVal y As Integer, ByVal direction As Integer) As Coordinate
-        If neighbours Is Nothing Then
-            ReDim neighbours(Value.GetUpperBound(0), Value.GetUpperBound(1), 6)
-            For x2 = 0 To Value.GetUpperBound(0)
-                For y2 = 0 To Value.GetUpperBound(1)
-                    For d = 1 To 6
-                        neighbours(x2, y2, d) = TheGame().HandyFunctionsObj.HexNeighbour(x2, y2, 0, d)
-                    Next
-                Next
-            Next
-        End If
-        Return neighbours(x, y, direction)
+        Return game.HandyFunctionsObj.IsHexSea(x, y, 0)
     End Function
 
     ' canEnter(toX, toY, fromX, fromY, dirNr): may the value pass from the neighbour (from) into the cell (to);
@@ -76,7 +49,7 @@ Public Class AIMatrix
                     If before(x, y) <> 0 AndAlso mode <> SpreadMode.Diminish Then Continue For
                     Dim best As Integer = 0
                     For direction = 1 To 6
-                        Dim n As Coordinate = Neighbour(x, y, direction)
+                        Dim n As Coordinate = game.HandyFunctionsObj.HexNeighbour(x, y, 0, direction)
                         If n.onmap AndAlso before(n.x, n.y) > 0 AndAlso canEnter(x, y, n.x, n.y, direction) Then
                             Select Case mode
                                 Case SpreadMode.Distance
@@ -125,7 +98,7 @@ Public Class AIMatrix
     ''' <summary>Flood fill into empty hexes where mask is above 0 and the hex has the owner (Regime) of the hex
     ''' the value comes from.</summary>
     Public Sub ExpandValueForSameRegimeWithinMask(ByVal mask As AIMatrix, ByVal maxPasses As Integer)
-        Dim hexes As HexClass(,) = TheGame().Data.MapObj(0).HexObj
+        Dim hexes As HexClass(,) = game.Data.MapObj(0).HexObj
         Spread(maxPasses, SpreadMode.Copy, Function(tx, ty, fx, fy, d) mask.Value(tx, ty) > 0 AndAlso hexes(tx, ty).Regime = hexes(fx, fy).Regime)
     End Sub
 
@@ -148,7 +121,7 @@ Public Class AIMatrix
     ''' <summary>Widens the values by maxPasses hexes, only along roads (RoadType of the side toward the neighbour
     ''' above -1). maxValue as in ExpandAndAddValueForAnyRegime; the -1 argument is ignored.</summary>
     Public Sub ExpandValueForAnyRegimeOverRoadOnly(ByVal maxPasses As Integer, ByVal maxValue As Integer, ByVal unused As Integer)
-        Dim hexes As HexClass(,) = TheGame().Data.MapObj(0).HexObj
+        Dim hexes As HexClass(,) = game.Data.MapObj(0).HexObj
         Spread(maxPasses, SpreadMode.Copy, Function(tx, ty, fx, fy, d) hexes(tx, ty).RoadType(d - 1) > -1, maxValue)
     End Sub
 
@@ -164,26 +137,16 @@ Public Class AIMatrix
         Dim result As AIMatrix = Clone()
         For x = 0 To Value.GetUpperBound(0)
             For y = 0 To Value.GetUpperBound(1)
-                Dim start As Coordinate
-                start.x = x
-                start.y = y
-                Dim reached As New HashSet(Of Integer) From {x * 65536 + y}
-                Dim ring As New List(Of Coordinate) From {start}
-                Dim total As Long = Value(x, y)
-                For stepNr = 1 To range
-                    Dim nextRing As New List(Of Coordinate)
-                    For Each c As Coordinate In ring
-                        For direction = 1 To 6
-                            Dim n As Coordinate = Neighbour(c.x, c.y, direction)
-                            If n.onmap AndAlso reached.Add(n.x * 65536 + n.y) Then
-                                nextRing.Add(n)
-                                total += Value(n.x, n.y)
-                            End If
-                        Next
+                Dim total As Long = 0, count As Integer = 0
+                For x2 = Math.Max(0, x - range) To Math.Min(Value.GetUpperBound(0), x + range)
+                    For y2 = Math.Max(0, y - range) To Math.Min(Value.GetUpperBound(1), y + range)
+                        If game.HandyFunctionsObj.Distance(x, y, 0, x2, y2, 0, range + 1) <= range Then
+                            total += Value(x2, y2)
+                            count += 1
+                        End If
                     Next
-                    ring = nextRing
                 Next
-                result.Value(x, y) = CInt(total \ reached.Count)
+                result.Value(x, y) = CInt(total \ count)
             Next
         Next
         Return result

@@ -39,24 +39,23 @@ Public Class CombatClass
         Dim hex As HexClass = data.MapObj(0).HexObj(x, y)
         Dim own As String = data.RegimeObj(data.Turn).Name
         If hex.Regime = data.Turn OrElse (hex.Regime < 0 AndAlso hex.UnitCounter < 0) Then Return GetPlace(game, x, y) & " holds no enemy of " & own & ": nothing to attack."
-        game.EditObj.TempUnitList = New UnitList
+        Dim attackers As New UnitList
         For unr As Integer = 0 To data.UnitCounter
-            If data.UnitObj(unr).Regime = data.Turn AndAlso data.UnitObj(unr).SFCount > -1 AndAlso game.HandyFunctionsObj.Distance(x, y, 0, data.UnitObj(unr).X, data.UnitObj(unr).Y, 0, 2) = 1 Then game.EditObj.TempUnitList.add(unr, -1, -1, -1)
+            If data.UnitObj(unr).Regime = data.Turn AndAlso data.UnitObj(unr).SFCount > -1 AndAlso game.HandyFunctionsObj.Distance(x, y, 0, data.UnitObj(unr).X, data.UnitObj(unr).Y, 0, 2) = 1 Then attackers.add(unr, -1, -1, -1)
         Next
-        If game.EditObj.TempUnitList.Units.Count = 0 Then Return "No unit of " & own & " stands next to " & GetPlace(game, x, y) & "."
+        If attackers.Units.Count = 0 Then Return "No unit of " & own & " stands next to " & GetPlace(game, x, y) & "."
         Dim target As Coordinate
         target.x = x : target.y = y : target.onmap = True
         Dim messageStart As Integer = game.EventRelatedObj.Messages.Count
-        game.TempCombat = New CombatClass(game, False)
-        game.TempCombat.Init(target, 1, game.EditObj.TempUnitList, 0, False, False, False)
-        game.TempCombat.DoBattle()
-        game.TempCombat.EndBattle()
-        game.EditObj.TempUnitList = Nothing
+        Dim battle As New CombatClass(game, False)
+        battle.Init(target, 1, attackers, 0, False, False, False)
+        battle.DoBattle()
+        battle.EndBattle()
         Dim report As String = own & " attacks " & GetPlace(game, x, y) & "."
         Dim lines As New List(Of String) From {game.EditObj.CombatOneSentenceCustom}
-        lines.AddRange(game.TempCombat.Biggies)
-        lines.AddRange(game.TempCombat.Reports)
-        lines.AddRange(game.TempCombat.Results)
+        lines.AddRange(battle.Biggies)
+        lines.AddRange(battle.Reports)
+        lines.AddRange(battle.Results)
         lines.AddRange(game.EventRelatedObj.Messages.Skip(messageStart))
         For Each line As String In lines
             If Not String.IsNullOrEmpty(line) AndAlso Not report.Contains(line.Trim()) Then report &= vbCrLf & line.Trim()
@@ -109,7 +108,7 @@ Public Class CombatClass
         Else
             For side As Integer = 1 To 6
                 Dim c As Coordinate = game.HandyFunctionsObj.HexNeighbour(TargetX, TargetY, 0, side)
-                If c.onmap AndAlso game.Data.MapObj(0).HexObj(c.x, c.y).Regime = unit.Regime AndAlso Not game.Data.LandscapeTypeObj(game.Data.MapObj(0).HexObj(c.x, c.y).LandscapeType).IsSea Then u.UCanRetreat = c : Exit For
+                If c.onmap AndAlso game.Data.MapObj(0).HexObj(c.x, c.y).Regime = unit.Regime AndAlso Not game.HandyFunctionsObj.IsHexSea(c.x, c.y, 0) Then u.UCanRetreat = c : Exit For
             Next
         End If
         If unit.HQ > -1 Then u.UhqPow = game.HandyFunctionsObj.Gethqpow(unit.HQ, False)
@@ -130,10 +129,9 @@ Public Class CombatClass
     End Sub
 
     Public Sub DoBattle()
-        Dim cc As CombatClass = Me
         If Not CustomCalls.HasCustumCalls() Then Exit Sub
-        CustomCalls.ResetUtemp123(cc)
-        CustomCalls.PreCombatCall(cc, game)
+        CustomCalls.ResetUtemp123(Me)
+        CustomCalls.PreCombatCall(Me, game)
         For i As Integer = 0 To ICounter
             If Not IsNothing(IList(i).IunitFeat) Then
                 For f As Integer = 0 To IList(i).IunitFeat.Counter
@@ -141,16 +139,16 @@ Public Class CombatClass
                 Next
             End If
         Next
-        Dim lastRound As Integer = CustomCalls.AlterCombatLastRound(cc)
+        Dim lastRound As Integer = CustomCalls.AlterCombatLastRound(Me)
         If lastRound < 0 Then lastRound = DefaultLastRound
         ' A strike where every attacker fires from range is one volley: it cannot take the hex, and
         ' nobody fires back.
-        Dim ranged As Boolean = Enumerable.Range(0, ICounter + 1).All(Function(i) IList(i).IAttacker = 0 OrElse game.Data.SFTypeObj(IList(i).ISFType).ArtRange > 0)
+        Dim ranged As Boolean = IList.All(Function(ind) ind.IAttacker = 0 OrElse game.Data.SFTypeObj(ind.ISFType).ArtRange > 0)
         If ranged Then lastRound = 1
         Dim hasDefenders As Boolean = IList.Any(Function(ind) ind.IAttacker = 0)
         For round As Integer = 1 To lastRound
             CombatRound = round
-            CustomCalls.StartCombatRound(cc, game, round)
+            CustomCalls.StartCombatRound(Me, game, round)
             For side As Integer = 1 To 0 Step -1
                 For a As Integer = 0 To ICounter
                     If IList(a).IAttacker = side AndAlso CanFire(a) Then
@@ -171,8 +169,8 @@ Public Class CombatClass
         Next
         If BattleEnded = 0 AndAlso Not ranged Then BattleEnded = 2
         If previewMode Then Exit Sub
-        CustomCalls.DoStructuralDamageCall(cc, game, DamPts)
-        CustomCalls.EndCombatCall(cc, game)
+        CustomCalls.DoStructuralDamageCall(Me, game, DamPts)
+        CustomCalls.EndCombatCall(Me, game)
     End Sub
 
     Private Function CanFire(ByVal i As Integer) As Boolean
@@ -201,7 +199,6 @@ Public Class CombatClass
 
     ''' <summary>Individual a fires its attacks of this round, each at a random foe still in the battle.</summary>
     Private Sub Fire(ByVal a As Integer, ByVal isCounterAttack As Boolean)
-        Dim cc As CombatClass = Me
         Dim s9 As String
         Dim att As SFTypeClass = game.Data.SFTypeObj(IList(a).ISFType)
         For shot As Integer = 1 To Math.Max(1, att.Attacks)
@@ -211,27 +208,27 @@ Public Class CombatClass
             If foes.Length = 0 Then Exit Sub
             Dim d As Integer = foes(DrawMod.RandyNumber.Next(0, foes.Length))
             Dim def As SFTypeClass = game.Data.SFTypeObj(IList(d).ISFType)
-            If shot = 1 Then s9 = "" : CustomCalls.IndividualCombatCall_FirstAttackOfRound(cc, game, a, d, s9) : Note("First attack", s9, a)
+            If shot = 1 Then s9 = "" : CustomCalls.IndividualCombatCall_FirstAttackOfRound(Me, game, a, d, s9) : Note("First attack", s9, a)
             s9 = ""
-            Dim penalty As Integer = CustomCalls.IndividualCombatCall_HasNoEarlyCombatRoundPenalties(cc, game, a, d, isCounterAttack, s9)
+            Dim penalty As Integer = CustomCalls.IndividualCombatCall_HasNoEarlyCombatRoundPenalties(Me, game, a, d, isCounterAttack, s9)
             Note("Startup", s9, a)
             Dim early As Integer = If(CombatRound = 1, 50, If(CombatRound = 2, 25, 0))
             Dim attval As Single = CSng(att.AttackPower(def.UnitGroup) * IList(a).IRdn / 100 * (100 - early * penalty / 100) / 100)
             ' A value of 0 would make the rules' percentage logs divide by 0, so the mods stop there.
             For modNr As Integer = 1 To CustomCalls.NumberOfMods()
                 If attval <= 0 Then Exit For
-                s9 = "" : attval = CustomCalls.IndividualCombatCall_AttValModder(modNr, cc, game, a, d, isCounterAttack, attval, s9) : Note(CustomCalls.GetModName(modNr), s9, a)
+                s9 = "" : attval = CustomCalls.IndividualCombatCall_AttValModder(modNr, Me, game, a, d, isCounterAttack, attval, s9) : Note(CustomCalls.GetModName(modNr), s9, a)
             Next
-            Dim defval As Single = CSng(def.HitPoints(att.UnitGroup) * (100 + CustomCalls.EntrenchModifier(cc, d, TargetX, TargetY, IList(d).IEntrench)) / 100)
+            Dim defval As Single = CSng(def.HitPoints(att.UnitGroup) * (100 + CustomCalls.EntrenchModifier(Me, d, TargetX, TargetY, IList(d).IEntrench)) / 100)
             For modNr As Integer = 1 To CustomCalls.NumberOfMods()
                 If defval <= 0 Then Exit For
-                s9 = "" : defval = CustomCalls.IndividualCombatCall_DefValModder(modNr, cc, game, a, d, isCounterAttack, defval, s9) : Note(CustomCalls.GetModName(modNr), s9, d)
+                s9 = "" : defval = CustomCalls.IndividualCombatCall_DefValModder(modNr, Me, game, a, d, isCounterAttack, defval, s9) : Note(CustomCalls.GetModName(modNr), s9, d)
             Next
             s9 = ""
-            attval = attval * CustomCalls.IndividualCombatCall_RiverTypeAndLandscapeTypeModifier(cc, game, a, d, isCounterAttack, s9, 0, 0, 0, -1) / 100
+            attval = attval * CustomCalls.IndividualCombatCall_RiverTypeAndLandscapeTypeModifier(Me, game, a, d, isCounterAttack, s9, 0, 0, 0, -1) / 100
             Note("Terrain", s9, a)
-            If CustomCalls.IndividualCombatCall_SmallSizeBGmodifierApplies(cc, game, a, d) Then attval *= SmallBGBonus
-            Dim help As Integer = CustomCalls.AIHelpCombatChanger(cc, a, d, game.Data.RegimeObj(game.Data.UnitObj(IList(a).IUnr).Regime).AIHelpCombat)
+            If CustomCalls.IndividualCombatCall_SmallSizeBGmodifierApplies(Me, game, a, d) Then attval *= SmallBGBonus
+            Dim help As Integer = CustomCalls.AIHelpCombatChanger(Me, a, d, game.Data.RegimeObj(game.Data.UnitObj(IList(a).IUnr).Regime).AIHelpCombat)
             If help > 0 Then attval = attval * (100 + help) / 100
             ' Hit with chance attval / (attval + defval); a hit kills with the SF type's kill
             ' chance, drives the target back with its retreat chance (pins it when it has nowhere
@@ -242,7 +239,7 @@ Public Class CombatClass
                 result = If(roll < att.KillPercent, 1, If(roll < att.KillPercent + att.RetreatPercent AndAlso UList(IList(d).IUlistNr).UCanRetreat.onmap, 3, 4))
             End If
             s9 = ""
-            result = CustomCalls.IndividualCombatCall_ResultModifier(result, cc, game, a, d, isCounterAttack, attval, defval, s9)
+            result = CustomCalls.IndividualCombatCall_ResultModifier(result, Me, game, a, d, isCounterAttack, attval, defval, s9)
             Note("Result", s9, a)
             ApplyResult(a, d, result, attval)
             IList(a).AttackCount += 1
@@ -295,7 +292,6 @@ Public Class CombatClass
     ''' </summary>
     Public Sub EndBattle()
         If previewMode Then Exit Sub
-        Dim cc As CombatClass = Me
         Dim data As DataClass = game.Data
         For Each ind As CombatIndividualClass In IList
             ' Defenders still in a fallen hex with nowhere to go give up.
@@ -319,7 +315,7 @@ Public Class CombatClass
             If (hadPieces AndAlso Enumerable.Range(0, unit.SFCount + 1).Sum(Function(s) data.SFObj(unit.SFList(s)).Qty) = 0) OrElse (BattleEnded = 1 AndAlso UList(u).Uattacker = 0 AndAlso Not UList(u).UCanRetreat.onmap) Then
                 UList(u).UDead = 1
                 Results.Add(unit.Name & " was destroyed.")
-                CustomCalls.UnitLost(cc, game, UList(u).UNr)
+                CustomCalls.UnitLost(Me, game, UList(u).UNr)
             ElseIf UList(u).Uattacker = 0 AndAlso UList(u).UCanRetreat.onmap AndAlso (BattleEnded = 1 OrElse (hadPieces AndAlso IList.All(Function(ind) ind.IUlistNr <> u OrElse ind.IKilled > 0 OrElse ind.IRetreated > 0 OrElse ind.IRetreat > 0))) Then
                 MoveUnit(UList(u).UNr, UList(u).UCanRetreat.x, UList(u).UCanRetreat.y)
                 Results.Add(unit.Name & " fell back to (" & unit.X.ToString & "," & unit.Y.ToString & ").")
@@ -335,7 +331,7 @@ Public Class CombatClass
         ElseIf BattleEnded = 2 Then
             Results.Add(data.RegimeObj(DefenderRegime).Name & " held " & game.HandyFunctionsObj.GetHexName(TargetX, TargetY, 0, False) & ".")
         End If
-        CustomCalls.EndBattleCall(cc, game)
+        CustomCalls.EndBattleCall(Me, game)
         ' Highest index first, as removing a unit renumbers the ones after it.
         For Each u As CombatUnitClass In UList.Where(Function(cu) cu.UDead > 0).OrderByDescending(Function(cu) cu.UNr)
             data.RemoveUnit(u.UNr, Nothing, False)

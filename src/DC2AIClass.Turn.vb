@@ -7,9 +7,10 @@ Partial Public Class DC2AIClass
 
     ''' <summary>
     ''' The strategic AI of the regime on turn (data.Turn), with everything Run reads before it
-    ''' writes it. Ids 123-306 (SE_Data) and 252/253 (SE_Trade) are the ones the AI and combat
-    ''' files open these lists by; the other lists no file names carry SE_Data ids 901-923 in the
-    ''' scenario.
+    ''' writes it. Ids 123-306 (SE_Data) and 252/253 (SE_Trade): the AI and combat files open lists
+    ''' by these ids and read them as these slots are read (AI.md section 1; for the model history
+    ''' 229 is chosen over 363, read the same way). The lists no file gives an id carry chosen
+    ''' SE_Data ids 901-923 in the scenario.
     ''' </summary>
     Public Function NewStrategicAI() As Shadow_Strategic_AI
         Dim data As DataClass = game.Data
@@ -61,14 +62,15 @@ Partial Public Class DC2AIClass
         s.slotAssetPresentation = ListSlot("SE_Data", 923)
         ' Run writes the paths back under these keys at its end; SetPaths starts from them.
         Dim keys As StringListClass = data.StringListObj(s.slotRegimeKeys)
-        s.pathEco_American = CInt(Val(keys.GetData2(0, s.RegimeId, 1, "pathEco_American", 2)))
-        s.pathEco_German = CInt(Val(keys.GetData2(0, s.RegimeId, 1, "pathEco_German", 2)))
-        s.pathEco_Soviet = CInt(Val(keys.GetData2(0, s.RegimeId, 1, "pathEco_Soviet", 2)))
-        s.pathTech_Military = CInt(Val(keys.GetData2(0, s.RegimeId, 1, "pathTech_Military", 2)))
-        s.pathTech_Economy = CInt(Val(keys.GetData2(0, s.RegimeId, 1, "pathTech_Economy", 2)))
-        s.pathTech_Artillery = CInt(Val(keys.GetData2(0, s.RegimeId, 1, "pathTech_Artillery", 2)))
-        s.pathWar_Offensive = CInt(Val(keys.GetData2(0, s.RegimeId, 1, "pathWar_Offensive", 2)))
-        s.pathWar_Defensive = CInt(Val(keys.GetData2(0, s.RegimeId, 1, "pathWar_Defensive", 2)))
+        Dim PathKey = Function(name As String) CInt(Val(keys.GetData2(0, s.RegimeId, 1, name, 2)))
+        s.pathEco_American = PathKey("pathEco_American")
+        s.pathEco_German = PathKey("pathEco_German")
+        s.pathEco_Soviet = PathKey("pathEco_Soviet")
+        s.pathTech_Military = PathKey("pathTech_Military")
+        s.pathTech_Economy = PathKey("pathTech_Economy")
+        s.pathTech_Artillery = PathKey("pathTech_Artillery")
+        s.pathWar_Offensive = PathKey("pathWar_Offensive")
+        s.pathWar_Defensive = PathKey("pathWar_Defensive")
         ' Percent, 100 = neutral. No file shows where hawkishness, fear and loyalty come from, so
         ' every AI starts neutral.
         s.aiHawk = 100
@@ -82,7 +84,7 @@ Partial Public Class DC2AIClass
         Dim data As DataClass = game.Data
         Dim report As String = ""
         Dim humanTurn As Integer = -1
-        ' Cut to whole seconds, as some file systems keep write times.
+        ' Cut to whole seconds: some file systems keep write times only to the second.
         Dim start As DateTime = DateTime.Now
         start = start.AddTicks(-(start.Ticks Mod TimeSpan.TicksPerSecond))
         game.AIRunning = True
@@ -99,10 +101,9 @@ Partial Public Class DC2AIClass
         game.AIRunning = False
         data.Round += 1
         data.Turn = Math.Max(0, humanTurn)
-        ' The logs are written where DC2AIClass.WriteLog puts them; list the ones this turn wrote.
-        Dim logFolder As String = game.AppPath & "logs"
-        Dim written As String = ""
-        If IO.Directory.Exists(logFolder) Then written = String.Join(", ", IO.Directory.GetFiles(logFolder).Where(Function(f) IO.File.GetLastWriteTime(f) >= start).Select(Function(f) IO.Path.GetFileName(f)))
+        ' The logs this turn wrote in the folder WriteLog writes to.
+        Dim logFolder As String = LogPath("")
+        Dim written As String = String.Join(", ", IO.Directory.GetFiles(logFolder).Where(Function(f) IO.File.GetLastWriteTime(f) >= start).Select(Function(f) IO.Path.GetFileName(f)))
         report &= "AI log written to " & logFolder & ": " & If(written = "", "none this turn", written) & vbCrLf
         Return report & "Round " & data.Round.ToString() & ", " & data.RegimeObj(data.Turn).Name & " to move."
     End Function

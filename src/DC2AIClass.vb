@@ -3,7 +3,7 @@ Imports System.IO
 ''' <summary>The AI engine object (GameClass.DC2AIObj): log, combat matrix and the unit temp values the AI reads.</summary>
 Partial Public Class DC2AIClass
     Public game As GameClass
-    ' The strategic AI instance that is running; its island data (iMap) is read through here.
+    ' The strategic AI instance that is running; its island data and list slots are read through here.
     Public se1ai As Shadow_Strategic_AI
     Public VAR_DEBUG_ON As Boolean
     Public SE1_USEFLAK As Boolean
@@ -51,33 +51,24 @@ Partial Public Class DC2AIClass
         Dim n As Integer = data.SFTypeCounter
         ReDim combatMatrix(n, n)
         For att = 0 To n
+            Dim a As SFTypeClass = data.SFTypeObj(att)
             Dim total As Single = 0
             For def = 0 To n
-                Dim a As SFTypeClass = data.SFTypeObj(att)
                 Dim d As SFTypeClass = data.SFTypeObj(def)
                 Dim factor As Single = CSng(a.AttackPower(d.UnitGroup) * Math.Max(1, a.Attacks) / Math.Max(1, d.HitPoints(a.UnitGroup)))
                 combatMatrix(att, def) = Math.Min(10.0F, Math.Max(0.1F, factor))
                 total += combatMatrix(att, def)
             Next
-            data.SFTypeObj(att).TempAvgCombatMatrixAtt = total / (n + 1)
+            a.TempAvgCombatMatrixAtt = total / (n + 1)
         Next
     End Sub
 
-    ''' <summary>Sets each unit's TempUnitPowerAbs (sum of Qty x PowerPts of its subformations) and TempUnitPower
-    ''' (the same scaled by readiness). No variable defensive modifier exists in the data, so none is set.</summary>
+    ''' <summary>Sets each unit's TempUnitPowerAbs (its power points at full strength) and TempUnitPower (scaled by
+    ''' readiness). No variable defensive modifier exists in the data, so none is set.</summary>
     Public Sub SetTempUnitPowerAndVarDefensiveMod()
-        Dim data As DataClass = game.Data
-        For unitNr = 0 To data.UnitCounter
-            Dim abs As Integer = 0
-            Dim current As Integer = 0
-            For i = 0 To data.UnitObj(unitNr).SFCount
-                Dim sf As SFClass = data.SFObj(data.UnitObj(unitNr).SFList(i))
-                Dim pts As Integer = sf.Qty * data.SFTypeObj(sf.Type).PowerPts
-                abs += pts
-                current += CInt(pts * sf.Rdn / 100)
-            Next
-            data.UnitObj(unitNr).TempUnitPowerAbs = abs
-            data.UnitObj(unitNr).TempUnitPower = current
+        For unitNr = 0 To game.Data.UnitCounter
+            game.Data.UnitObj(unitNr).TempUnitPowerAbs = game.HandyFunctionsObj.GetPowerPtsAbsolute(unitNr, False, True)
+            game.Data.UnitObj(unitNr).TempUnitPower = game.HandyFunctionsObj.GetPowerPtsAbsolute(unitNr, False, False)
         Next
     End Sub
 

@@ -333,7 +333,6 @@ Public Class DataClass
         For Each u In UnitObj
             u.SFCount = u.SFList.Length - 1
         Next
-        If MapObj.Length = 0 Then Exit Sub
         EnsureHexes()
         Dim map As MapClass = MapObj(0)
         For Each h In map.HexObj

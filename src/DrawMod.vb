@@ -40,7 +40,7 @@ Public Module DrawMod
         g.DrawImage(bmp, destRect, sourceRect, GraphicsUnit.Pixel)
     End Sub
 
-    ''' <summary>A unit-type picture fitted into (x, y, w, h). The art-code values (-1 = none) pick no variant yet.</summary>
+    ''' <summary>A unit-type picture fitted into (x, y, w, h). The art-code values (-1 = none) pick no variant.</summary>
     Public Sub DrawWithArtCode(ByVal g As Graphics, ByVal bmp As Bitmap, ByVal w As Integer, ByVal h As Integer, ByVal sfType As Integer, ByVal people As Integer, ByVal x As Integer, ByVal y As Integer, ByVal extra1 As Integer, ByVal extra2 As Integer, ByVal unitNr As Integer)
         g.DrawImage(bmp, New Rectangle(x, y, w, h), New Rectangle(0, 0, bmp.Width, bmp.Height), GraphicsUnit.Pixel)
     End Sub

@@ -37,12 +37,11 @@ Public Class EditClass
         IO.File.WriteAllLines(game.AppPath & fileName, {"PbemUserName=" & PbemUserName, "PbemPassword=" & PbemPassword, "PbemSerial=" & PbemSerial, "PbemEmail=" & PbemEmail})
     End Sub
 
-    ''' <summary>Reads back what Save wrote into AppPath; a missing file or an unknown line changes nothing.</summary>
+    ''' <summary>Reads back what Save wrote into AppPath; a missing file or an unknown name changes nothing.</summary>
     Public Sub Load(ByVal fileName As String)
         If Not IO.File.Exists(game.AppPath & fileName) Then Return
         For Each line As String In IO.File.ReadAllLines(game.AppPath & fileName)
             Dim cut As Integer = line.IndexOf("="c)
-            If cut < 0 Then Continue For
             Dim value As String = line.Substring(cut + 1)
             Select Case line.Substring(0, cut)
                 Case "PbemUserName" : PbemUserName = value

@@ -31,13 +31,11 @@ Partial Public Class EventRelatedClass
     Public Sub DoCheckSpecificEvent(ByVal eventId As Integer, ByVal value1 As Integer, ByVal x As Integer, ByVal y As Integer, ByVal unit As Integer, ByVal value2 As Integer, ByVal value3 As Integer, ByVal value4 As Integer, ByVal value5 As Integer, ByVal flag As Boolean)
     End Sub
 
-    ' The only exec the AI runs is 346 with (18, zone id, asset type, 0), "change airbase assets" for a
-    ' zone whose city has none: the zone's city hex gets that asset.
+    ' The only exec the AI runs is 346 with (18, zone id, asset type, 0), "change airbase assets", for
+    ' a zone whose city it has found to hold none of that family: the zone's city hex gets that asset.
     Public Sub DoExec(ByVal eventId As Integer, ByVal execType As Integer, ByVal value1 As String, ByVal zoneId As String, ByVal assetType As String, ByVal value4 As String, ByVal value5 As String)
         Dim loc As Integer = game.HandyFunctionsObj.GetLocationByID(CInt(Val(GameList("SE_Data", 123).GetData(0, zoneId, 6))))
-        If loc = -1 Then Return
-        Dim x As Integer = game.Data.LocObj(loc).X, y As Integer = game.Data.LocObj(loc).Y
-        If CheckHardcoded_AssetFamilyLevel(CInt(Val(zoneId)), CInt(Val(assetType)), x, y, False) < 1 Then Helper_AddAsset(CInt(Val(zoneId)), x, y, CInt(Val(assetType)), False)
+        Helper_AddAsset(CInt(Val(zoneId)), game.Data.LocObj(loc).X, game.Data.LocObj(loc).Y, CInt(Val(assetType)), False)
     End Sub
 
     ' Sets key = value in the key list (rows key, value) with this list ID.
@@ -81,8 +79,9 @@ Partial Public Class EventRelatedClass
 
     ' The family asset on the hex goes one type up, at most to the family's 9th level.
     Public Sub ExecHardcoded_AssetIncreaseLevel(ByVal zoneId As Integer, ByVal firstType As Integer, ByVal x As Integer, ByVal y As Integer)
+        Dim assets As StringListClass = GameList("SE_Data", 148)
         Dim row As Integer = FamilyAssetRow(firstType, x, y)
-        If row > -1 Then GameList("SE_Data", 148).Data(row, 1) = Math.Min(firstType + 8, CInt(Val(GameList("SE_Data", 148).Data(row, 1))) + 1).ToString
+        If row > -1 Then assets.Data(row, 1) = Math.Min(firstType + 8, CInt(Val(assets.Data(row, 1))) + 1).ToString
     End Sub
 
     ' The family asset on the hex goes levels down; below level 1 its row is removed.
@@ -259,7 +258,7 @@ Partial Public Class EventRelatedClass
         For r = 0 To pairs.Length
             Dim other As String = If(Val(pairs.Data(r, 0)) = zoneId, pairs.Data(r, 1), If(Val(pairs.Data(r, 1)) = zoneId, pairs.Data(r, 0), ""))
             Dim row As Integer = If(other = "", -1, zones.FindRow(0, other))
-            If row > -1 AndAlso result.FindNr(row) = -1 Then result.Add(row, 1)
+            If row > -1 Then result.Add(row, 1, 0, 0, 0, 0, 0, True)
         Next
         Return result
     End Function
@@ -274,7 +273,8 @@ Partial Public Class EventRelatedClass
         Return GameList("SE_Data", 123).FindRow(1, 2) > -1
     End Function
 
-    ' Debug mode: game key 900 (SE_Data 156) = 1. The callers do not show where the switch lives.
+    ' Debug mode: game key 900 (SE_Data 156) = 1. The callers do not show where the switch lives, so
+    ' 900 is a chosen key.
     Public Function Helper_IsDebug() As Boolean
         Return Val(GameList("SE_Data", 156).GetData(0, 900, 2)) = 1
     End Function
@@ -375,17 +375,13 @@ Partial Public Class EventRelatedClass
     End Sub
 
     ' A trade-house policy from the inputs: the regime spends POLICY_SLIDER influence points at house
-    ' INSTANCE1ID (SE_Trade 549: house, regime, key, value) and the points go to the key of the chosen
-    ' POLICY_ input there. What a policy then does in the house is not shown by the callers.
+    ' INSTANCE1ID (SE_Trade 549: house, regime, key, value), the points the AI sizes its policies by.
+    ' What a policy then does in the house is not shown by the callers, so nothing more is kept.
     Public Sub ExecHardcodedDecision_MTH_Policy(ByVal unused As Integer)
         Dim reputation As StringListClass = GameList("SE_Trade", 549)
-        Dim house As Integer = UdsInput("INSTANCE1ID"), points As Integer = UdsInput("POLICY_SLIDER")
+        Dim house As Integer = UdsInput("INSTANCE1ID")
         Dim regimeId As Integer = game.Data.RegimeObj(game.Data.Turn).id
-        Dim AddTo = Sub(key As String, amount As Integer) reputation.SetData3(0, house, 1, regimeId, 2, key, 3, CInt(Val(reputation.GetData3(0, house, 1, regimeId, 2, key, 3))) + amount, True)
-        AddTo("influencePoints", -points)
-        For Each entry In game.EditObj.UDSInputList
-            If entry.Key.StartsWith("POLICY_") AndAlso Not {"POLICY_SLIDER", "POLICY_STEP", "POLICY_INFLUENCE"}.Contains(entry.Key) Then AddTo(entry.Key, points)
-        Next
+        reputation.SetData3(0, house, 1, regimeId, 2, "influencePoints", 3, CInt(Val(reputation.GetData3(0, house, 1, regimeId, 2, "influencePoints", 3))) - UdsInput("POLICY_SLIDER"), True)
     End Sub
 
     '---- maritime trade ----
@@ -406,7 +402,7 @@ Partial Public Class EventRelatedClass
         Dim handy As HandyFunctionsclass = game.HandyFunctionsObj
         Dim zonesVar As Integer = d.FindLibVar("Zones", "SE_Data")
         Dim assets As StringListClass = GameList("SE_Data", 148)
-        Dim result As New CoordList With {.counter = -1, .coord = New Coordinate() {}}
+        Dim result As New CoordList
         For x = 0 To d.MapObj(0).MapWidth
             For y = 0 To d.MapObj(0).MapHeight
                 If handy.IsHexSea(x, y, 0) Then Continue For
@@ -414,9 +410,7 @@ Partial Public Class EventRelatedClass
                 For side = 1 To 6
                     Dim n As Coordinate = handy.HexNeighbour(x, y, 0, side)
                     If n.onmap AndAlso handy.IsHexSea(n.x, n.y, 0) AndAlso d.MapObj(0).HexObj(n.x, n.y).GetHexLibVarValue(zonesVar) = seaZoneId Then
-                        result.counter += 1
-                        ReDim Preserve result.coord(result.counter)
-                        result.coord(result.counter) = New Coordinate With {.x = x, .y = y, .onmap = True}
+                        result.Add(x, y)
                         Exit For
                     End If
                 Next

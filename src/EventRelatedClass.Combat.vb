@@ -3,20 +3,18 @@ Partial Public Class EventRelatedClass
     ''' <summary>Leader logs, detailed reports and messages, oldest first, as shown to the player.</summary>
     Public Messages As New List(Of String)
 
-    Private Function SEList(ByVal listId As Integer) As StringListClass
-        Return game.Data.StringListObj(game.HandyFunctionsObj.GetStringListByID(CheckStringlistID("SE_Data", listId, 0, 0)))
-    End Function
-
     ''' <summary>
     ''' Rolls the character's skill: its level (list 199, column 2) plus 50 to 100 plus bonus, so 100
     ''' is par and a roll above 100 is a success by that margin. The flags are not read.
     ''' </summary>
     Public Function CheckHardcoded_SkillRoll(ByVal charId As Integer, ByVal skillId As Integer, ByVal flagA As Boolean, ByVal bonus As Integer, ByVal flagB As Boolean, ByVal flagC As Boolean, ByVal flagD As Boolean, ByVal flagE As Boolean, ByVal flagF As Boolean) As Integer
-        Return CInt(Val(SEList(199).GetData2(0, charId, 1, skillId.ToString, 2))) + DrawMod.RandyNumber.Next(50, 101) + bonus
+        Return CInt(Val(GameList("SE_Data", 199).GetData2(0, charId, 1, skillId.ToString, 2))) + DrawMod.RandyNumber.Next(50, 101) + bonus
     End Function
 
     Public Sub AddLeaderTempLog(ByVal charId As Integer, ByVal text As String)
-        Messages.Add(SEList(196).GetData(0, charId, 3) & " " & SEList(196).GetData(0, charId, 4) & ": " & text)
+        With GameList("SE_Data", 196)
+            Messages.Add(.GetData(0, charId, 3) & " " & .GetData(0, charId, 4) & ": " & text)
+        End With
     End Sub
 
     ''' <summary>The name of hex (x, y); the other two arguments are not read.</summary>
@@ -47,14 +45,14 @@ Partial Public Class EventRelatedClass
     ''' extra is not read.
     ''' </summary>
     Public Function Helper_GetCharacterId(ByVal regimeId As Integer, ByVal role As Integer, ByVal historicalId As Integer, ByVal extra As Integer, ByVal charList As Integer) As Integer
-        Dim leaders As StringListClass = If(charList > -1, game.Data.StringListObj(charList), SEList(196))
+        Dim leaders As StringListClass = If(charList > -1, game.Data.StringListObj(charList), GameList("SE_Data", 196))
         Dim id As Integer = CInt(Val(leaders.GetData3(5, regimeId, 6, role, 7, historicalId.ToString, 0)))
         Return If(id > 0, id, -1)
     End Function
 
     ''' <summary>The title that goes with the character's role (column 6). The flags are not read.</summary>
     Public Function Helper_GetCharacterJobTitle(ByVal charId As Integer, ByVal flagA As Boolean, ByVal flagB As Boolean) As String
-        Select Case CInt(Val(SEList(196).GetData(0, charId, 6)))
+        Select Case CInt(Val(GameList("SE_Data", 196).GetData(0, charId, 6)))
             Case 3 : Return "General"
             Case 4 : Return "Corps Commander"
             Case 5, 6 : Return "Minister"
@@ -70,7 +68,7 @@ Partial Public Class EventRelatedClass
 
     ''' <summary>Drops a dead leader's skill rows (list 199).</summary>
     Public Sub Helper_RemoveAllTraceOfLeader(ByVal charId As Integer)
-        Dim skills As StringListClass = SEList(199)
+        Dim skills As StringListClass = GameList("SE_Data", 199)
         For row As Integer = skills.Length To 0 Step -1
             If CInt(Val(skills.Data(row, 0))) = charId Then skills.RemoveRow(row)
         Next
@@ -85,7 +83,7 @@ Partial Public Class EventRelatedClass
         If unit.Historical < 0 Then Exit Sub
         Dim pieces As Integer = Enumerable.Range(0, unit.SFCount + 1).Sum(Function(s) game.Data.SFObj(unit.SFList(s)).Qty)
         Dim his As HistoricalClass = game.Data.HistoricalUnitObj(unit.Historical)
-        For feat As Integer = 1 To SEList(402).GetHighestValue(0, False)
+        For feat As Integer = 1 To GameList("SE_Data", 402).GetHighestValue(0, False)
             Dim count As Integer = his.GiveHisVarValue(100 + feat)
             If count < 0 Or count > pieces Then his.SetHisVarValue(100 + feat, Math.Max(0, Math.Min(count, pieces)))
         Next

@@ -6,7 +6,6 @@ Public Class GameClass
     Public EditObj As EditClass
     Public EventRelatedObj As EventRelatedClass
     Public MarcFont1 As Font
-    Public MarcFont2 As Font
     Public MarcFont3 As Font
     Public MarcFont4 As Font
     Public ProcessingObj As ProcessingClass
@@ -23,7 +22,6 @@ Public Class GameClass
         If Not AppPath.EndsWith(IO.Path.DirectorySeparatorChar) Then AppPath &= IO.Path.DirectorySeparatorChar
         AppPath_SAVEGAMES = AppPath
         MarcFont1 = New Font(FontFamily.GenericSansSerif, 20, FontStyle.Bold, GraphicsUnit.Pixel)
-        MarcFont2 = New Font(FontFamily.GenericSansSerif, 17, FontStyle.Regular, GraphicsUnit.Pixel)
         MarcFont3 = New Font(FontFamily.GenericSansSerif, 13, FontStyle.Regular, GraphicsUnit.Pixel)
         MarcFont4 = New Font(FontFamily.GenericSansSerif, 15, FontStyle.Regular, GraphicsUnit.Pixel)
         HandyFunctionsObj = New HandyFunctionsclass(Me)

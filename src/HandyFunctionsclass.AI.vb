@@ -4,11 +4,11 @@
 ''' </summary>
 Partial Public Class HandyFunctionsclass
     ' Unreached hexes in a move prediction; callers treat anything above 999 as out of range.
-    Public Const NotReached As Integer = 9999
+    Private Const NotReached As Integer = 9999
     ' Units have no action points or experience in this data model: a unit starts its turn with
     ' full action points (100) and 30 is the experience the callers treat as neutral (power * xp / 30).
-    Public Const FullAp As Integer = 100
-    Public Const NeutralXp As Integer = 30
+    Private Const FullAp As Integer = 100
+    Private Const NeutralXp As Integer = 30
 
     ' Sum over the unit's subformations of quantity x selector(SF, SF type); readiness-scaled if asked.
     Private Function SumOverSFs(ByVal unitNr As Integer, ByVal withReadiness As Boolean, ByVal selector As Func(Of SFClass, SFTypeClass, Integer)) As Integer
@@ -81,8 +81,9 @@ Partial Public Class HandyFunctionsclass
         Return False
     End Function
 
-    ' Air range in hexes of one air SF type: a unit's full action points over the AP cost per hex,
-    ' at least 10 per hex (the floor the AI itself puts on AirAPRule when it rates air models).
+    ' Air range in hexes of one air SF type: a unit's full action points over the AP cost per hex
+    ' (AirAPRule), taken as at least 10, the highest of the floors the AI puts on AirAPRule when it
+    ' rates air models. The callers give no range rule; this one is a stand-in.
     Private Function AirRange(ByVal t As SFTypeClass) As Integer
         Return CInt(Math.Floor(FullAp / Math.Max(10, t.AirAPRule)))
     End Function
@@ -107,7 +108,8 @@ Partial Public Class HandyFunctionsclass
         Return Math.Max(0, range)
     End Function
 
-    ''' <summary>Combat value of an SF type: its average attack over all target groups plus its average hit points.</summary>
+    ''' <summary>Combat value of an SF type: its average attack over all target groups plus its average hit points
+    ''' (the callers give no formula; this one is a stand-in).</summary>
     Public Function GetSFTypeCombatValueScore(ByVal sfTypeNr As Integer) As Integer
         Dim t As SFTypeClass = game.Data.SFTypeObj(sfTypeNr)
         Return CInt(t.AttackPower.Average() + t.HitPoints.Average())
@@ -200,7 +202,7 @@ Partial Public Class HandyFunctionsclass
     Private Function LandStepCost(ByVal moveType As Integer, ByVal roadsOnly As Boolean, ByVal mask As Integer(,), ByVal fx As Integer, ByVal fy As Integer, ByVal tx As Integer, ByVal ty As Integer, ByVal direction As Integer) As Integer
         Dim target As HexClass = game.Data.MapObj(0).HexObj(tx, ty)
         Dim road As Integer = game.Data.MapObj(0).HexObj(fx, fy).RoadType(direction - 1)
-        If game.Data.LandscapeTypeObj(target.LandscapeType).IsSea Then Return -1
+        If IsHexSea(tx, ty, 0) Then Return -1
         If Not IsNothing(mask) AndAlso mask(tx, ty) = 0 Then Return -1
         If road > -1 Then Return Math.Max(1, game.Data.RoadTypeObj(road).MoveCostOverrule(moveType))
         If roadsOnly Then Return -1
@@ -211,9 +213,8 @@ Partial Public Class HandyFunctionsclass
     ''' Move prediction for a unit of regimeNr with moveType from (x, y) on map, up to maxCost:
     ''' fills EditObj.TempValue(0) with the move cost of each hex (NotReached = out of range) and
     ''' EditObj.TempCameFrom(0) with the path back. roadsOnly keeps to existing roads;
-    ''' onlyZoneTestHexes keeps to the hexes marked 1 in EditObj.tempZoneTest. The other options of
-    ''' the full prediction (ZOC, enemy, transport, air and naval modes) play no part in the AI's
-    ''' calls and are taken as given.
+    ''' onlyZoneTestHexes keeps to the hexes marked 1 in EditObj.tempZoneTest. The other parameters
+    ''' are not used.
     ''' </summary>
     Public Sub MakeMovePrediction2(ByVal regimeNr As Integer, ByVal moveType As Integer, ByVal unitNr As Integer, ByVal maxCost As Integer, ByVal x As Integer, ByVal y As Integer, ByVal map As Integer,
                                    ByVal option8 As Boolean, ByVal option9 As Boolean, ByVal option10 As Boolean, ByVal option11 As Boolean, ByVal option12 As Boolean, ByVal option13 As Boolean, ByVal option14 As Boolean, ByVal option15 As Boolean, ByVal option16 As Boolean, ByVal option17 As Boolean, ByVal option18 As Boolean, ByVal option19 As Integer,
@@ -227,11 +228,11 @@ Partial Public Class HandyFunctionsclass
     ''' Reach of the logistics (LIS) network from (x, y), up to maxPoints: road steps cost 1, sea
     ''' steps 2, other land the landscape's cost of move type 0. EditObj.TempValue(0) gets the
     ''' points left on arrival plus 1 (so every reached hex is positive, unreached 0) and
-    ''' EditObj.TempCameFrom(0) the route back. The other options play no part in the AI's calls.
+    ''' EditObj.TempCameFrom(0) the route back. The other parameters are not used.
     ''' </summary>
     Public Sub MakeMovePredictionLIS(ByVal x As Integer, ByVal y As Integer, ByVal map As Integer, ByVal regimeNr As Integer, ByVal option5 As Boolean, ByVal option6 As Boolean, ByVal option7 As Boolean, ByVal mode As Integer, ByVal maxPoints As Integer, ByVal option10 As Boolean, ByVal option11 As Boolean, ByVal option12 As Boolean, ByVal option13 As Integer)
         CheapestPaths(x, y, maxPoints, Function(fx, fy, tx, ty, direction)
-                                           If game.Data.LandscapeTypeObj(game.Data.MapObj(0).HexObj(tx, ty).LandscapeType).IsSea Then Return 2
+                                           If IsHexSea(tx, ty, 0) Then Return 2
                                            If game.Data.MapObj(0).HexObj(fx, fy).RoadType(direction - 1) > -1 Then Return 1
                                            Return Math.Max(1, game.Data.LandscapeTypeObj(game.Data.MapObj(0).HexObj(tx, ty).LandscapeType).MoveCost(0))
                                        End Function)

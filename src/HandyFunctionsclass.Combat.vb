@@ -5,14 +5,9 @@ Partial Public Class HandyFunctionsclass
     ''' sfNr, the asking SF, is not read.
     ''' </summary>
     Public Function GetAverageEntrenchAboveAuto(ByVal unr As Integer, ByVal sfNr As Integer) As Integer
-        Dim unit As UnitClass = game.Data.UnitObj(unr)
-        Dim total, pieces As Integer
-        For s As Integer = 0 To unit.SFCount
-            total += game.Data.SFObj(unit.SFList(s)).CurrentEntrench * game.Data.SFObj(unit.SFList(s)).Qty
-            pieces += game.Data.SFObj(unit.SFList(s)).Qty
-        Next
+        Dim pieces As Integer = SumOverSFs(unr, False, Function(sf, t) 1)
         If pieces = 0 Then Return 0
-        Return CInt(total / pieces)
+        Return CInt(SumOverSFs(unr, False, Function(sf, t) sf.CurrentEntrench) / pieces)
     End Function
 
     ''' <summary>The name of the hex's location, else of its zone (list 123, column 7), else "hex x,y". The last two arguments are not read.</summary>

@@ -17,12 +17,12 @@ Public Class InputTextClass
         MaxLength = tMaxLength
     End Sub
 
-    ''' <summary>Applies typed characters: backspace deletes the last one, other control characters are dropped.</summary>
+    ''' <summary>Applies typed characters; backspace deletes the last one.</summary>
     Public Overrides Sub Refresh(ByVal typed As String)
         For Each c As Char In typed
             If c = ChrW(8) Then
                 If Text.Length > 0 Then Text = Text.Substring(0, Text.Length - 1)
-            ElseIf AscW(c) >= 32 And Text.Length < MaxLength Then
+            ElseIf Text.Length < MaxLength Then
                 Text &= c
             End If
         Next

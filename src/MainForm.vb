@@ -53,7 +53,7 @@ Public Class MainForm
         Process(TopWindow().HandleKeyPress(keyNr))
     End Sub
 
-    ''' <summary>Typed characters go to the text buffer the windows read on their timer; Esc and Enter are dropped.</summary>
+    ''' <summary>Typed characters go to the text buffer the windows read on their timer; control characters other than backspace are dropped.</summary>
     Public Sub TypeChar(ByVal c As Char)
         If AscW(c) >= 32 OrElse c = ChrW(8) Then game.EditObj.TextInputString &= c
     End Sub
@@ -63,7 +63,6 @@ Public Class MainForm
     End Sub
 
     Public Sub OpenPopup(ByVal window As WindowClass)
-        ClosePopup()
         BaseWindow.HandleMouseMove(-1, -1)
         BaseWindow.DrawFlaggedParts()
         Popup = window
@@ -93,7 +92,6 @@ Public Class MainForm
                         ClosePopup()
                         If game.EditObj.ServerCommand = ServerCommandType.Register Then
                             game.EditObj.ServerCommand = ServerCommandType.None
-                            game.EditObj.PopupValue = 0
                             BaseWindow.AddMessage(PbemServer.Register(game.AppPath, game.EditObj.PbemUserName, game.EditObj.PbemPassword, game.EditObj.PbemSerial, game.EditObj.PbemEmail))
                         End If
                     End If

@@ -84,22 +84,17 @@ Public Class ProcessingClass
     ' one value, used once). Empty when no route ends at (startX, startY) (-1: at any start).
     Private Function TrajectorySides(ByVal x As Integer, ByVal y As Integer, ByVal startX As Integer, ByVal startY As Integer) As List(Of Integer())
         Dim sides As New List(Of Integer())
-        Dim cameFrom As CoordMatrixClass() = game.EditObj.TempCameFrom
-        If cameFrom Is Nothing OrElse cameFrom(0) Is Nothing Then Return sides
+        Dim cameFrom As Coordinate(,) = game.EditObj.TempCameFrom(0).Value
         Dim cur As Coordinate
         cur.x = x
         cur.y = y
-        Dim prev As Coordinate = cameFrom(0).Value(x, y)
-        While prev.onmap AndAlso sides.Count < cameFrom(0).Value.Length * 2
-            For direction = 1 To 6
-                Dim n As Coordinate = game.HandyFunctionsObj.HexNeighbour(cur.x, cur.y, 0, direction)
-                If n.onmap AndAlso n.x = prev.x AndAlso n.y = prev.y Then
-                    AddSide(sides, cur.x, cur.y, SideSlot(cur.x, cur.y, direction))
-                    AddSide(sides, prev.x, prev.y, SideSlot(prev.x, prev.y, (direction + 2) Mod 6 + 1))
-                End If
-            Next
+        Dim prev As Coordinate = cameFrom(x, y)
+        While prev.onmap
+            Dim direction As Integer = game.HandyFunctionsObj.HexFacing(cur.x, cur.y, 0, prev.x, prev.y, 0)
+            AddSide(sides, cur.x, cur.y, SideSlot(cur.x, cur.y, direction))
+            AddSide(sides, prev.x, prev.y, SideSlot(prev.x, prev.y, (direction + 2) Mod 6 + 1))
             cur = prev
-            prev = cameFrom(0).Value(cur.x, cur.y)
+            prev = cameFrom(cur.x, cur.y)
         End While
         If startX > -1 AndAlso (cur.x <> startX OrElse cur.y <> startY) Then sides.Clear()
         Return sides
@@ -111,7 +106,6 @@ Public Class ProcessingClass
     End Sub
 
     Private Function SideSlot(ByVal x As Integer, ByVal y As Integer, ByVal direction As Integer) As Integer
-        Dim hex As HexClass = game.Data.MapObj(0).HexObj(x, y)
-        Return If(game.Data.LandscapeTypeObj(hex.LandscapeType).IsSea, 6, direction - 1)
+        Return If(game.HandyFunctionsObj.IsHexSea(x, y, 0), 6, direction - 1)
     End Function
 End Class

@@ -3,10 +3,7 @@
 ''' settings and city priorities Shadow_Strategic_AI.Run prepares for it, so Run does nothing.
 ''' </summary>
 Public Class Shadow_Minor
-    Public ai As DC2AIClass
-
     Public Sub New(ByVal aiObj As DC2AIClass)
-        ai = aiObj
     End Sub
 
     Public Sub Run()
@@ -18,10 +15,7 @@ End Class
 ''' city priorities Shadow_Strategic_AI.Run prepares for it, so Run does nothing.
 ''' </summary>
 Public Class Shadow_MinorAntAI
-    Public ai As DC2AIClass
-
     Public Sub New(ByVal aiObj As DC2AIClass)
-        ai = aiObj
     End Sub
 
     Public Sub Run()

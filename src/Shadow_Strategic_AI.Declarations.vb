@@ -70,24 +70,23 @@ Partial Public Class Shadow_Strategic_AI
 
     ''' <summary>
     ''' Multiplier on a design's weight from its weapon type or its armour type (-1 = not given):
-    ''' the type's value in SE_Data 446 (column 1) against the average value of that list, so an
-    ''' average type gives 1. A type not in the list gives 1.
+    ''' the type's value in SE_Data 446 (column 1) against the average of the positive values in
+    ''' that list, so an average type gives 1; a type without a positive value gives 1. The callers
+    ''' show the list but no formula; this one is a stand-in.
     ''' </summary>
     Public Function GetWeaponArmourScore(weaponType As Integer, armourType As Integer) As Single
-        Dim slotValues As Integer = DrawMod.TGame.HandyFunctionsObj.GetStringListByID(DrawMod.TGame.EventRelatedObj.CheckStringlistID("SE_Data", 446, 0, 0))
+        Dim values As StringListClass = data.StringListObj(DrawMod.TGame.HandyFunctionsObj.GetStringListByID(DrawMod.TGame.EventRelatedObj.CheckStringlistID("SE_Data", 446, 0, 0)))
         Dim score As Single = 1
         Dim total, count, row As Integer
-        If slotValues < 0 Then Return 1
-        For row = 0 To data.StringListObj(slotValues).Length
-            If Val(data.StringListObj(slotValues).Data(row, 1)) > 0 Then
-                total += CInt(Val(data.StringListObj(slotValues).Data(row, 1)))
+        For row = 0 To values.Length
+            If Val(values.Data(row, 1)) > 0 Then
+                total += CInt(Val(values.Data(row, 1)))
                 count += 1
             End If
         Next
-        If count = 0 Then Return 1
         For Each typeId As Integer In {weaponType, armourType}
-            If typeId > -1 AndAlso Val(data.StringListObj(slotValues).GetData(0, typeId, 1)) > 0 Then
-                score *= CSng(Val(data.StringListObj(slotValues).GetData(0, typeId, 1)) * count / total)
+            If typeId > -1 AndAlso Val(values.GetData(0, typeId, 1)) > 0 Then
+                score *= CSng(Val(values.GetData(0, typeId, 1)) * count / total)
             End If
         Next
         Return score

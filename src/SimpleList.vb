@@ -17,7 +17,7 @@ Public Class SimpleList
     End Sub
 
     Public Sub New(ByVal capacity As Integer)
-        Grow(Math.Max(capacity, 0))
+        Grow(capacity)
     End Sub
 
     Private Sub Grow(ByVal lastIndex As Integer)

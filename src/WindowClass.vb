@@ -75,7 +75,7 @@ Public Class WindowClass
         Dim slot As Integer = SlotAt(x, y)
         If slot > -1 AndAlso Not SubPartHover(slot) Then slot = -1
         If slot = MouseOverSlot Then Return
-        If MouseOverSlot > -1 And MouseOverSlot <= SubPartCounter Then SubPartFlag(MouseOverSlot) = True
+        If MouseOverSlot > -1 Then SubPartFlag(MouseOverSlot) = True
         If slot > -1 Then SubPartFlag(slot) = True
         MouseOverSlot = slot
     End Sub
@@ -86,11 +86,9 @@ Public Class WindowClass
         For i As Integer = 0 To SubPartCounter
             If SubPartFlag(i) Then
                 Dim rect As New Rectangle(SubPartX(i), SubPartY(i), SubPartW(i), SubPartH(i))
-                If Not IsNothing(BackBitmap) Then
-                    g.CompositingMode = Drawing2D.CompositingMode.SourceCopy
-                    DrawSimplePart2(g, BackBitmap, rect, rect)
-                    g.CompositingMode = Drawing2D.CompositingMode.SourceOver
-                End If
+                g.CompositingMode = Drawing2D.CompositingMode.SourceCopy
+                DrawSimplePart2(g, BackBitmap, rect, rect)
+                g.CompositingMode = Drawing2D.CompositingMode.SourceOver
                 DrawSimple(g, If(i = MouseOverSlot, SubPartList(i).PaintOverlay(), SubPartList(i).Paint()), SubPartX(i), SubPartY(i))
                 SubPartFlag(i) = False
             End If

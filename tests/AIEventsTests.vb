@@ -9,7 +9,6 @@ Public Class AIEventsTests
     End Function
 
     Private Shared Function List(game As GameClass, libName As String, libId As Integer) As StringListClass
-        If game.EventRelatedObj.CheckStringlistID(libName, libId, 0, 0) = -1 Then game.Data.StringListObj.Add(New StringListClass(libName, libId, 9000 + libId))
         Return game.Data.StringListObj(game.HandyFunctionsObj.GetStringListByID(game.EventRelatedObj.CheckStringlistID(libName, libId, 0, 0)))
     End Function
 

@@ -19,14 +19,18 @@ Public Class AITests
         Return game.DC2AIObj.se1ai.Run()
     End Function
 
+    Private Shared Function List(game As GameClass, libName As String, libId As Integer) As StringListClass
+        Return game.Data.StringListObj(game.HandyFunctionsObj.GetStringListByID(game.EventRelatedObj.CheckStringlistID(libName, libId, 0, 0)))
+    End Function
+
+    ' A regime key of the regime in this slot (SE_Data 210, the AI's regime key list).
     Private Shared Function Key(game As GameClass, slot As Integer, name As String) As String
-        Dim s As Shadow_Strategic_AI = game.DC2AIObj.NewStrategicAI()
-        Return game.Data.StringListObj(s.slotRegimeKeys).GetData2(0, game.Data.RegimeObj(slot).id, 1, name, 2)
+        Return List(game, "SE_Data", 210).GetData2(0, game.Data.RegimeObj(slot).id, 1, name, 2)
     End Function
 
     Private Shared Sub SetCell(game As GameClass, libId As Integer, keyCol As Integer, keyValue As String, col As Integer, value As String)
-        Dim list As StringListClass = game.Data.StringListObj(game.HandyFunctionsObj.GetStringListByID(game.EventRelatedObj.CheckStringlistID("SE_Data", libId, 0, 0)))
-        list.Data(list.FindRow(keyCol, keyValue), col) = value
+        Dim cells As StringListClass = List(game, "SE_Data", libId)
+        cells.Data(cells.FindRow(keyCol, keyValue), col) = value
     End Sub
 
     <Fact>
@@ -56,12 +60,11 @@ Public Class AITests
         Dim game As GameClass = NewGame()
         Dim units As Integer = game.Data.UnitCounter
         game.DC2AIObj.EndTurn()
-        Dim s As Shadow_Strategic_AI = game.DC2AIObj.NewStrategicAI()
-        Dim list = Function(libName As String, libId As Integer) game.Data.StringListObj(game.HandyFunctionsObj.GetStringListByID(game.EventRelatedObj.CheckStringlistID(libName, libId, 0, 0)))
+        Dim chars As StringListClass = List(game, "SE_Data", 196)
         ' GetSHQgroups...: a reinforcement request from the SHQ's hex (1,2).
-        Assert.Equal("1", list("SE_Present", 165).GetData(0, "X", 1))
+        Assert.Equal("1", List(game, "SE_Present", 165).GetData(0, "X", 1))
         ' LeaderStuff: governors (role 10) rolled for Alpha's two zones.
-        Assert.Equal(2, Enumerable.Range(0, game.Data.StringListObj(s.slotChar).Length + 1).Count(Function(r) game.Data.StringListObj(s.slotChar).Data(r, 6) = "10"))
+        Assert.Equal(2, Enumerable.Range(0, chars.Length + 1).Count(Function(r) chars.Data(r, 6) = "10"))
         ' InitializeAir: an air HQ added under the SHQ.
         Assert.True(game.Data.UnitCounter > units)
         Assert.Contains("Air HQ", game.Data.UnitObj(game.Data.UnitCounter).Name)
@@ -69,10 +72,10 @@ Public Class AITests
         Assert.Equal(100 + 6 - 60, game.Data.RegimeObj(MajorSlot).ResPts)
         ' DoOceansAnalysis: a private port (asset type 591) built on Alpha's coast (each of its ~10
         ' candidate hexes passes a 2 in 3 draw), and a sea contract bought from Alpha Port (4,3).
-        Assert.True(list("SE_Data", 148).FindRow(1, "591") > -1)
-        Assert.Equal("4", list("SE_Navy", 555).GetData(1, "102", 3))
+        Assert.True(List(game, "SE_Data", 148).FindRow(1, "591") > -1)
+        Assert.Equal("4", List(game, "SE_Navy", 555).GetData(1, "102", 3))
         ' BuyTechModelsOobs: a model project for model type 5.
-        Assert.True(game.Data.StringListObj(s.slotRegimeModels).FindRow2(1, "5", 2, "102") > -1)
+        Assert.True(List(game, "SE_Data", 228).FindRow2(1, "5", 2, "102") > -1)
         ' FireICBMs: the rocket group's strike was fought as a battle.
         Assert.NotNull(game.TempCombat)
     End Sub
@@ -86,8 +89,7 @@ Public Class AITests
         Dim game As GameClass = NewGame()
         game.Data.HistoricalUnitObj(1).SetHisVarValue(1025001, level) ' Alpha Supreme HQ
         RunFor(game, MajorSlot)
-        Dim contracts As StringListClass = game.Data.StringListObj(game.HandyFunctionsObj.GetStringListByID(game.EventRelatedObj.CheckStringlistID("SE_Navy", 555, 0, 0)))
-        Assert.Equal(bought, contracts.FindRow2(1, "102", 2, "2") > -1)
+        Assert.Equal(bought, List(game, "SE_Navy", 555).FindRow2(1, "102", 2, "2") > -1)
     End Sub
 
     ' FireICBMs: the rocket group strikes only while it carries the radioactives (item 4) it needs.
@@ -129,7 +131,7 @@ Public Class AITests
     <InlineData(100, 1.2F)>
     Public Sub OffensivePath_SetsRuleVar943(lastOffensive As Integer, expected As Single)
         Dim game As GameClass = NewGame()
-        Dim keys As StringListClass = game.Data.StringListObj(game.DC2AIObj.NewStrategicAI().slotRegimeKeys)
+        Dim keys As StringListClass = List(game, "SE_Data", 210)
         For Each eco In {"pathEco_American", "pathEco_German", "pathEco_Soviet"} ' not all 0, or SetPaths starts over
             keys.SetData2(0, "102", 1, eco, 2, "33", True)
         Next

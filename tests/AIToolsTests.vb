@@ -1,5 +1,3 @@
-Imports WindowsApplication1
-
 ' The AI's tools on the shipped scenario, with map 0 reshaped into two land masses split by a sea column x = 3.
 Public Class AIToolsTests
     Private Const SeaX As Integer = 3
