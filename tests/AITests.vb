@@ -159,4 +159,16 @@ Public Class AITests
         Assert.Equal(1, RunFor(game, MajorSlot))
         Assert.Null(Key(game, MajorSlot, "incomeTax"))
     End Sub
+
+    ' DoOceansAnalysis, navy aux: Alpha bids aux credits on the open navy action (a ship notice above
+    ' its base price 100) and spends influence on a policy in a trade house where it holds stock.
+    <Fact>
+    Public Sub NavyAux_BidsOnShipsAndBuysAPolicy()
+        Dim game As GameClass = NewGame()
+        RunFor(game, MajorSlot)
+        Dim notices As StringListClass = List(game, "SE_Navy", 557)
+        Assert.True(Val(notices.Data(notices.FindRow2(0, "31", 2, "102"), 3)) > 100)
+        Dim reputation As StringListClass = List(game, "SE_Trade", 549)
+        Assert.Contains({1, 2, 3}, Function(h) Val(reputation.GetData3(0, h, 1, 102, 2, "influencePoints", 3)) < 200)
+    End Sub
 End Class
