@@ -2,12 +2,6 @@ Imports WindowsApplication1
 
 ' The event-engine members the strategic AI steps rest on, on the shipped scenario.
 Public Class AIEventsTests
-    Private Shared Function NewGame() As GameClass
-        Dim game As New GameClass()
-        DrawMod.TGame = game
-        Return game
-    End Function
-
     Private Shared Function List(game As GameClass, libName As String, libId As Integer) As StringListClass
         Return game.Data.StringListObj(game.HandyFunctionsObj.GetStringListByID(game.EventRelatedObj.CheckStringlistID(libName, libId, 0, 0)))
     End Function

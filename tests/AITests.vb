@@ -6,12 +6,6 @@ Public Class AITests
     Private Const MajorSlot As Integer = 3
     Private Const MinorSlot As Integer = 4
 
-    Private Shared Function NewGame() As GameClass
-        Dim game As New GameClass()
-        DrawMod.TGame = game
-        Return game
-    End Function
-
     ' Runs the AI of one regime the way EndTurn does; returns Run's result.
     Private Shared Function RunFor(game As GameClass, slot As Integer) As Integer
         game.Data.Turn = slot

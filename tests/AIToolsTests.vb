@@ -3,8 +3,7 @@ Public Class AIToolsTests
     Private Const SeaX As Integer = 3
 
     Private Shared Function NewGame() As GameClass
-        Dim game As New GameClass()
-        DrawMod.TGame = game
+        Dim game As GameClass = TestGame.NewGame()
         Dim d As DataClass = game.Data
         Dim sea As Integer = -1, land As Integer = -1
         For i = 0 To d.LandscapeTypeCounter

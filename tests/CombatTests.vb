@@ -1,7 +1,6 @@
 Public Class CombatTests
     Private Shared Function NewGame(Optional ByVal seed As Integer = 1) As GameClass
-        Dim game As New GameClass()
-        DrawMod.TGame = game
+        Dim game As GameClass = TestGame.NewGame()
         DrawMod.RandyNumber = New Random(seed)
         Return game
     End Function

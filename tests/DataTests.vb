@@ -1,10 +1,4 @@
 Public Class DataTests
-    Private Shared Function NewGame() As GameClass
-        Dim game As New GameClass()
-        DrawMod.TGame = game
-        Return game
-    End Function
-
     <Fact>
     Public Sub StringList_LookUpsAndWrites()
         Dim sl As New StringListClass("SE_Data", 210, 1)

@@ -6,8 +6,7 @@ Public Class UITests
 
     Private Function NewGame() As GameClass
         File.Delete(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "editobj.txt"))
-        Dim game As New GameClass() : DrawMod.TGame = game
-        Return game
+        Return TestGame.NewGame()
     End Function
 
     Private Sub TypeInto(ByVal window As WindowClass, ByVal text As String)
