@@ -165,4 +165,118 @@ Public Class AITests
         Dim reputation As StringListClass = List(game, "SE_Trade", 549)
         Assert.Contains({1, 2, 3}, Function(h) Val(reputation.GetData3(0, h, 1, 102, 2, "influencePoints", 3)) < 200)
     End Sub
+
+    ' GetSHQgroupsAndStages...: the SHQ list and stages are set for the regime on turn, but only an
+    ' AI regime goes on to reorganise its SHQs (here: no reinforcement request from the SHQ's hex).
+    <Theory>
+    <InlineData(True, "1")>
+    <InlineData(False, Nothing)>
+    Public Sub SHQGroups_OnlyAnAIRegimeReorganises(isAI As Boolean, requestX As String)
+        Dim game As GameClass = NewGame()
+        game.Data.RegimeObj(MajorSlot).AI = isAI
+        RunFor(game, MajorSlot)
+        Dim shqs As SimpleList = game.DC2AIObj.se1ai.ShqList
+        Assert.Equal({1001, 2}, {shqs.Id(0), shqs.Data1(0)}) ' Alpha Supreme HQ, stage 2
+        Assert.Equal(requestX, List(game, "SE_Present", 165).GetData(0, "X", 1))
+    End Sub
+
+    ' DisbandExcessTroops halves the SHQ's subformations of a type with SFTypeVar(81) > 0 (HQ Staff)
+    ' while their people have tv1 below 10.
+    <Theory>
+    <InlineData(2, 1)>
+    <InlineData(10, 2)>
+    Public Sub DisbandExcessTroops_HalvesSHQTroopsOfPeopleBelowTv1Of10(tv1 As Integer, staff As Integer)
+        Dim game As GameClass = NewGame()
+        game.Data.PeopleObj(0).tv1 = tv1
+        RunFor(game, MajorSlot)
+        Assert.Equal(staff, game.Data.SFObj(3).Qty) ' the SHQ's 2 HQ Staff
+    End Sub
+
+    ' SetModelQualities: while a model of its reinforcement type has a production cost (column 11),
+    ' a cost-free model goes one quality level (column 9) up. Model 1 (version 1: level 2, plus 1 as
+    ' the top model) gets 4 while model 2 costs 50, and 3 when model 2 costs nothing.
+    <Theory>
+    <InlineData("50", "4")>
+    <InlineData("0", "3")>
+    Public Sub SetModelQualities_CostFreeModelsGoUpWhileTheirTypeHasACostedOne(cost As String, level As String)
+        Dim game As GameClass = NewGame()
+        SetCell(game, 228, 0, "2", 11, cost)
+        RunFor(game, MajorSlot)
+        Assert.Equal(level, List(game, "SE_Data", 228).GetData(0, "1", 9))
+    End Sub
+
+    ' InitializeAir plans aircraft only when Aviation (tech 350) is known (progress 100); with an
+    ' air economy but no Aviation it plans flak only.
+    <Theory>
+    <InlineData("100", True)>
+    <InlineData("99", False)>
+    Public Sub InitializeAir_AircraftOnlyWithAviation(progress As String, aircraft As Boolean)
+        Dim game As GameClass = NewGame()
+        SetCell(game, 187, 0, "350", 2, progress)
+        RunFor(game, MajorSlot)
+        Dim ai As Shadow_Strategic_AI = game.DC2AIObj.se1ai
+        Assert.Equal(aircraft, ai.Air_Aircraft_AsPercentage_Of_Land > 0)
+        Assert.Equal(Not aircraft, ai.Air_JustFlak)
+    End Sub
+
+    ' SetOOBratingList rates only the OOBs whose regime row is completed (column 4 >= 1).
+    <Theory>
+    <InlineData("1", True)>
+    <InlineData("0", False)>
+    Public Sub SetOOBratingList_RatesOnlyCompletedOobs(completed As String, rated As Boolean)
+        Dim game As GameClass = NewGame()
+        SetCell(game, 909, 0, "2", 4, completed)
+        RunFor(game, MajorSlot)
+        Assert.Equal(rated, game.DC2AIObj.se1ai.OobRatingList.FindNr(2) > -1) ' Army HQ
+    End Sub
+
+    ' LeaderStuff gives a governor (role 10) only to own zones without one: with Bo Baker governing
+    ' Alpha Heights (zone 11), only Alpha Coast (12) gets a new one.
+    <Fact>
+    Public Sub LeaderStuff_GovernorOnlyForZonesWithoutOne()
+        Dim game As GameClass = NewGame()
+        SetCell(game, 196, 0, "2", 6, "10")
+        SetCell(game, 196, 0, "2", 7, "11")
+        RunFor(game, MajorSlot)
+        Dim chars As StringListClass = List(game, "SE_Data", 196)
+        Dim governed = Enumerable.Range(0, chars.Length + 1).Where(Function(r) chars.Data(r, 6) = "10").Select(Function(r) chars.Data(r, 7))
+        Assert.Equal({"11", "12"}, governed)
+    End Sub
+
+    ' PlayCards works (PP gain, card plays) only when (CInt(GameID / 1000 * Turn) + Round) Mod 3 = 0:
+    ' round 10 gives 12, round 14 gives 16 (where BuyTechModelsOobs' Mod 4 gate is open).
+    <Theory>
+    <InlineData(10, 100 + 6 - 60)>
+    <InlineData(14, 100)>
+    Public Sub PlayCards_OnlyWhenTheMod3GateOpens(round As Integer, resPts As Integer)
+        Dim game As GameClass = NewGame()
+        game.Data.Round = round
+        RunFor(game, MajorSlot)
+        Assert.Equal(resPts, game.Data.RegimeObj(MajorSlot).ResPts)
+    End Sub
+
+    ' BuyTechModelsOobs buys only when (CInt(GameID / 1000 * Turn) + Round) Mod 4 = 0: round 10 gives
+    ' 12 (a model project, the points spent), round 13 gives 15 (nothing bought, the points saved).
+    <Theory>
+    <InlineData(10, True)>
+    <InlineData(13, False)>
+    Public Sub BuyTechModelsOobs_OnlyWhenTheMod4GateOpens(round As Integer, bought As Boolean)
+        Dim game As GameClass = NewGame()
+        game.Data.Round = round
+        RunFor(game, MajorSlot)
+        Assert.Equal(bought, List(game, "SE_Data", 228).FindRow2(1, "5", 2, "102") > -1)
+        Assert.Equal(bought, Key(game, MajorSlot, "aiPoints") = "0")
+    End Sub
+
+    ' SetHQs fills an HQ with regular units up to its capacity (column 28 of its OOB): the 1st Army
+    ' (unit 2) commands two, so with room for 3 it takes the Reserve Corps from the SHQ (unit 1).
+    <Theory>
+    <InlineData("3", 2)>
+    <InlineData("2", 1)>
+    Public Sub SetHQs_FillsAnHQUpToItsCapacity(capacity As String, reserveHQ As Integer)
+        Dim game As GameClass = NewGame()
+        SetCell(game, 236, 0, "2", 28, capacity)
+        RunFor(game, MajorSlot)
+        Assert.Equal(reserveHQ, game.Data.UnitObj(17).HQ) ' Alpha Reserve Corps
+    End Sub
 End Class
