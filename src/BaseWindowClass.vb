@@ -94,8 +94,8 @@ Public Class BaseWindowClass
         MessageTop = Messages.Count
         For Each line As String In text.Replace(vbCr, "").Split(vbLf(0))
             Do
-                Messages.Add(Left(line, 110))
-                line = Mid(line, 111)
+                Messages.Add(Left(line, 100))
+                line = Mid(line, 101)
             Loop While line <> ""
         Next
         DrawScreen()
