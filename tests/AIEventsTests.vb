@@ -2,10 +2,6 @@ Imports WindowsApplication1
 
 ' The event-engine members the strategic AI steps rest on, on the shipped scenario.
 Public Class AIEventsTests
-    Private Shared Function List(game As GameClass, libName As String, libId As Integer) As StringListClass
-        Return game.Data.StringListObj(game.HandyFunctionsObj.GetStringListByID(game.EventRelatedObj.CheckStringlistID(libName, libId, 0, 0)))
-    End Function
-
     ' The airbase at Alpha City (1,2) is type 551 = level 1 of the family 551-559.
     <Fact>
     Public Sub AirbaseFamily_LevelsUpAndDown_RemovedBelowOne_AddedWithNextId()

@@ -13,10 +13,6 @@ Public Class AITests
         Return game.DC2AIObj.se1ai.Run()
     End Function
 
-    Private Shared Function List(game As GameClass, libName As String, libId As Integer) As StringListClass
-        Return game.Data.StringListObj(game.HandyFunctionsObj.GetStringListByID(game.EventRelatedObj.CheckStringlistID(libName, libId, 0, 0)))
-    End Function
-
     ' A regime key of the regime in this slot (SE_Data 210, the AI's regime key list).
     Private Shared Function Key(game As GameClass, slot As Integer, name As String) As String
         Return List(game, "SE_Data", 210).GetData2(0, game.Data.RegimeObj(slot).id, 1, name, 2)

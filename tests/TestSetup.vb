@@ -8,4 +8,9 @@ Public Module TestGame
         DrawMod.TGame = game
         Return game
     End Function
+
+    ''' <summary>The string list with this library name and id, found as the game's own files find it.</summary>
+    Public Function List(game As GameClass, libName As String, libId As Integer) As StringListClass
+        Return game.Data.StringListObj(game.HandyFunctionsObj.GetStringListByID(game.EventRelatedObj.CheckStringlistID(libName, libId, 0, 0)))
+    End Function
 End Module
