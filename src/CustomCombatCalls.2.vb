@@ -258,10 +258,10 @@ Partial Public Class CustomCombatCalls
                             sfr = game.Data.UnitObj(persR).SFList(persSfx)
                             NumbOfSF += game.Data.SFObj(sfr).Qty
                         Next
-                    ElseIf (game.Data.UnitObj(persR).HQ > -1 AndAlso game.Data.UnitObj(game.Data.UnitObj(persR).HQ).HQ > -1) Then
+                    ElseIf (game.Data.UnitObj(persR).HQ > -1 AndAlso game.Data.UnitObj(game.Data.UnitObj(persR).HQ).HQ = corpsUnit) Then
                         persG2 = game.Data.UnitObj(game.Data.UnitObj(persR).HQ).HQ
-                        For persSfx = 0 To game.Data.UnitObj(persG2).SFCount 'how many SFs are in the unit
-                            sfr = game.Data.UnitObj(persG2).SFList(persSfx)
+                        For persSfx = 0 To game.Data.UnitObj(persR).SFCount 'how many SFs are in the unit
+                            sfr = game.Data.UnitObj(persR).SFList(persSfx)
                             NumbOfSF += game.Data.SFObj(sfr).Qty
                         Next
                     End If
@@ -459,7 +459,7 @@ Partial Public Class CustomCombatCalls
             ' text.
             If game.EditObj.CombatOneSentenceCustom = "" Then
             Else
-                sl_tempLog = sl_tempLog & " "
+                game.EditObj.CombatOneSentenceCustom += " "
             End If
             game.EditObj.CombatOneSentenceCustom += sl_tempLog
             cc.AddBiggy(sl_tempLog)
@@ -583,7 +583,8 @@ Partial Public Class CustomCombatCalls
                 'make a list of unit features
                 ufeat = New SimpleList
                 For uF = 101 To 100 + maxHisp 'we only give plus features: this includes leader features
-                    numb = game.Data.HistoricalUnitObj(hisp).GiveHisVarValue(uF)
+                    numb = 0
+                    If hisp > -1 Then numb = game.Data.HistoricalUnitObj(hisp).GiveHisVarValue(uF)
 
                     If numb > 0 Then
                         ' Data1 (column 11) is matched against the SF type's UnitGroup later,
