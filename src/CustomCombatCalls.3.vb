@@ -652,8 +652,6 @@ Partial Public Class CustomCombatCalls
 
                 If cc.BattleEnded = 1 Then
 
-                    PersonalCombatRoll(cc, game, -1, -1, 0, "", False, True)
-
 
                     If winLeader > -1 Then
                         Dim raalm As Random
