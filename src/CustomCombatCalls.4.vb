@@ -53,6 +53,8 @@ Partial Public Class CustomCombatCalls
                     airdefensenr = game.Data.HistoricalUnitObj(historicalId).ID
                 End If
 
+                lahti = -1
+                airattacksnr = -1
                 Dim ILoop1 As Integer = unitnr
                 While ILoop1 > -1
                     historicalId = game.Data.UnitObj(ILoop1).Historical
@@ -145,6 +147,7 @@ Partial Public Class CustomCombatCalls
 
             'loop through all unitfeats
             For featNr = 0 To cc.IList(individualCounter).IunitFeat.Counter
+                report = ""
                 If cc.IList(individualCounter).IunitFeat.Id(featNr) > 0 Then
                     ' This checks the individual that provides the feat, found through Data1, not
                     ' the one being looped. The current individual is checked separately further
