@@ -387,7 +387,7 @@ Partial Public Class CustomCombatCalls
                                     attackShockFrontModifier = Val(game.Data.StringListObj(slotBehaviour).Data(attselect, 5))
                                     defenseShockFrontModifier = Val(game.Data.StringListObj(slotBehaviour).Data(attselect, 6))
                                     featChance = Val(game.Data.StringListObj(slotBehaviour).Data(attselect, 7))
-                                    effect = game.Data.StringListObj(slotBehaviour).Data(attselect, impactMinimum)
+                                    effect = game.Data.StringListObj(slotBehaviour).Data(attselect, 2)
                                     impactModifier = Val(game.Data.StringListObj(slotBehaviour).Data(attselect, 8))
                                     impactMaximum = Val(game.Data.StringListObj(slotBehaviour).Data(attselect, 9))
 
