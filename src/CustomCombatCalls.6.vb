@@ -35,7 +35,7 @@ Partial Public Class CustomCombatCalls
 
         rand2 = Val(game.Data.StringListObj(slotRegimes).GetData(0, rand1, 1))
         ok = False
-        If game.Data.HistoricalUnitObj(HisId2).GiveHisVarValue(11) > 0 Then ok = True
+        If HisId2 > -1 AndAlso game.Data.HistoricalUnitObj(HisId2).GiveHisVarValue(11) > 0 Then ok = True
         If CInt(Val(game.Data.StringListObj(slotRegimes).GetData(0, rand1, 1))) > 1 Then ok = True
 
         ' Walks up the HQ chain, starting at the unit itself. Each later match overwrites, so the
@@ -595,7 +595,7 @@ Partial Public Class CustomCombatCalls
                 End If
 
             End If
-            foundec = CInt((attval - sng1) * 100 / sng1)
+            If sng1 <> 0 Then foundec = CInt((attval - sng1) * 100 / sng1) Else foundec = 0
             If foundec > 0 Then
                 sldr = foundec
             End If
@@ -794,7 +794,7 @@ Partial Public Class CustomCombatCalls
 
             ' Attacker's SFTypeVar(13) over the defender's. Both are Integers, but VB "/" divides
             ' in floating point, so 3/4 gives 0.75.
-            ugmult2 = a / b
+            If b <> 0 Then ugmult2 = a / b
 
 
 
