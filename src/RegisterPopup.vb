@@ -74,6 +74,7 @@ Public Class RegisterPopup : Inherits WindowClass
            "Click to go directly to PBEM++ screen for login with an existing account.", OwnBitmap, 80, 410, False, False, 35, 13, game.MarcFont3, True, True, "", Nothing, False, 0, 0, 0, 0), 80, 410, 200, 36, 1)
         okid = AddSubPart(New TextButtonPartClass("Register User", 200, _
            "Register with the PBEM++ server if you do not have an existing user account yet.", OwnBitmap, 320, 410, False, False, 35, 13, game.MarcFont3, True, True, "", Nothing, False, 0, 0, 0, 0), 320, 410, 200, 36, 1)
+        g1.Dispose()
     End Sub
 
     Public Overloads Overrides Function HandleKeyPress(ByVal nr As Integer, Optional ByVal fromTimer As Boolean = False) As WindowReturnClass
