@@ -340,9 +340,9 @@ Partial Public Class Shadow_Strategic_AI
         Next
 
         For i = 0 To TmpSL.Counter Step 1
-            If TmpSL.Data1(i) > 0 Then
-                ' The square root compresses large sums. Data1 only marks that the entry was
-                ' filled. The asset bonus above is added before the root, unlike in the food list.
+            If TmpSL.Weight(i) > 0 Then
+                ' The square root compresses large sums. Every entry with a positive weight is
+                ' rooted. The asset bonus above is added before the root, unlike in the food list.
                 TmpSL.Weight(i) = Math.Sqrt(TmpSL.Weight(i))
             End If
         Next
