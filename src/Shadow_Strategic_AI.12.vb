@@ -113,7 +113,7 @@ Partial Public Class Shadow_Strategic_AI
         For i = 0 To data.UnitCounter
             If data.UnitObj(i).PreDef = -1 And data.UnitObj(i).Regime = data.Turn Then
                 j = data.UnitObj(i).Historical
-                If data.HistoricalUnitObj(j).Type = 8 Then
+                If j > -1 AndAlso data.HistoricalUnitObj(j).Type = 8 Then
                     oceanShqList.Add(i, 1, 0, 0, 0, 0, 0, False, False)
                     ' Sent (1025100 + h) and received (1025200 + h) counters start at zero on
                     ' every call. The transfer loop below caps each receiver by what it already
@@ -394,7 +394,7 @@ Partial Public Class Shadow_Strategic_AI
                                                                                 ' Each zone gives a share proportional to its level,
                                                                                 ' rounded up, e.g. 8 * 30 / 90 = 2.67, so 3. Rows
                                                                                 ' are skipped once popLeft1 reaches 0.
-                                                                                j1 = CInt(Ceiling(transfer * lvl / updatedTotalNeed2))
+                                                                                j1 = Min(popLeft1, CInt(Ceiling(transfer * lvl / updatedTotalNeed2)))
 
                                                                                 lvl -= j1
                                                                                 popLeft1 -= j1
@@ -456,7 +456,7 @@ Partial Public Class Shadow_Strategic_AI
 
                                                                                 ' The same proportional share is added to the
                                                                                 ' receiver's zones, e.g. 8 * 30 / 90 gives 3.
-                                                                                j1 = CInt(Ceiling(transfer * lvl / updatedTotalNeed2))
+                                                                                j1 = Min(popLeft2, CInt(Ceiling(transfer * lvl / updatedTotalNeed2)))
                                                                                 lvl += j1
 
                                                                                 popLeft2 -= j1
