@@ -437,7 +437,7 @@ Partial Public Class Shadow_Strategic_AI
 
         For zoneCounter = 0 To Val(data.StringListObj(slotAssets).Length)
             fnr = Val(data.StringListObj(slotAssets).Data(zoneCounter, 1))
-            LE = Val(data.StringListObj(slotAssets).Data(zoneCounter, 3))
+            LE = Val(data.StringListObj(slotAssets).Data(zoneCounter, 2))
             x = Val(data.StringListObj(slotAssets).Data(zoneCounter, 3))
             y = Val(data.StringListObj(slotAssets).Data(zoneCounter, 4))
             zoneArea = Val(data.StringListObj(slotAssets).Data(zoneCounter, 5))
