@@ -549,7 +549,7 @@ Partial Public Class Shadow_Strategic_AI
                     Next
 
 
-                    mthSlot = newprice
+                    mthSlot = LISStepTotal
 
                     If RandyNumber.Next(0, 100) < 50 And mthSlot < newprice Then newprice = RandyNumber.Next(mthSlot, newprice)
 
@@ -716,7 +716,7 @@ Partial Public Class Shadow_Strategic_AI
 
                                     bidDone = True
 
-                                    ai.AddLog("Played card on MTH # " + actualBidsOrdered.Id(0).ToString + " to REQUEST AUCTION.")
+                                    ai.AddLog("Played card on MTH # " + reqID.ToString + " to REQUEST AUCTION.")
 
                                 End If
 
@@ -748,6 +748,8 @@ Partial Public Class Shadow_Strategic_AI
                     shortID = actualBidsOrdered.Id(vontest)
                     zoneID = iSeaZoneList.FindData(shortID, 1)
                     If zoneID > 0 Then
+                        freeCenteredUS = 0
+                        fCUS = 0
 
                         For n = 0 To actualBids.Counter
 
@@ -792,7 +794,7 @@ Partial Public Class Shadow_Strategic_AI
 
                                             bidDone = True
 
-                                            ai.AddLog("Played card on MTH # " + actualBidsOrdered.Id(0).ToString + " to GIVE MORE SHIPS.")
+                                            ai.AddLog("Played card on MTH # " + shortID.ToString + " to GIVE MORE SHIPS.")
                                         End If
                                     End If
                                 Next i
@@ -1082,14 +1084,14 @@ Partial Public Class Shadow_Strategic_AI
                                 iSLY.ReverseSortHighSpeed(False)
 
                                 For vontest = 0 To iSLY.Counter
-                                    If iSLY.Data1(y) > 0 Then
+                                    If iSLY.Data1(vontest) > 0 Then
 
                                         ' Stops at the first row for that rival house or our own
                                         ' stock row.
                                         If iSLY.Id(vontest) = iSLX.Id(y) OrElse iSLY.Data1(vontest) = RegimeId Then
                                             Exit For
                                         End If
-                                        relPartner2 = Val(data.StringListObj(slotRegRegKeys).GetData3(0, iSLX.Id(y), 1, RegimeId, 2, "relation", 3))
+                                        relPartner2 = Val(data.StringListObj(slotRegRegKeys).GetData3(0, iSLY.Data1(vontest), 1, RegimeId, 2, "relation", 3))
 
                                         USID = Val(data.StringListObj(slotTradeHouseNeighsStock).GetData3(0, mthID, 1, iSLX.Id(y), 2, "relation", 3))
 
@@ -1116,6 +1118,7 @@ Partial Public Class Shadow_Strategic_AI
 
                                     End If
                                 Next
+                                If GrantInfluenceinBid = True Then Exit For
 
                             End If
                         Next
