@@ -122,7 +122,7 @@ Partial Public Class Shadow_Strategic_AI
 
                 Else
                     For dirIndex = 0 To 5
-                        neighbourHex = DrawMod.TGame.HandyFunctionsObj.HexNeighbour(x, y, 0, dirIndex)
+                        neighbourHex = DrawMod.TGame.HandyFunctionsObj.HexNeighbour(x, y, 0, dirIndex + 1)
                         If neighbourHex.onmap AndAlso ai.game.HandyFunctionsObj.IsHexSea(neighbourHex.x, neighbourHex.y, 0) Then
                             ' A land hex only takes a bordering sea hex's value when its own
                             ' history toward that side also beats the current best. A coast that
@@ -221,6 +221,8 @@ Partial Public Class Shadow_Strategic_AI
 
                         shqHistorical = data.UnitObj(shqUnit).Historical
 
+                        tempvalue = 0
+                        tempvalue2 = 0
                         For indexer = 1 To 20
                             tempvalue += data.HistoricalUnitObj(shqHistorical).GiveHisVarValue(1025300 + indexer)
                             tempvalue2 += data.HistoricalUnitObj(shqHistorical).GiveHisVarValue(1025100 + indexer)
@@ -243,13 +245,13 @@ Partial Public Class Shadow_Strategic_AI
                             tempvalue3 = 800 + CInt((tempvalue3 - 800) * 0.6)
                         End If
                         If tempvalue3 > 1600 Then
-                            tempvalue3 = 800 + CInt((tempvalue3 - 1600) * 0.5)
+                            tempvalue3 = 1600 + CInt((tempvalue3 - 1600) * 0.5)
                         End If
                         If tempvalue3 > 3200 Then
-                            tempvalue3 = 800 + CInt((tempvalue3 - 3200) * 0.4)
+                            tempvalue3 = 3200 + CInt((tempvalue3 - 3200) * 0.4)
                         End If
                         If tempvalue3 > 6400 Then
-                            tempvalue3 = 800 + CInt((tempvalue3 - 6400) * 0.3)
+                            tempvalue3 = 6400 + CInt((tempvalue3 - 6400) * 0.3)
                         End If
                         If tempvalue3 > 12800 Then
                             tempvalue3 = 12800 + CInt((tempvalue3 - 12800) * 0.2)
@@ -1192,7 +1194,7 @@ Partial Public Class Shadow_Strategic_AI
                     basePrice = CInt(basePrice * tempSingleValue)
 
                     ' The requested LIS is the need plus 150, kept between 200 and 32000.
-                    lisAmount = Math.Min(32000, Math.Max(200, TargetZonesWithTran.Weight(bestSlot) + 150))
+                    lisAmount = Math.Min(32000, Math.Max(200, TargetZonesWithTran.Weight(slotcounter) + 150))
                     rounds = 15
 
                     ' The price grows with the square root of the amount relative to 500. For
@@ -1202,7 +1204,7 @@ Partial Public Class Shadow_Strategic_AI
                     ' A foreign target asks for four times the LIS. For example, a need of 450
                     ' becomes 500 and then 2000.
                     If data.MapObj(0).HexObj(opportunitySlots.Data3(bestSlot), opportunitySlots.Data4(bestSlot)).Regime <> data.Turn Then
-                        lisAmount = Math.Min(32000, Math.Max(200, TargetZonesWithTran.Weight(bestSlot) + 50))
+                        lisAmount = Math.Min(32000, Math.Max(200, TargetZonesWithTran.Weight(slotcounter) + 50))
                         lisAmount *= 4
                         price = CInt(Math.Sqrt(lisAmount / 500) * basePrice)
                     End If
