@@ -461,7 +461,7 @@ Partial Public Class Shadow_Strategic_AI
                             Next
                         End If
 
-                        If data.RegimeObj(tmp1).RegimeRel(data.Turn) = 1 Then
+                        If tmp1 > -1 AndAlso data.RegimeObj(tmp1).RegimeRel(data.Turn) = 1 Then
                             tmp2 += 200
                         End If
 
@@ -472,7 +472,7 @@ Partial Public Class Shadow_Strategic_AI
                             islandrealPortAssetId(iMap.Value(x, y)) = 0
                         End If
 
-                        If coastalMatrix.Value(x, y) > 0 And ai.game.Data.RegimeObj(ai.game.Data.Turn).RegimeRel(tmp1) = 0 Then
+                        If coastalMatrix.Value(x, y) > 0 AndAlso tmp1 > -1 AndAlso ai.game.Data.RegimeObj(ai.game.Data.Turn).RegimeRel(tmp1) = 0 Then
                             islandAtWar(iMap.Value(x, y)) = True
 
                             If ai.game.Data.MapObj(0).HexObj(x, y).UnitCounter > -1 Then
@@ -942,6 +942,7 @@ Partial Public Class Shadow_Strategic_AI
                 ' troops counts them double.
                 If otherHere > 0 And friendlyHere > 0 And enemyThreat.FindNr(i, -1, -1, -1, -1, -1) > -1 AndAlso (friendlyPct >= 10 Or sizePct >= 30) Then
                     otherHere = CInt(otherHere * Math.Max(1, otherPct / 33))
+                    threatMod = 1.0F
                     tmp1 = CInt(100 * friendlyHere / otherHere)
 
                     If tmp1 >= 1000 Then
@@ -1864,7 +1865,7 @@ Partial Public Class Shadow_Strategic_AI
 
                                 ' Only historical types up to 5 are moved, and a positive his
                                 ' var 11 sets the unit-type flag tmp2 to 1.
-                                If ai.game.Data.HistoricalUnitObj(hisNr).Type <= 5 Then
+                                If hisNr > -1 AndAlso ai.game.Data.HistoricalUnitObj(hisNr).Type <= 5 Then
                                     tmp1 = ai.game.Data.HistoricalUnitObj(hisNr).GiveHisVarValue(1)
                                     tmp8 = ai.game.Data.HistoricalUnitObj(hisNr).GiveHisVarValue(11)
                                     tmp2 = CInt(Val(ai.game.Data.StringListObj(slotUnitTypes).GetData(0, tmp1, 4)))
@@ -1968,9 +1969,9 @@ Partial Public Class Shadow_Strategic_AI
                                                         tmp7 = ai.game.HandyFunctionsObj.GetUnitWeight(j, False, True)
                                                         contractList.RemoveWeight(tmp4, tmp7, target, 0, 0, 0, 0, True, True)
                                                         contractList.RemoveWeight(target, tmp7, tmp4, 0, 0, 0, 0, True, True)
-                                                        islandNeed.RemoveWeight(target, tmp3, 0, 0, 0, 0, 0, True, False)
                                                     End If
                                                 Next
+                                                islandNeed.RemoveWeight(target, tmp3, 0, 0, 0, 0, 0, True, False)
                                             End If
                                         End If
                                     End If
@@ -2084,6 +2085,7 @@ Partial Public Class Shadow_Strategic_AI
                     For j = 0 To data.UnitCounter
                         If data.UnitObj(j).HQ = i Then
                             subHis = data.UnitObj(j).Historical
+                            If subHis = -1 Then Continue For
                             tmp1 = ai.game.Data.HistoricalUnitObj(subHis).GiveHisVarValue(1)
                             tmp2 = CInt(Val(ai.game.Data.StringListObj(slotUnitTypes).GetData(0, tmp1, 4)))
 
@@ -2173,7 +2175,7 @@ Partial Public Class Shadow_Strategic_AI
             If ai.game.Data.UnitObj(i).Regime = ai.game.Data.Turn AndAlso ai.game.Data.UnitObj(i).PreDef = -1 AndAlso (ai.game.Data.UnitObj(i).TempCategory = 2 Or ai.game.Data.UnitObj(i).TempCategory2 = 14) Then
                 his1 = ai.game.Data.UnitObj(i).Historical
 
-                If data.HistoricalUnitObj(his1).Type < 5 And data.UnitObj(i).AINavtargetX > -1 Then
+                If his1 > -1 AndAlso data.HistoricalUnitObj(his1).Type < 5 And data.UnitObj(i).AINavtargetX > -1 Then
                     tmp1 = iMap.Value(data.UnitObj(i).AINavtargetX, data.UnitObj(i).AINavtargetY)
 
                     If tmp1 > 0 Then
@@ -2211,10 +2213,10 @@ Partial Public Class Shadow_Strategic_AI
 
                 ' Untargeted units below type 8 on an abandoned island are sent to the home
                 ' island's landing hex.
-                If data.HistoricalUnitObj(his2).Type < 8 And data.UnitObj(i).AINavtargetX = -1 Then
+                If his2 > -1 AndAlso data.HistoricalUnitObj(his2).Type < 8 And data.UnitObj(i).AINavtargetX = -1 Then
                     tmp1 = iMap.Value(data.UnitObj(i).X, data.UnitObj(i).Y)
 
-                    If tmp1 > 0 AndAlso islandStartEconomicLevel(tmp1) = -1 Then
+                    If tmp1 > 0 AndAlso homeIsland2 > 0 AndAlso islandStartEconomicLevel(tmp1) = -1 Then
                         data.UnitObj(i).AINavtargetX = islandX(homeIsland2)
                         data.UnitObj(i).AINavtargetY = islandY(homeIsland2)
 
