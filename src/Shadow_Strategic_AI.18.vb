@@ -2137,7 +2137,7 @@ Partial Public Class Shadow_Strategic_AI
                 newIntention = 0
             End If
             ' Regimes in iWar with Data1 equal to 1 are forced to 0 unless iNotUsingNavy is set.
-            If navyEnabled AndAlso Not iNotUsingNavy Then
+            If navyEnabled AndAlso Not iNotUsingNavy AndAlso Not IsNothing(iWar) Then
                 For idx2 = 0 To iWar.Counter
                     If iWar.Id(idx2) > 0 And iWar.Data1(idx2) = 1 AndAlso data.RegimeObj(tmp1).id = iWar.Id(idx2) Then
                         newIntention = 0
