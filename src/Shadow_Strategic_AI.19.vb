@@ -394,7 +394,7 @@ Partial Public Class Shadow_Strategic_AI
                                         Next
                                         If reinfHQi < 1 Then
 
-                                            lis1 = DrawMod.TGame.DC2AIObj.se1ai.iMap.Value(data.LocObj(loc).X, data.LocObj(loc).Y)
+                                            lis1 = DrawMod.TGame.DC2AIObj.se1ai.iMap.Value(data.UnitObj(removeSHQunit).X, data.UnitObj(removeSHQunit).Y)
                                             If lis1 > 0 Then
                                                 ' The key name carries the island number, for
                                                 ' example island 3 gives "system_dlc2_abandon3".
@@ -532,6 +532,7 @@ Partial Public Class Shadow_Strategic_AI
                                                 End If
                                             End If
                                         Next z
+                                        If data.LocObj(zone1).HQ > -1 Then Exit For
                                     Next PrioLevel
                                 End If
                             End If
@@ -671,6 +672,7 @@ Partial Public Class Shadow_Strategic_AI
                         ' one even when the location already has an HQ.
                         If data.LocObj(zone1).HQ = -1 And variable3 Or UnitCountry Then
 
+                            DrawMod.TGame.HandyFunctionsObj.MakeMovePredictionLIS_Preview(data.LocObj(zone1).X, data.LocObj(zone1).Y, data.LocObj(zone1).Map, -1, False)
                             variable2 = False
                             For o = 0 To data.UnitCounter
                                 If data.UnitObj(o).Regime = data.Turn AndAlso data.UnitObj(o).PreDef = -1 AndAlso data.UnitObj(o).Historical > -1 AndAlso data.HistoricalUnitObj(data.UnitObj(o).Historical).Type = 8 Then
@@ -766,9 +768,10 @@ Partial Public Class Shadow_Strategic_AI
                                 Dim availableItemList = New SimpleList
                                 jj = data.StringListObj(slotOobTypes).FindRow(0, SC2Count)
 
-                                Dim orderedMaxCount As Integer = Val(data.StringListObj(slotOobTypes).Data(jj, 8))
+                                Dim orderedMaxCount As Integer = 0
                                 Dim unitsInTOE As Integer = 0
                                 If jj > -1 Then
+                                    orderedMaxCount = Val(data.StringListObj(slotOobTypes).Data(jj, 8))
 
                                     ' Level 1 asks only for the type in column 12 of the OOB row,
                                     ' level 2 for columns 13 to 21. All level 1 requests of every
@@ -870,7 +873,6 @@ Partial Public Class Shadow_Strategic_AI
 
                         ' Items leave the working copy whether or not a request is sent, so later
                         ' requests from the same SHQ see only what remains.
-                        newTemp(z).list.RemoveWeight(lockCity)
                         newTemp(z).list.RemoveWeight(lockCity)
                         newTemp(z).list.removeWeight0orLower()
 
