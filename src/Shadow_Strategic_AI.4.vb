@@ -221,7 +221,7 @@ Partial Public Class Shadow_Strategic_AI
             pwr = 0
             RecrPowerWIP = 0
 
-            For a = 1 To data.StringListObj(slotZones).Length
+            For a = 0 To data.StringListObj(slotZones).Length
                 ' Column 8 holds the owning regime's id, compared with RegimeObj.id. Units further
                 ' down are matched by slot index instead.
                 zoneID = Val(data.StringListObj(slotZones).Data(a, 8))
@@ -491,11 +491,11 @@ Partial Public Class Shadow_Strategic_AI
                     sfTypeID = Val(data.StringListObj(slotRegimeModels).Data(a, 5))
 
                     ' The model row stores an SF type ID, which is turned into an index before
-                    ' SFTypeObj is read. Only an index above 0 is used to look up the
-                    ' reinforcement name; 0 or below prints "?".
+                    ' SFTypeObj is read. Only an index of 0 or above is used to look up the
+                    ' reinforcement name; below 0 prints "?".
                     modelTypeTemp = TGame.HandyFunctionsObj.GetSFTypeByID(sfTypeID)
                     zaID2 = TGame.EventRelatedObj.Checksftypeinarea(-1, -1, modelTypeTemp, Tregime)
-                    If modelTypeTemp > 0 Then
+                    If modelTypeTemp > -1 Then
                         ai.AddLog("Model #" + locZoneID.ToString + ", " + textModel + " (" + tempString + "). Version = " + version.ToString + ". Res = " + modelCap.ToString + "/" + modelTot.ToString + ". ReinfTyp = " + TGame.Data.ReinfName(TGame.Data.SFTypeObj(modelTypeTemp).ReinforcementType) + "  Qty = " + zaID2.ToString)
                     Else
                         ai.AddLog("Model #" + locZoneID.ToString + ", " + textModel + " (" + tempString + "). Version = " + version.ToString + ". Res = " + modelCap.ToString + "/" + modelTot.ToString + ". ReinfTyp = ?  Qty = " + zaID2.ToString)
@@ -598,6 +598,7 @@ Partial Public Class Shadow_Strategic_AI
                                             If data.UnitObj(Trank).PreDef = -1 And data.UnitObj(Trank).Regime = Tregime And data.UnitObj(Trank).Historical > -1 Then
                                                 locZoneID = data.UnitObj(Trank).Historical
                                                 popHung = data.HistoricalUnitObj(locZoneID).GiveHisVarValue(1)
+                                                workerHung = data.HistoricalUnitObj(locZoneID).GiveHisVarValue(81)
 
                                                 modelName = data.StringListObj(slotOobTypes).GetData(0, popHung, 1)
 
