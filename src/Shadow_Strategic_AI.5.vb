@@ -207,7 +207,7 @@ Partial Public Class Shadow_Strategic_AI
         ai.AddLog("ASSIGN LEADERS TO POSTS")
         ai.AddLog("")
 
-        For i = 1 To data.StringListObj(slotZones).Length
+        For i = 0 To data.StringListObj(slotZones).Length
             tLoc = Val(data.StringListObj(slotZones).Data(i, 8))
 
             If tLoc = regID = True Then 'on the right regime
@@ -219,11 +219,13 @@ Partial Public Class Shadow_Strategic_AI
                 If upX < 1 Then
                     tText = data.StringListObj(slotZones).Data(i, 7)
                     ai.AddLog("ZONE #" & charID.ToString & ", " & tText & " does not have a Governour assigned.")
-                    ' Candidates are never taken out of the pools, so every vacancy in one pass
-                    ' gets the same entry 0. A new character is rolled only when the pool is
-                    ' empty.
+                    ' Each vacancy takes entry 0, which is then taken out of every pool. A new
+                    ' character is rolled only when the pool is empty.
                     If charAdmins.Counter > -1 Then
                         upX = charAdmins.Id(0)
+                        charAdmins.RemoveNr(0)
+                        charGenerals.Remove(upX)
+                        charLeaders.Remove(upX)
                     Else
                         ' Next(30, 60) gives 30 to 59, and Next(2, 4) gives 2 or 3.
                         upX = DrawMod.TGame.EventRelatedObj.Helper_RollCharacter(playerRegime, turn, docName, 0, 0, "", DrawMod.RandyNumber.Next(30, 60), DrawMod.RandyNumber.Next(2, 4), 12, False, -1, -1, False, -1, False)
@@ -265,6 +267,8 @@ Partial Public Class Shadow_Strategic_AI
                                 ai.AddLog("Strategic HQ HIS_ID#" & i.ToString & ", " & tText & " does not have a Commander assigned.")
                                 If charGenerals.Counter > -1 Then
                                     upX = charGenerals.Id(0)
+                                    charGenerals.RemoveNr(0)
+                                    charLeaders.Remove(upX)
                                 Else
                                     ' Next(40, 60) gives 40 to 59, and Next(3, 4) always gives 3.
                                     upX = DrawMod.TGame.EventRelatedObj.Helper_RollCharacter(playerRegime, turn, docName, 0, 0, "", DrawMod.RandyNumber.Next(40, 60), DrawMod.RandyNumber.Next(3, 4), 13, False, -1, -1, False, -1, False)
@@ -287,6 +291,8 @@ Partial Public Class Shadow_Strategic_AI
                                 ai.AddLog("Operational HQ HIS_ID#" & i.ToString & ", " & tText & " does not have a Commander assigned.")
                                 If charLeaders.Counter > -1 Then
                                     upX = charLeaders.Id(0)
+                                    charLeaders.RemoveNr(0)
+                                    charGenerals.Remove(upX)
                                 Else
                                     ' Next(25, 50) gives 25 to 49, and Next(2, 4) gives 2 or 3.
                                     upX = DrawMod.TGame.EventRelatedObj.Helper_RollCharacter(playerRegime, turn, docName, 0, 0, "", DrawMod.RandyNumber.Next(25, 50), DrawMod.RandyNumber.Next(2, 4), 5, False, -1, -1, False, -1, False)
@@ -320,11 +326,13 @@ Partial Public Class Shadow_Strategic_AI
                     HisID = data.UnitObj(unitID).Historical
                     reqMax = 0
                     ' reqMax adds up HisVar (type value + 100) for every row of the OR type list.
-                    For i = 0 To data.StringListObj(slotORTypes).Length
-                        switch = Val(data.StringListObj(slotORTypes).Data(i, 0))
-                        reqCur = data.HistoricalUnitObj(HisID).GiveHisVarValue(switch + 100)
-                        reqMax += reqCur
-                    Next
+                    If HisID > -1 Then
+                        For i = 0 To data.StringListObj(slotORTypes).Length
+                            switch = Val(data.StringListObj(slotORTypes).Data(i, 0))
+                            reqCur = data.HistoricalUnitObj(HisID).GiveHisVarValue(switch + 100)
+                            reqMax += reqCur
+                        Next
+                    End If
                     'P2: Check Unit size
                     'Check # of SF
                     minimalSupCost = 0
@@ -776,7 +784,8 @@ Partial Public Class Shadow_Strategic_AI
                     n = zoneMap.Value(x, y)
 
                     hQID0 = data.UnitObj(u).Historical
-                    hQType0 = data.HistoricalUnitObj(hQID0).Type
+                    hQType0 = 0
+                    If hQID0 > -1 Then hQType0 = data.HistoricalUnitObj(hQID0).Type
 
                     hQID1 = data.UnitObj(u).HQ
                     hisHQ1 = 0
@@ -806,7 +815,7 @@ Partial Public Class Shadow_Strategic_AI
                         ' hQType1 and hq2Type2 default to 0 when there is no HQ, so units without
                         ' a parent chain never match here.
                         If hQType1 = 5 And hq2Type2 = 8 = True Then
-                            If data.HistoricalUnitObj(hisHQ1).GiveHisVarValue(1) <> data.HistoricalUnitObj(hQID0).GiveHisVarValue(1) = True Then 'DIFFERENT UNIT TYPE
+                            If hQID0 > -1 AndAlso data.HistoricalUnitObj(hisHQ1).GiveHisVarValue(1) <> data.HistoricalUnitObj(hQID0).GiveHisVarValue(1) = True Then 'DIFFERENT UNIT TYPE
                                 If DrawMod.TGame.EventRelatedObj.Helper_NavyEnabled() = True Then
                                     If DrawMod.TGame.HandyFunctionsObj.HasUnitAirSF(u, False, False, False) = False Then 'only assign ships
                                         ' This compares the class field iMap, not zoneMap, so iMap
