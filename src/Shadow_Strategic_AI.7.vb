@@ -210,7 +210,7 @@ Partial Public Class Shadow_Strategic_AI
             End If
             If warPath_Intention = 2 Then
                 defensiveIntention = Math.Min(100, CInt(defensiveIntention * 1.5))
-                offensiveIntention = 100 - offensiveIntention
+                offensiveIntention = 100 - defensiveIntention
             End If
         End If
 
@@ -234,7 +234,7 @@ Partial Public Class Shadow_Strategic_AI
                 newEcoAmerican = 25
                 ecoRegimeCount = 0
                 defensiveIntention = Math.Min(100, CInt(defensiveIntention * 1.5))
-                offensiveIntention = 100 - offensiveIntention
+                offensiveIntention = 100 - defensiveIntention
             End If
         ElseIf totFriendEcoValue < 0.66 * totEnemyEcoValue Then
             If totFriendMilValue >= 1.5 * totEnemyMilValue Then
@@ -253,7 +253,7 @@ Partial Public Class Shadow_Strategic_AI
                 newEcoAmerican = 50
                 ecoRegimeCount = 0
                 defensiveIntention = Math.Min(100, CInt(defensiveIntention * 1.5))
-                offensiveIntention = 100 - offensiveIntention
+                offensiveIntention = 100 - defensiveIntention
             End If
         Else
             newEcoSoviet = 33
@@ -271,7 +271,7 @@ Partial Public Class Shadow_Strategic_AI
                 ecoRegimeCount = Math.Min(100, 20 + CInt(ecoRegimeCount * 1.5))
             End If
             If ecoPath_Intention = 3 Then
-                newEcoSoviet = Math.Min(100, 20 + CInt(newEcoAmerican * 1.5))
+                newEcoSoviet = Math.Min(100, 20 + CInt(newEcoSoviet * 1.5))
             End If
         End If
 
