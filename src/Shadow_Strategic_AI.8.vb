@@ -1921,7 +1921,7 @@ Partial Public Class Shadow_Strategic_AI
                     ' Type 1 gains 100 * shqCost / cost percent, so 25 against a cost of 500 gives
                     ' 5. When this rounds to 0 there is still a chance of about shqCost in
                     ' cost/100: 10 against 5000 gives 20 percent.
-                    If counter2 = 1 Then
+                    If counter2 = 1 And tmp > 0 Then
                         gainedPts = CInt(100 * (shqCost / tmp))
                         If gainedPts = 0 And DrawMod.RandyNumber.Next(0, Math.Max(1, CInt(tmp / 100))) < shqCost Then gainedPts = 1
                     Else
