@@ -445,11 +445,9 @@ Partial Public Class Shadow_Strategic_AI
         ' Skipped when need is 0, which also keeps the division below from running with a zero
         ' divisor.
         If a1Need > 0 Then
-            ' If half the production already exceeds the need, the need is raised to that half and
-            ' the share is cut by 0.8. The share is an Integer, so the product is rounded back: 50
-            ' gives 40, 33 gives 26.
-            If CInt(a1Production / 2) > a1Need Then
-                a1Need = CInt(a1Production / 2)
+            ' If the need is more than twice the production, the share is cut by 0.8. The share is
+            ' an Integer, so the product is rounded back: 50 gives 40, 33 gives 26.
+            If a1Need > a1Production * 2 Then
                 Air_Aircraft_AsPercentage_Of_Land *= 0.8F
                 ai.AddLog("Oil Shortage Modifier due to Need being 2x higher than Prod = 0.8")
                 ai.AddLog("Adjusted Air_Aircraft_Of_Land% = " & Air_Aircraft_AsPercentage_Of_Land.ToString())
