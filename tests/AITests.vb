@@ -239,6 +239,32 @@ Public Class AITests
         Assert.Equal({"11", "12"}, governed)
     End Sub
 
+    ' A pool character fills one post only: Bo Baker, with 30 skill uses, qualifies as governor,
+    ' strategic and army commander; he governs Alpha Heights (zone 11), and Alpha Coast (12) and the
+    ' Supreme HQ get new characters.
+    <Fact>
+    Public Sub LeaderStuff_APoolCharacterFillsOnePost()
+        Dim game As GameClass = NewGame()
+        List(game, "SE_Data", 199).AddRowWithData("2", "33", "0", "0", "30")
+        RunFor(game, MajorSlot)
+        Dim chars As StringListClass = List(game, "SE_Data", 196)
+        Assert.Equal("10", chars.GetData(0, "2", 6))
+        Assert.Equal("11", chars.GetData(0, "2", 7))
+        Dim governed = Enumerable.Range(0, chars.Length + 1).Where(Function(r) chars.Data(r, 6) = "10").Select(Function(r) chars.Data(r, 7))
+        Assert.Equal({"11", "12"}, governed)
+        Assert.Equal(1, Enumerable.Range(0, chars.Length + 1).Count(Function(r) chars.Data(r, 6) = "4"))
+    End Sub
+
+    ' A unit of the AI regime that has no historical unit (Historical -1) is passed over by the
+    ' steps that read historical values; the turn still runs through.
+    <Fact>
+    Public Sub Run_AUnitWithoutAHistoricalUnitIsPassedOver()
+        Dim game As GameClass = NewGame()
+        game.Data.UnitObj(4).Historical = -1 ' Alpha 2nd Rifles
+        RunFor(game, MajorSlot)
+        Assert.Equal(100 + 6 - 60, game.Data.RegimeObj(MajorSlot).ResPts)
+    End Sub
+
     ' PlayCards works (PP gain, card plays) only when (CInt(GameID / 1000 * Turn) + Round) Mod 3 = 0:
     ' round 10 gives 12, round 14 gives 16 (where BuyTechModelsOobs' Mod 4 gate is open).
     <Theory>

@@ -132,4 +132,15 @@ Public Class CombatTests
         Assert.Contains(battle.IList, Function(i) i.IKilled > 0)
         Assert.Equal(before, state())
     End Sub
+
+    ' A unit that has no historical unit (Historical -1) still fights: its feat and leader rules
+    ' skip the historical look-ups instead of failing.
+    <Fact>
+    Public Sub AnAttackerWithoutAHistoricalUnitFights()
+        Dim game As GameClass = NewGame()
+        game.Data.UnitObj(3).Historical = -1
+        Dim report As String = CombatClass.AttackHex(game, 4, 1)
+        Assert.StartsWith("Alpha attacks Border Town (4,1).", report)
+        Assert.True(game.TempCombat.CombatRound > 0)
+    End Sub
 End Class
