@@ -61,7 +61,7 @@ Public Class StringListClass
     End Function
 
     ' A missing row gives Nothing, not "": callers put the result through Val, into Strings, and
-    ' straight into Integers (UTL = ...GetData3(...), CustomCombatCalls.2.vb:145, where 0 means
+    ' straight into Integers (UTL = ...GetData3(...), CustomCombatCalls.LeadersAndPreCombat.vb:145, where 0 means
     ' "no leader"). Nothing converts to 0, compares equal to "" and concatenates as "", while
     ' CInt("") would throw. Cells of rows that exist are never Nothing, so callers that read
     ' .Length of a name (GetUnitFeatName) get "" for an empty cell or one past the last column.
