@@ -8,7 +8,7 @@ Partial Public Class DC2AIClass
     ''' <summary>
     ''' The strategic AI of the regime on turn (data.Turn), with everything Run reads before it
     ''' writes it. Ids 123-306 (SE_Data) and 252/253 (SE_Trade): the AI and combat files open lists
-    ''' by these ids and read them as these slots are read (AI.md section 1; for the model history
+    ''' by these ids and read them as these slots are read (for the model history
     ''' 229 is chosen over 363, read the same way). The lists no file gives an id carry chosen
     ''' SE_Data ids 901-923 in the scenario.
     ''' </summary>

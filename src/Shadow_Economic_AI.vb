@@ -65,7 +65,7 @@ Public Class Shadow_Economic_AI
     End Function
 
     ''' <summary>
-    ''' STAND-IN: no file shows what the second economic pass does (AI.md §4), so it does nothing.
+    ''' STAND-IN: no file shows what the second economic pass does, so it does nothing.
     ''' </summary>
     Public Sub Run2()
     End Sub

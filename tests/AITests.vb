@@ -44,7 +44,7 @@ Public Class AITests
         Assert.False(game.Data.RegimeObj(game.Data.Turn).AI)
     End Sub
 
-    ' One End Turn leaves each planning step's result for Alpha (AI.md §3).
+    ' One End Turn leaves each planning step's result for Alpha.
     <Fact>
     Public Sub EndTurn_StepsLeaveTheirResults()
         Dim game As GameClass = NewGame()
