@@ -9,14 +9,14 @@ Partial Public Class CustomCombatCalls
         Dim s As Integer
         Dim a, b, c, d, e, f, g, m As Integer
         Dim ok As Boolean
-        Dim CharId1, CharId2, loopx, sldr, vv, maxlevel, findfeat As Integer
+        Dim CharId1, CharId2, loopx, armyLeaderGain, vv, maxlevel, findfeat As Integer
         Dim modSkill As Integer
         Dim unitnam, unitfeatn, skilltext As String
         Dim ug, ugattacker, ugdefender, absdifat2, foundec, leadid As Integer
         Dim HisUnr As Integer = -1
         Dim sng1, sng2 As Single
         Dim ugmult As Integer
-        Dim initializevalue As Integer = -1
+        Dim usedSkillNr As Integer = -1
         Dim initializevalue2 As Integer = -1
         Dim leaderBonus As Integer = -1
         Dim tempstring As String
@@ -92,11 +92,11 @@ Partial Public Class CustomCombatCalls
                     End If
                     fromAntiArmorAntiSoft = CInt(fromAntiArmorAntiSoft * cc.IList(attnr).ILisAmmoMod)
 
-                    Dim foundec2 As Integer = game.HandyFunctionsObj.GetAverageEntrenchAboveAuto(cc.IList(attnr).IUnr, cc.IList(attnr).ISFNr)
+                    Dim avgEntrench As Integer = game.HandyFunctionsObj.GetAverageEntrenchAboveAuto(cc.IList(attnr).IUnr, cc.IList(attnr).ISFNr)
                     ' Scaled by the attacker's average entrenchment as a percentage and rounded
                     ' up. 150 at ammo mod 1.0 and entrenchment 40 gives 60. Zero entrenchment
                     ' gives no bonus and no log line.
-                    fromAntiArmorAntiSoft = CInt(Math.Ceiling(fromAntiArmorAntiSoft * foundec2 / 100))
+                    fromAntiArmorAntiSoft = CInt(Math.Ceiling(fromAntiArmorAntiSoft * avgEntrench / 100))
                     If fromAntiArmorAntiSoft > 0 Then
                         attval = attval + fromAntiArmorAntiSoft
                         s9 &= "Mines help counter attack. +" & fromAntiArmorAntiSoft.ToString & " attack points."
@@ -390,7 +390,7 @@ Partial Public Class CustomCombatCalls
             ' sng1 keeps the value before the leader's skill so that the gain can be logged as a
             ' percentage.
             sng1 = attval
-            initializevalue = 0
+            usedSkillNr = 0
             If airEnabled Then
                 ' Air skills need air enabled. 51, 52 and 53 are air against air, 54 is air
                 ' against ground and 56 is ground against air. 52 is for IAttacker 0 only, and 53
@@ -408,7 +408,7 @@ Partial Public Class CustomCombatCalls
                         ' with a roll of 130 gains 200 × 0.3 × SKILLEFFECT.
                         attval += CSng(attval * (foundec - 100) / 100 * SKILLEFFECT)
                     End If
-                    initializevalue = 51
+                    usedSkillNr = 51
                 End If
                 If cc.IList(attnr).IAttacker = 0 Then
                     If modNr = 20 And game.Data.SFTypeObj(cc.IList(attnr).ISFType).Theater = 2 And game.Data.SFTypeObj(cc.IList(defnr).ISFType).Theater = 2 Then
@@ -422,7 +422,7 @@ Partial Public Class CustomCombatCalls
                         If foundec > 100 Then
                             attval += CSng(attval * (foundec - 100) / 100 * SKILLEFFECT)
                         End If
-                        initializevalue = 52
+                        usedSkillNr = 52
                     End If
                 End If
                 If cc.IList(attnr).IAttacker = 1 And cc.CombatType2 <> 16 Then
@@ -437,7 +437,7 @@ Partial Public Class CustomCombatCalls
                         If foundec > 100 Then
                             attval += CSng(attval * (foundec - 100) / 100 * SKILLEFFECT)
                         End If
-                        initializevalue = 53
+                        usedSkillNr = 53
 
                     End If
                 End If
@@ -452,7 +452,7 @@ Partial Public Class CustomCombatCalls
                     If foundec > 100 Then
                         attval += CSng(attval * (foundec - 100) / 100 * SKILLEFFECT)
                     End If
-                    initializevalue = 54
+                    usedSkillNr = 54
                 End If
                 If modNr = 23 And game.Data.SFTypeObj(cc.IList(attnr).ISFType).Theater < 2 And game.Data.SFTypeObj(cc.IList(defnr).ISFType).Theater = 2 Then
 
@@ -465,7 +465,7 @@ Partial Public Class CustomCombatCalls
                     If foundec > 100 Then
                         attval += CSng(attval * (foundec - 100) / 100 * SKILLEFFECT)
                     End If
-                    initializevalue = 56
+                    usedSkillNr = 56
 
 
                 End If
@@ -483,7 +483,7 @@ Partial Public Class CustomCombatCalls
                     If foundec > 100 Then
                         attval += CSng(attval * (foundec - 100) / 100 * SKILLEFFECT)
                     End If
-                    initializevalue = 24
+                    usedSkillNr = 24
 
 
                 End If
@@ -498,7 +498,7 @@ Partial Public Class CustomCombatCalls
                     If foundec > 100 Then
                         attval += CSng(attval * (foundec - 100) / 100 * SKILLEFFECT)
                     End If
-                    initializevalue = 31
+                    usedSkillNr = 31
 
 
                 End If
@@ -513,7 +513,7 @@ Partial Public Class CustomCombatCalls
                     If foundec > 100 Then
                         attval += CSng(attval * (foundec - 100) / 100 * SKILLEFFECT)
                     End If
-                    initializevalue = 32
+                    usedSkillNr = 32
 
 
                 End If
@@ -532,7 +532,7 @@ Partial Public Class CustomCombatCalls
                         ' Attack 100, entrenchment 50 and a roll of 140 add 100 × 0.5 × 0.4 = 20.
                         attval += CInt(attval * (cc.IList(attnr).IEntrench / 100) * (foundec / 100))
                     End If
-                    initializevalue = 4
+                    usedSkillNr = 4
 
 
                 End If
@@ -547,7 +547,7 @@ Partial Public Class CustomCombatCalls
                     If foundec > 100 Then
                         attval += CSng(attval * (foundec - 100) / 100 * SKILLEFFECT)
                     End If
-                    initializevalue = 33
+                    usedSkillNr = 33
 
 
                 End If
@@ -563,7 +563,7 @@ Partial Public Class CustomCombatCalls
                     If foundec > 100 Then
                         attval += CSng(attval * (foundec - 100) / 100 * SKILLEFFECT)
                     End If
-                    initializevalue = 36
+                    usedSkillNr = 36
 
                 End If
                 If modNr = 5 And cc.IList(attnr).IAttacker = 1 Then
@@ -589,7 +589,7 @@ Partial Public Class CustomCombatCalls
                             If 0 > cc.IList(defnr).IEntrench Then cc.IList(defnr).IEntrench = 0
                         End If
                     End If
-                    initializevalue = 23
+                    usedSkillNr = 23
 
 
                 End If
@@ -597,18 +597,18 @@ Partial Public Class CustomCombatCalls
             End If
             If sng1 <> 0 Then foundec = CInt((attval - sng1) * 100 / sng1) Else foundec = 0
             If foundec > 0 Then
-                sldr = foundec
+                armyLeaderGain = foundec
             End If
 
             ' Tallied per leader and skill only if a skill block ran. Weight sums the percentage
             ' gains and Data1 counts the uses.
-            If sng1 > 0 AndAlso initializevalue > 0 Then
-                leaderBonus = logLeaderBonus.FindNr(army_led, -1, initializevalue, -1, -1, -1)
+            If sng1 > 0 AndAlso usedSkillNr > 0 Then
+                leaderBonus = logLeaderBonus.FindNr(army_led, -1, usedSkillNr, -1, -1, -1)
                 If leaderBonus > -1 Then
                     logLeaderBonus.Weight(leaderBonus) += foundec
                     logLeaderBonus.Data1(leaderBonus) += 1
                 Else
-                    logLeaderBonus.AddWeight(army_led, foundec, 1, initializevalue, 0, 0, 0, False, False, False)
+                    logLeaderBonus.AddWeight(army_led, foundec, 1, usedSkillNr, 0, 0, 0, False, False, False)
                 End If
             End If
 
@@ -616,7 +616,7 @@ Partial Public Class CustomCombatCalls
 
         If corp_led > 0 Then
             sng2 = attval
-            initializevalue = 0
+            usedSkillNr = 0
             ' Unlike the army leader, the corps leader's skill 18 is not gated by a UhqPow roll.
             If modNr = 9 Then
 
@@ -629,7 +629,7 @@ Partial Public Class CustomCombatCalls
                 If foundec > 100 Then
                     attval += CSng(attval * (foundec - 100) / 100 * SKILLEFFECT)
                 End If
-                initializevalue = 18
+                usedSkillNr = 18
 
 
             End If
@@ -637,13 +637,13 @@ Partial Public Class CustomCombatCalls
 
             If sng2 > 0 Then
                 foundec = CInt((attval - sng2) * 100 / sng2)
-                If initializevalue > 0 Then
-                    leaderBonus = logLeaderBonus.FindNr(corp_led, -1, initializevalue, -1, -1, -1)
+                If usedSkillNr > 0 Then
+                    leaderBonus = logLeaderBonus.FindNr(corp_led, -1, usedSkillNr, -1, -1, -1)
                     If leaderBonus > -1 Then
                         logLeaderBonus.Weight(leaderBonus) += foundec
                         logLeaderBonus.Data1(leaderBonus) += 1
                     Else
-                        logLeaderBonus.AddWeight(corp_led, foundec, 1, initializevalue, 0, 0, 0, False, False, False)
+                        logLeaderBonus.AddWeight(corp_led, foundec, 1, usedSkillNr, 0, 0, 0, False, False, False)
                     End If
                 End If
             End If
