@@ -26,12 +26,12 @@ Partial Public Class CustomCombatCalls
         Dim attackMode As Integer
         Dim defenseMode As Integer
         Dim radius As Integer
-        Dim offset As Integer
+        Dim groupFilter As Integer
         Dim speciality As Integer
         Dim modifier As Integer
         Dim origVal As Single
         Dim origInt As Integer
-        Dim unitFeatID1 As Integer
+        Dim commandoChar As Integer
         Dim featID As Integer
 
         Dim hunrid As Integer
@@ -47,7 +47,7 @@ Partial Public Class CustomCombatCalls
         Dim attack As Boolean
         Dim bonusChar As Integer
         Dim skillType As Integer
-        Dim x3 As String
+        Dim featName As String
         Dim x4 As String
         Dim localPTS As Integer
         Dim modificationType As Integer
@@ -56,11 +56,11 @@ Partial Public Class CustomCombatCalls
         Dim modificationHexTypeValue As Integer
         Dim mmID As Integer
         Dim val1 As Integer
-        Dim weight As Integer
+        Dim bonusEntry As Integer
         Dim hist1 As Integer
-        Dim unr2 As Integer
-        Dim regimeCounter As Integer
-        Dim deployed As Integer
+        Dim chainHisNr As Integer
+        Dim defRegimeId As Integer
+        Dim primaryHqHisNr As Integer
 
         'figure out the bonus for general, chief of staff and commando teams
 
@@ -68,18 +68,18 @@ Partial Public Class CustomCombatCalls
 
         unr = cc.IList(defnr).IUnr
         hist1 = game.Data.UnitObj(unr).Historical
-        regimeCounter = game.Data.RegimeObj(game.Data.UnitObj(cc.IList(defnr).IUnr).Regime).id
+        defRegimeId = game.Data.RegimeObj(game.Data.UnitObj(cc.IList(defnr).IUnr).Regime).id
         Dim ownHistorical As Integer = -1
         Dim pryHQHistorical As Integer = -1
         Dim commandoHQHistorical As Integer = -1
         If hist1 > -1 Then ownHistorical = game.Data.HistoricalUnitObj(hist1).ID
         Dim FOturn As Boolean = False
 
-        Dim hist171 As HistoricalClass = game.Data.HistoricalUnitObj(hist1)
+        Dim defHisObj As HistoricalClass = game.Data.HistoricalUnitObj(hist1)
 
-        If hist171.GiveHisVarValue(11) > 0 Then FOturn = True
-        If CInt(Val(game.Data.StringListObj(slotRegimes).GetData(0, regimeCounter, 1))) > 1 Then FOturn = True
-        regime = CInt(Val(game.Data.StringListObj(slotRegimes).GetData(0, regimeCounter, 1)))
+        If defHisObj.GiveHisVarValue(11) > 0 Then FOturn = True
+        If CInt(Val(game.Data.StringListObj(slotRegimes).GetData(0, defRegimeId, 1))) > 1 Then FOturn = True
+        regime = CInt(Val(game.Data.StringListObj(slotRegimes).GetData(0, defRegimeId, 1)))
 
 
         ' A unit that is its own HQ would make the walk below loop forever, so that link is
@@ -91,33 +91,33 @@ Partial Public Class CustomCombatCalls
         ' HQ. Each match overwrites the last, so the HQ highest up the chain wins: type 8 fills
         ' the commando slot, and other types of 5 or more fill the primary HQ slot.
         Do While unr > -1
-            unr2 = game.Data.UnitObj(unr).Historical
+            chainHisNr = game.Data.UnitObj(unr).Historical
             If game.Data.UnitObj(unr).IsHQ Then
-                If game.Data.HistoricalUnitObj(unr2).Type = 8 Then
-                    commandoHQHistorical = game.Data.HistoricalUnitObj(unr2).ID
-                ElseIf game.Data.HistoricalUnitObj(unr2).Type >= 5 Then
-                    pryHQHistorical = game.Data.HistoricalUnitObj(unr2).ID
+                If game.Data.HistoricalUnitObj(chainHisNr).Type = 8 Then
+                    commandoHQHistorical = game.Data.HistoricalUnitObj(chainHisNr).ID
+                ElseIf game.Data.HistoricalUnitObj(chainHisNr).Type >= 5 Then
+                    pryHQHistorical = game.Data.HistoricalUnitObj(chainHisNr).ID
                 End If
             End If
             unr = game.Data.UnitObj(unr).HQ
         Loop
 
-        deployed = -1
+        primaryHqHisNr = -1
         ' Index of the primary HQ's historical unit, or -1; the stance block for modNr 10 needs
         ' it.
-        If pryHQHistorical > -1 Then deployed = game.HandyFunctionsObj.GetHistoricalUnitByID(pryHQHistorical)
+        If pryHQHistorical > -1 Then primaryHqHisNr = game.HandyFunctionsObj.GetHistoricalUnitByID(pryHQHistorical)
 
         ' Utemp1 marks this UList entry as resolved, so the character lookups run once and later
         ' calls reuse Utemp2 and Utemp3. Setting Utemp1 back to 0 forces a new lookup.
         If cc.UList(cc.IList(defnr).IUlistNr).Utemp1 = 0 Then
-            bonusChar = game.EventRelatedObj.Helper_GetCharacterId(regimeCounter, 3, pryHQHistorical, -1, slotChar)
-            unitFeatID1 = game.EventRelatedObj.Helper_GetCharacterId(regimeCounter, 4, commandoHQHistorical, -1, slotChar)
+            bonusChar = game.EventRelatedObj.Helper_GetCharacterId(defRegimeId, 3, pryHQHistorical, -1, slotChar)
+            commandoChar = game.EventRelatedObj.Helper_GetCharacterId(defRegimeId, 4, commandoHQHistorical, -1, slotChar)
             cc.UList(cc.IList(defnr).IUlistNr).Utemp2 = bonusChar
-            cc.UList(cc.IList(defnr).IUlistNr).Utemp3 = unitFeatID1
+            cc.UList(cc.IList(defnr).IUlistNr).Utemp3 = commandoChar
             cc.UList(cc.IList(defnr).IUlistNr).Utemp1 = 1
         Else
             bonusChar = cc.UList(cc.IList(defnr).IUlistNr).Utemp2
-            unitFeatID1 = cc.UList(cc.IList(defnr).IUlistNr).Utemp3
+            commandoChar = cc.UList(cc.IList(defnr).IUlistNr).Utemp3
         End If
 
         speciality = 0
@@ -146,7 +146,7 @@ Partial Public Class CustomCombatCalls
 
 
                             featID = cc.IList(moNR1).IunitFeat.Id(x)
-                            x3 = game.Data.StringListObj(slotUnitFeats).GetData(0, featID, 2)
+                            featName = game.Data.StringListObj(slotUnitFeats).GetData(0, featID, 2)
                             ' Every behaviour row whose column 1 equals the feat applies, so one
                             ' feat can give several effects. Columns: 0 effect id, 3 attack mode,
                             ' 4 defence mode, 5 radius, 6 unit group filter (-1 = any), 7
@@ -158,7 +158,7 @@ Partial Public Class CustomCombatCalls
                                     attackMode = CInt(Val(game.Data.StringListObj(slotBehaviour).Data(x2, 3)))
                                     defenseMode = CInt(Val(game.Data.StringListObj(slotBehaviour).Data(x2, 4)))
                                     radius = CInt(Val(game.Data.StringListObj(slotBehaviour).Data(x2, 5)))
-                                    offset = CInt(Val(game.Data.StringListObj(slotBehaviour).Data(x2, 6)))
+                                    groupFilter = CInt(Val(game.Data.StringListObj(slotBehaviour).Data(x2, 6)))
                                     modifier = CInt(Val(game.Data.StringListObj(slotBehaviour).Data(x2, 7)))
                                     x4 = game.Data.StringListObj(slotBehaviour).Data(x2, hunrid)
                                     modificationPTS = CInt(Val(game.Data.StringListObj(slotBehaviour).Data(x2, 8)))
@@ -168,13 +168,13 @@ Partial Public Class CustomCombatCalls
                                     ' Attack mode counts in combat type 1; defence mode counts in
                                     ' combat type 3 or for artillery. The row is then kept only
                                     ' for radius 2 or 3, and only if the other unit's group
-                                    ' matches the offset.
+                                    ' matches the groupFilter.
                                     If cc.CombatType = 1 And attackMode = 1 Then attack = True
                                     If cc.CombatType = 3 And defenseMode = 1 Then attack = True
                                     If defenseMode = 1 And cc.game.Data.SFTypeObj(cc.IList(moNR1).ISFType).ArtRange > 0 Then attack = True
 
                                     If radius <> 3 And radius <> 2 Then attack = False 'no defense vals for deployed
-                                    If offset > -1 And offset <> game.Data.SFTypeObj(cc.IList(moNR2).ISFType).UnitGroup Then attack = False
+                                    If groupFilter > -1 And groupFilter <> game.Data.SFTypeObj(cc.IList(moNR2).ISFType).UnitGroup Then attack = False
 
                                     If attack = True Then
                                         If modNr = 12 Then
@@ -188,12 +188,12 @@ Partial Public Class CustomCombatCalls
                                                     ' 25% becomes 250, then plus the points.
                                                     localPTS = CInt(defval * modifier / 100)
                                                     defval += localPTS
-                                                    s9 = x3 & " provided " & modifier.ToString & "% extra defensive points. "
+                                                    s9 = featName & " provided " & modifier.ToString & "% extra defensive points. "
                                                 End If
                                                 If modificationPTS > 0 Then
                                                     localPTS = modificationPTS
                                                     defval += localPTS
-                                                    s9 += x3 & " provided " & modificationPTS.ToString & " extra defensive points."
+                                                    s9 += featName & " provided " & modificationPTS.ToString & " extra defensive points."
                                                 End If
                                             End If
                                             If id = &H25 And moNR1 = defnr Then
@@ -205,7 +205,7 @@ Partial Public Class CustomCombatCalls
                                                     origInt = cc.IList(defnr).IEntrench
                                                     localPTS = CInt(CInt(defval * origInt / 100))
                                                     defval += localPTS
-                                                    s9 = x3 & " provided " & localPTS.ToString & "% extra defensive points. "
+                                                    s9 = featName & " provided " & localPTS.ToString & "% extra defensive points. "
                                                 End If
                                             End If
                                             If id = &HF Then
@@ -217,7 +217,7 @@ Partial Public Class CustomCombatCalls
                                                     origInt = CInt(game.Data.SFObj(cc.IList(defnr).ISFNr).Rdn * modifier / 100)
                                                     localPTS = origInt - cc.IList(defnr).IRdn
                                                     If cc.IList(defnr).IRdn < origInt Then cc.IList(defnr).IRdn = origInt
-                                                    If localPTS > 0 Then s9 = x3 & " increased our readiness with " & localPTS.ToString & "points back to " & modifier.ToString & "% of original readiness."
+                                                    If localPTS > 0 Then s9 = featName & " increased our readiness with " & localPTS.ToString & "points back to " & modifier.ToString & "% of original readiness."
                                                 End If
                                             End If
                                         Else
@@ -230,7 +230,7 @@ Partial Public Class CustomCombatCalls
                                                 Else
                                                     x4 = "on all skills."
                                                 End If
-                                                s9 = x3 & " gives a skill modification of " & modificationPTS.ToString & " points " & x4
+                                                s9 = featName & " gives a skill modification of " & modificationPTS.ToString & " points " & x4
                                                 skillType = modifier
                                                 speciality = modificationPTS
                                             End If
@@ -322,24 +322,24 @@ Partial Public Class CustomCombatCalls
             If origVal > 0 And modifier > 0 Then
                 ' The entry is looked up by character and skill number so repeated bonuses add to
                 ' one entry.
-                weight = logLeaderBonusDef.FindNr(bonusChar, -1, modifier, -1, -1, -1)
-                If weight <= -1 Then
+                bonusEntry = logLeaderBonusDef.FindNr(bonusChar, -1, modifier, -1, -1, -1)
+                If bonusEntry <= -1 Then
                     logLeaderBonusDef.AddWeight(bonusChar, localPTS, 1, modifier, 0, 0, 0, False, False, False)
                 Else
-                    logLeaderBonusDef.Weight(weight) += localPTS
-                    logLeaderBonusDef.Data1(weight) += 1
+                    logLeaderBonusDef.Weight(bonusEntry) += localPTS
+                    logLeaderBonusDef.Data1(bonusEntry) += 1
                 End If
             End If
         End If
 
-        If unitFeatID1 > 0 Then
+        If commandoChar > 0 Then
             origVal = defval
             modifier = 0
 
             If modNr = 9 Then '..., unit feat
-                localPTS = CachedSkillRoll(game, unitFeatID1, 18)
+                localPTS = CachedSkillRoll(game, commandoChar, 18)
                 If 18 = skillType Or skillType = -1 Then localPTS += speciality
-                SL.AddWeight(unitFeatID1, 1, 18, 0, 0, 0, 0, True, True, False)
+                SL.AddWeight(commandoChar, 1, 18, 0, 0, 0, 0, True, True, False)
                 If localPTS > 100 Then
                     defval += defval * (localPTS - 100) / 100 * SKILLEFFECT
                 End If
@@ -348,12 +348,12 @@ Partial Public Class CustomCombatCalls
 
             localPTS = CInt(((defval - origVal) * 100) / origVal)
             If origVal > 0 And modifier > 0 Then
-                weight = logLeaderBonusDef.FindNr(unitFeatID1, -1, modifier, -1, -1, -1)
-                If weight <= -1 Then
-                    logLeaderBonusDef.AddWeight(unitFeatID1, localPTS, 1, modifier, 0, 0, 0, False, False, False)
+                bonusEntry = logLeaderBonusDef.FindNr(commandoChar, -1, modifier, -1, -1, -1)
+                If bonusEntry <= -1 Then
+                    logLeaderBonusDef.AddWeight(commandoChar, localPTS, 1, modifier, 0, 0, 0, False, False, False)
                 Else
-                    logLeaderBonusDef.Weight(weight) += localPTS
-                    logLeaderBonusDef.Data1(weight) += 1
+                    logLeaderBonusDef.Weight(bonusEntry) += localPTS
+                    logLeaderBonusDef.Data1(bonusEntry) += 1
                 End If
             End If
         End If
@@ -386,12 +386,12 @@ Partial Public Class CustomCombatCalls
                         defval += CInt(defval * val1 / 100)
                         If origVal > 0 Then
                             localPTS = CInt(((defval - origVal) * 100) / origVal)
-                            weight = otherBonusDef.FindNr(cc.IList(defnr).IAttacker, -1, 1, -1, -1, -1)
-                            If weight <= -1 Then
+                            bonusEntry = otherBonusDef.FindNr(cc.IList(defnr).IAttacker, -1, 1, -1, -1, -1)
+                            If bonusEntry <= -1 Then
                                 otherBonusDef.AddWeight(cc.IList(defnr).IAttacker, localPTS, 1, 1, 0, 0, 0, False, False, False)
                             Else
-                                otherBonusDef.Weight(weight) += localPTS
-                                otherBonusDef.Data1(weight) += 1
+                                otherBonusDef.Weight(bonusEntry) += localPTS
+                                otherBonusDef.Data1(bonusEntry) += 1
                             End If
                         End If
                     End If
@@ -405,30 +405,30 @@ Partial Public Class CustomCombatCalls
 
             origVal = defval
             unr = cc.IList(defnr).IUnr
-            If deployed > -1 Then
+            If primaryHqHisNr > -1 Then
                 If cc.AttackerRegime = game.Data.UnitObj(unr).Regime Then
                     unitGroup = game.Data.SFTypeObj(cc.IList(defnr).ISFType).UnitGroup
                     If unitGroup = 0 Or unitGroup = 4 Then
-                        H2 = game.Data.HistoricalUnitObj(deployed).GiveHisVarValue(22)
+                        H2 = game.Data.HistoricalUnitObj(primaryHqHisNr).GiveHisVarValue(22)
                     ElseIf unitGroup = 1 Or unitGroup = 6 Then
-                        H2 = game.Data.HistoricalUnitObj(deployed).GiveHisVarValue(23)
+                        H2 = game.Data.HistoricalUnitObj(primaryHqHisNr).GiveHisVarValue(23)
                     ElseIf unitGroup = 2 Or unitGroup = 3 Then
-                        H2 = game.Data.HistoricalUnitObj(deployed).GiveHisVarValue(24)
+                        H2 = game.Data.HistoricalUnitObj(primaryHqHisNr).GiveHisVarValue(24)
                     End If
                 End If
 
                 If cc.DefenderRegime = game.Data.UnitObj(unr).Regime Then
                     unitGroup = game.Data.SFTypeObj(cc.IList(defnr).ISFType).UnitGroup
                     If unitGroup = 0 Or unitGroup = 4 Then
-                        H2 = game.Data.HistoricalUnitObj(deployed).GiveHisVarValue(25)
+                        H2 = game.Data.HistoricalUnitObj(primaryHqHisNr).GiveHisVarValue(25)
                     ElseIf unitGroup = 1 Or unitGroup = 6 Then
-                        H2 = game.Data.HistoricalUnitObj(deployed).GiveHisVarValue(26)
+                        H2 = game.Data.HistoricalUnitObj(primaryHqHisNr).GiveHisVarValue(26)
                     ElseIf unitGroup = 2 Or unitGroup = 3 Then
-                        H2 = game.Data.HistoricalUnitObj(deployed).GiveHisVarValue(27)
+                        H2 = game.Data.HistoricalUnitObj(primaryHqHisNr).GiveHisVarValue(27)
                     End If
                 End If
 
-                H2 = game.Data.HistoricalUnitObj(deployed).GiveHisVarValue(40)
+                H2 = game.Data.HistoricalUnitObj(primaryHqHisNr).GiveHisVarValue(40)
                 ' Stance 4 wipes out defval on 20% of calls.
                 If H2 = 4 AndAlso DrawMod.RandyNumber.Next(0, 1000) < 200 Then
                     defval = 0
@@ -448,12 +448,12 @@ Partial Public Class CustomCombatCalls
                 End If
 
                 localPTS = CInt(((defval - origVal) * 100) / origVal)
-                weight = otherBonusDef.FindNr(cc.IList(defnr).IAttacker, -1, 1, -1, -1, -1)
-                If weight <= -1 Then
+                bonusEntry = otherBonusDef.FindNr(cc.IList(defnr).IAttacker, -1, 1, -1, -1, -1)
+                If bonusEntry <= -1 Then
                     otherBonusDef.AddWeight(cc.IList(defnr).IAttacker, localPTS, 1, 1, 0, 0, 0, False, False, False)
                 Else
-                    otherBonusDef.Weight(weight) += localPTS
-                    otherBonusDef.Data1(weight) += 1
+                    otherBonusDef.Weight(bonusEntry) += localPTS
+                    otherBonusDef.Data1(bonusEntry) += 1
                 End If
             End If
         End If
@@ -479,8 +479,8 @@ Partial Public Class CustomCombatCalls
         Dim supression2 As Integer
         Dim suppressionOld As Integer
         Dim suppressionNew As Integer
-        Dim hexVal As Integer
-        Dim modificationHexType As Integer
+        Dim radLibVar As Integer
+        Dim radAmount As Integer
         Dim isf As Integer
         Dim id As Integer
 
@@ -497,16 +497,16 @@ Partial Public Class CustomCombatCalls
             End With
         End If
 
-        Dim riverbridge As Integer = 0
+        Dim breakthroughTech As Integer = 0
         If cc.IList(attnr).IAttacker = 1 Then
             ' Tech row 405 is read for the regime on the unit's own side.
-            riverbridge = CInt(Val(game.Data.StringListObj(slotRegimeTech).GetData2(0, 405, 1, game.Data.RegimeObj(cc.AttackerRegime).id, 2)))
+            breakthroughTech = CInt(Val(game.Data.StringListObj(slotRegimeTech).GetData2(0, 405, 1, game.Data.RegimeObj(cc.AttackerRegime).id, 2)))
         Else
-            riverbridge = CInt(Val(game.Data.StringListObj(slotRegimeTech).GetData2(0, 405, 1, game.Data.RegimeObj(cc.DefenderRegime).id, 2)))
+            breakthroughTech = CInt(Val(game.Data.StringListObj(slotRegimeTech).GetData2(0, 405, 1, game.Data.RegimeObj(cc.DefenderRegime).id, 2)))
         End If
 
 
-        If riverbridge > 0 Then 'waffenSS bonus
+        If breakthroughTech > 0 Then 'waffenSS bonus
             ' 5% chance that this unit breaks through in this round.
             If DrawMod.RandyNumber.Next(0, 100) < 5 Then
                 cc.IList(attnr).IBreakTrough = cc.CombatRound
@@ -514,14 +514,14 @@ Partial Public Class CustomCombatCalls
         End If
 
         isf = cc.IList(attnr).ISFType
-        modificationHexType = game.Data.SFTypeObj(isf).SFTypeVar(95)
+        radAmount = game.Data.SFTypeObj(isf).SFTypeVar(95)
         ' An ammo modifier below 1 scales the RAD down: 400 at 0.5 gives 200. Values of 1 or more
         ' leave it unchanged.
-        If cc.IList(attnr).ILisAmmoMod < 1 Then modificationHexType = CInt(modificationHexType * cc.IList(attnr).ILisAmmoMod)
-        If modificationHexType < 1 Then Return 0
+        If cc.IList(attnr).ILisAmmoMod < 1 Then radAmount = CInt(radAmount * cc.IList(attnr).ILisAmmoMod)
+        If radAmount < 1 Then Return 0
 
 
-        hexVal = game.Data.FindLibVar("rad", "SE_Data")
+        radLibVar = game.Data.FindLibVar("rad", "SE_Data")
         ' Scans a 9×9 box around the target. x wraps because MapWidth is the last index: with
         ' MapWidth 99, x 101 becomes 1 and x -2 becomes 98. Rows off the map are skipped.
         For x2 = cc.TargetX - 4 To cc.TargetX + 4
@@ -535,14 +535,14 @@ Partial Public Class CustomCombatCalls
                     i = game.HandyFunctionsObj.Distance(cc.TargetX, cc.TargetY, 0, x4, y4, 0, 5)
                     suppression = 0
                     If i < 5 Then
-                        If i = 0 Then suppression = modificationHexType
-                        If i = 1 Then suppression = CInt(modificationHexType / 4) 'per hex distance -75%
-                        If i = 2 Then suppression = CInt(modificationHexType / 16)
-                        If i = 3 Then suppression = CInt(modificationHexType / 64)
-                        If i = 4 Then suppression = CInt(modificationHexType / 256)
+                        If i = 0 Then suppression = radAmount
+                        If i = 1 Then suppression = CInt(radAmount / 4) 'per hex distance -75%
+                        If i = 2 Then suppression = CInt(radAmount / 16)
+                        If i = 3 Then suppression = CInt(radAmount / 64)
+                        If i = 4 Then suppression = CInt(radAmount / 256)
                     End If
                     If suppression > 0 Then
-                        suppressionOld = game.Data.MapObj(0).HexObj(x4, y4).GetHexLibVarValue(hexVal)
+                        suppressionOld = game.Data.MapObj(0).HexObj(x4, y4).GetHexLibVarValue(radLibVar)
                         suppressionNew = suppressionOld + suppression
 
                         ' The part that lifts the hex up to 1000 is added in full, and only the
@@ -576,16 +576,16 @@ Partial Public Class CustomCombatCalls
 
                         suppression += supression2
                         suppressionOld += suppression
-                        game.Data.MapObj(0).HexObj(x4, y4).SetHexLibVarValue(hexVal, suppressionOld)
+                        game.Data.MapObj(0).HexObj(x4, y4).SetHexLibVarValue(radLibVar, suppressionOld)
                     End If
                 End If
             Next
         Next
 
-        s9 = "Hex irradiated with " & modificationHexType.ToString & " RAD."
+        s9 = "Hex irradiated with " & radAmount.ToString & " RAD."
         ' Keeps the largest RAD seen in rememberRadPts.
-        If modificationHexType > rememberRadPts Then rememberRadPts = modificationHexType
-        Return modificationHexType
+        If radAmount > rememberRadPts Then rememberRadPts = radAmount
+        Return radAmount
 
     End Function
 
