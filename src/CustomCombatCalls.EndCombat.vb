@@ -576,25 +576,25 @@ Partial Public Class CustomCombatCalls
             dd = CInt(Val(game.Data.StringListObj(slotChar).GetData(0, winLeader, 15)))
         End If
 
-        Dim backupNr As Integer
+        Dim femaleVoiceSet As Integer
 
-        backupNr = 1
-        Dim rall As Random
+        femaleVoiceSet = 1
+        Dim femaleSetRandom As Random
         ' Seeding with winLeader fixes the female voice set (1 to 4) and the clip per leader, so a
         ' given leader always gets the same lines. Next excludes its upper bound: acknowledged
         ' runs 1-20, battlewon 1-10, battlelost 1-6, and the air clips 1-2.
-        rall = New Random(winLeader)
-        backupNr = rall.Next(1, 5)
+        femaleSetRandom = New Random(winLeader)
+        femaleVoiceSet = femaleSetRandom.Next(1, 5)
         If cc.dontUseSfx = False Then
             If cc.CombatType = 3 Then
                 If winLeader > -1 Then
-                    Dim numam As Random
+                    Dim ackRandom As Random
 
-                    numam = New Random(winLeader)
-                    chosenID = numam.Next(1, 21)
+                    ackRandom = New Random(winLeader)
+                    chosenID = ackRandom.Next(1, 21)
 
                     If dd = 2 Then
-                        bb = game.AppPath & "sound/voiceovers_female" & backupNr.ToString & "/acknowledged" & chosenID.ToString & ".ogg"
+                        bb = game.AppPath & "sound/voiceovers_female" & femaleVoiceSet.ToString & "/acknowledged" & chosenID.ToString & ".ogg"
                     Else
                         bb = game.AppPath & "sound/voiceovers/acknowledged" & chosenID.ToString & ".wav"
                     End If
@@ -628,18 +628,18 @@ Partial Public Class CustomCombatCalls
                     Next
 
                     If chosenE >= chosenID Then
-                        Dim numamair As Random
+                        Dim maydayRandom As Random
 
-                        numamair = New Random(winLeader)
-                        chosenID = numamair.Next(1, 3)
+                        maydayRandom = New Random(winLeader)
+                        chosenID = maydayRandom.Next(1, 3)
 
 
                         bb = game.AppPath & "sound/air/voiceovers/mayday" & chosenID.ToString & ".wav"
                     Else
-                        Dim numaial As Random
+                        Dim endMissionRandom As Random
 
-                        numaial = New Random(winLeader)
-                        chosenID = numaial.Next(1, 3)
+                        endMissionRandom = New Random(winLeader)
+                        chosenID = endMissionRandom.Next(1, 3)
 
 
                         bb = game.AppPath & "sound/air/voiceovers/endofmission" & chosenID.ToString & ".wav"
@@ -654,12 +654,12 @@ Partial Public Class CustomCombatCalls
 
 
                     If winLeader > -1 Then
-                        Dim raalm As Random
-                        raalm = New Random(winLeader)
-                        chosenID = raalm.Next(1, 11)
+                        Dim wonRandom As Random
+                        wonRandom = New Random(winLeader)
+                        chosenID = wonRandom.Next(1, 11)
 
                         If dd = 2 Then
-                            bb = game.AppPath & "sound/voiceovers_female" & backupNr.ToString & "/battlewon" & chosenID.ToString & ".ogg"
+                            bb = game.AppPath & "sound/voiceovers_female" & femaleVoiceSet.ToString & "/battlewon" & chosenID.ToString & ".ogg"
                         Else
                             bb = game.AppPath & "sound/voiceovers/battlewon" & chosenID.ToString & ".wav"
                         End If
@@ -671,11 +671,11 @@ Partial Public Class CustomCombatCalls
                 Else
                     If winLeader > -1 Then
 
-                        Dim bolaamo As Random
-                        bolaamo = New Random(winLeader)
-                        chosenID = bolaamo.Next(1, 7)
+                        Dim lostRandom As Random
+                        lostRandom = New Random(winLeader)
+                        chosenID = lostRandom.Next(1, 7)
                         If dd = 2 Then
-                            bb = game.AppPath & "sound/voiceovers_female" & backupNr.ToString & "/battlelost" & chosenID.ToString & ".ogg"
+                            bb = game.AppPath & "sound/voiceovers_female" & femaleVoiceSet.ToString & "/battlelost" & chosenID.ToString & ".ogg"
                         Else
                             bb = game.AppPath & "sound/voiceovers/battlelost" & chosenID.ToString & ".wav"
                         End If
@@ -693,7 +693,7 @@ Partial Public Class CustomCombatCalls
         Dim slotCorpusH As Integer, slotAdditiveM As Integer
         Dim slotExtraM As Integer, slotExtraH As Integer
 
-        Dim chosenID As Integer, chosendd As Integer
+        Dim sfIdx As Integer, combatUnitNr As Integer
         Dim sfType As Integer, pm As Integer
 
         ' These six SF type variables sit at fixed offsets from RuleVar(407). The M slots hold an
@@ -709,36 +709,36 @@ Partial Public Class CustomCombatCalls
 
         For cc_i = 0 To cc.UCounter
             If cc.UList(cc_i).UDead = 0 Then
-                chosendd = cc.UList(cc_i).UNr
+                combatUnitNr = cc.UList(cc_i).UNr
 
-                Dim simpol As SimpleList
-                simpol = New SimpleList
+                Dim itemLimits As SimpleList
+                itemLimits = New SimpleList
 
-                For cc_count = 0 To game.Data.UnitObj(chosendd).SFCount
-                    chosenID = game.Data.UnitObj(chosendd).SFList(cc_count)
-                    sfType = game.Data.SFObj(chosenID).Type
+                For cc_count = 0 To game.Data.UnitObj(combatUnitNr).SFCount
+                    sfIdx = game.Data.UnitObj(combatUnitNr).SFList(cc_count)
+                    sfType = game.Data.SFObj(sfIdx).Type
                     ' Each item id is weighted by its amount times the subformation's Qty.
                     If game.Data.SFTypeObj(sfType).SFTypeVar(slotAdditiveH) > 0 Then
-                        simpol.AddWeight(game.Data.SFTypeObj(sfType).SFTypeVar(slotAdditiveM), game.Data.SFTypeObj(sfType).SFTypeVar(slotAdditiveH) * game.Data.SFObj(chosenID).Qty, 0, 0, 0, 0, 0, True, False, False)
+                        itemLimits.AddWeight(game.Data.SFTypeObj(sfType).SFTypeVar(slotAdditiveM), game.Data.SFTypeObj(sfType).SFTypeVar(slotAdditiveH) * game.Data.SFObj(sfIdx).Qty, 0, 0, 0, 0, 0, True, False, False)
                     End If
                     If game.Data.SFTypeObj(sfType).SFTypeVar(slotCorpusH) > 0 Then
-                        simpol.AddWeight(game.Data.SFTypeObj(sfType).SFTypeVar(slotCorpusM), game.Data.SFTypeObj(sfType).SFTypeVar(slotCorpusH) * game.Data.SFObj(chosenID).Qty, 0, 0, 0, 0, 0, True, False, False)
+                        itemLimits.AddWeight(game.Data.SFTypeObj(sfType).SFTypeVar(slotCorpusM), game.Data.SFTypeObj(sfType).SFTypeVar(slotCorpusH) * game.Data.SFObj(sfIdx).Qty, 0, 0, 0, 0, 0, True, False, False)
                     End If
                     If game.Data.SFTypeObj(sfType).SFTypeVar(slotExtraH) > 0 Then
-                        simpol.AddWeight(game.Data.SFTypeObj(sfType).SFTypeVar(slotExtraM), game.Data.SFTypeObj(sfType).SFTypeVar(slotExtraH) * game.Data.SFObj(chosenID).Qty, 0, 0, 0, 0, 0, True, False, False)
+                        itemLimits.AddWeight(game.Data.SFTypeObj(sfType).SFTypeVar(slotExtraM), game.Data.SFTypeObj(sfType).SFTypeVar(slotExtraH) * game.Data.SFObj(sfIdx).Qty, 0, 0, 0, 0, 0, True, False, False)
                     End If
                 Next
 
-                If game.Data.UnitObj(chosendd).Historical > -1 Then
+                If game.Data.UnitObj(combatUnitNr).Historical > -1 Then
                     ' For units with a historical entry of type below 8, any item weight above
-                    ' simpol's figure for that id is lowered to it.
-                    If game.Data.HistoricalUnitObj(game.Data.UnitObj(chosendd).Historical).Type < 8 Then
-                        For cc_count = 0 To game.Data.UnitObj(chosendd).items.list.Counter
+                    ' itemLimits's figure for that id is lowered to it.
+                    If game.Data.HistoricalUnitObj(game.Data.UnitObj(combatUnitNr).Historical).Type < 8 Then
+                        For cc_count = 0 To game.Data.UnitObj(combatUnitNr).items.list.Counter
 
-                            pm = simpol.FindWeight(game.Data.UnitObj(chosendd).items.list.Id(cc_count), -1, -1, -1, -1, -1)
+                            pm = itemLimits.FindWeight(game.Data.UnitObj(combatUnitNr).items.list.Id(cc_count), -1, -1, -1, -1, -1)
 
-                            If game.Data.UnitObj(chosendd).items.list.Weight(cc_count) > pm Then
-                                game.Data.UnitObj(chosendd).items.list.Weight(cc_count) = pm
+                            If game.Data.UnitObj(combatUnitNr).items.list.Weight(cc_count) > pm Then
+                                game.Data.UnitObj(combatUnitNr).items.list.Weight(cc_count) = pm
                             End If
 
                         Next
@@ -749,31 +749,31 @@ Partial Public Class CustomCombatCalls
             End If
         Next
 
-        Dim slotUnitFeat As Integer
+        Dim highestFeatNr As Integer
 
         If slotUnitFeats > -1 Then
 
-            Dim cx As Integer
+            Dim unitHis As Integer
 
 
-            slotUnitFeat = game.Data.StringListObj(slotUnitFeats).GetHighestValue(0, False)
+            highestFeatNr = game.Data.StringListObj(slotUnitFeats).GetHighestValue(0, False)
 
             For cc_i = 0 To cc.UCounter
-                chosendd = cc.UList(cc_i).UNr
+                combatUnitNr = cc.UList(cc_i).UNr
 
-                cx = game.Data.UnitObj(chosendd).Historical
+                unitHis = game.Data.UnitObj(combatUnitNr).Historical
 
                 For cc_count = 0 To cc.ICounter
-                    If cc.IList(cc_count).IUnr = chosendd Then
+                    If cc.IList(cc_count).IUnr = combatUnitNr Then
                         If IsNothing(cc.IList(cc_count).IunitFeat) = False Then
                             If cc.IList(cc_count).IunitFeatStart > 0 And cc.IList(cc_count).IunitFeat.Counter > -1 Then
                                 ' A feat counts as lost when its first id is below 1, it has a
                                 ' death round, the item capitulated or IKilled is positive.
                                 ' Historical var 100 + the start slot then drops by one.
                                 If cc.IList(cc_count).IunitFeat.Id(0) < 1 Or cc.IList(cc_count).IunitFeatDeadRound > 0 Or cc.IList(cc_count).ICapitulate Or cc.IList(cc_count).IKilled > 0 Then
-                                    pm = game.Data.HistoricalUnitObj(cx).GiveHisVarValue(100 + cc.IList(cc_count).IunitFeatStart)
+                                    pm = game.Data.HistoricalUnitObj(unitHis).GiveHisVarValue(100 + cc.IList(cc_count).IunitFeatStart)
                                     pm = pm - 1
-                                    game.Data.HistoricalUnitObj(cx).SetHisVarValue(100 + cc.IList(cc_count).IunitFeatStart, pm)
+                                    game.Data.HistoricalUnitObj(unitHis).SetHisVarValue(100 + cc.IList(cc_count).IunitFeatStart, pm)
                                 End If
                             End If
                         End If
@@ -788,12 +788,12 @@ Partial Public Class CustomCombatCalls
             game.EventRelatedObj.Helper_RemoveExcessUnitFeats(cc.UList(cc_i).UNr)
         Next
 
-        Dim modSize As Integer, sizeLevel As Integer
-        Dim cachedC As Integer, cachedA As Integer, cachedPop As Integer, doCorpus As Integer, cachedworker As Integer
+        Dim modelNr As Integer, sizeLevel As Integer
+        Dim cachedC As Integer, cachedA As Integer, cachedPop As Integer, targetValue As Integer, growthStep As Integer
 
         For cc_i = 0 To MODL.Counter
-            modSize = MODL.Id(cc_i)
-            If modSize > 0 Then
+            modelNr = MODL.Id(cc_i)
+            If modelNr > 0 Then
                 ' The square root of the weight, capped at 10, is the number of growth steps.
                 ' Example: a weight of 30 gives 5 steps.
                 sizeLevel = CInt(Math.Sqrt(MODL.Weight(cc_i)))
@@ -801,18 +801,18 @@ Partial Public Class CustomCombatCalls
                     sizeLevel = 10
                 End If
                 If sizeLevel > 0 Then
-                    cachedC = CInt(Val(game.Data.StringListObj(slotModelsClean).GetData2(0, modSize, 1, 7, 2)))
-                    cachedA = CInt(Val(game.Data.StringListObj(slotModelsAdditive).GetData2(0, modSize, 1, 7, 2)))
-                    cachedPop = CInt(Val(game.Data.StringListObj(slotModels).GetData(0, modSize, 4)))
+                    cachedC = CInt(Val(game.Data.StringListObj(slotModelsClean).GetData2(0, modelNr, 1, 7, 2)))
+                    cachedA = CInt(Val(game.Data.StringListObj(slotModelsAdditive).GetData2(0, modelNr, 1, 7, 2)))
+                    cachedPop = CInt(Val(game.Data.StringListObj(slotModels).GetData(0, modelNr, 4)))
 
                     ' The target is 120 plus 10 per column 4 value. In each step a gap over 40
                     ' always adds 1. A gap of 1 to 40 needs two rolls, each below the gap, so the
                     ' chance is (gap/40) squared. Example: a gap of 20 gives 25%. Clean and
                     ' additive values always rise together.
-                    doCorpus = 120 + (cachedPop * 10)
+                    targetValue = 120 + (cachedPop * 10)
 
-                    For cachedworker = 1 To sizeLevel
-                        cc_count = doCorpus - cachedC
+                    For growthStep = 1 To sizeLevel
+                        cc_count = targetValue - cachedC
                         If cc_count > 40 Then
                             cachedC = cachedC + 1
                             cachedA = cachedA + 1
@@ -825,8 +825,8 @@ Partial Public Class CustomCombatCalls
                             End If
                         End If
                     Next
-                    game.Data.StringListObj(slotModelsClean).SetData2(0, modSize, 1, 7, 2, cachedC, False)
-                    game.Data.StringListObj(slotModelsAdditive).SetData2(0, modSize, 1, 7, 2, cachedA, False)
+                    game.Data.StringListObj(slotModelsClean).SetData2(0, modelNr, 1, 7, 2, cachedC, False)
+                    game.Data.StringListObj(slotModelsAdditive).SetData2(0, modelNr, 1, 7, 2, cachedA, False)
                 End If
             End If
         Next
