@@ -16,7 +16,7 @@ Partial Public Class CustomCombatCalls
 
         Dim hisid As Integer = -1
         Dim his_personID As Integer
-        Dim ahisp As Integer
+        Dim superiorHqUnit As Integer
         Dim hqcomm As Boolean
         Dim corpscomm As Boolean
         Dim hqPersonID As Integer
@@ -43,7 +43,7 @@ Partial Public Class CustomCombatCalls
         hqUnit = -1
         hqcomm = False
         corpscomm = False
-        ahisp = -1
+        superiorHqUnit = -1
 
         'Make sure no hq checks are done in this case:
         If cc.CombatType2 = 16 Or cc.CombatType = 13 Or cc.CombatType = 5 Then
@@ -73,9 +73,9 @@ Partial Public Class CustomCombatCalls
         If hqPersonID > 0 Then
             ' The unit is itself an HQ with a person, so its superior becomes the corps
             ' candidate and both levels can be checked.
-            ahisp = game.Data.UnitObj(hqUnit).HQ
-            If ahisp > -1 Then
-                corpsUnit = ahisp
+            superiorHqUnit = game.Data.UnitObj(hqUnit).HQ
+            If superiorHqUnit > -1 Then
+                corpsUnit = superiorHqUnit
                 corpsHis = game.Data.UnitObj(corpsUnit).Historical
                 corpsPersonID = game.Data.HistoricalUnitObj(corpsHis).ID
             End If
@@ -123,13 +123,13 @@ Partial Public Class CustomCombatCalls
         Dim persSfx As Integer
         Dim locID As Integer
         Dim regimeID As Integer
-        Dim locTo As Integer
-        Dim country_x1 As Integer
+        Dim capitalLoc As Integer
+        Dim capitalLocId As Integer
         Dim lockID As Integer
         Dim stateID As Integer
-        Dim lock1 As Integer
+        Dim deathBar As Integer
         Dim locLeaderRow As Integer
-        Dim state As Integer
+        Dim leaderRoll As Integer
         Dim locLeader As Integer
         Dim leaderCommand As Integer
         Dim leader_id As Integer
@@ -352,8 +352,8 @@ Partial Public Class CustomCombatCalls
             locID = game.Data.MapObj(0).HexObj(cc.TargetX, cc.TargetY).Location
             If locID > -1 Then
                 lockID = game.Data.LocObj(locID).ID
-                country_x1 = Val(game.Data.StringListObj(slotRegimes).GetData(0, regid, 12))
-                locTo = game.HandyFunctionsObj.GetLocationByID(country_x1)
+                capitalLocId = Val(game.Data.StringListObj(slotRegimes).GetData(0, regid, 12))
+                capitalLoc = game.HandyFunctionsObj.GetLocationByID(capitalLocId)
                 ' Zone row whose column 6 is the location ID, returning column 0. Leaders with
                 ' role 10 tied to that value are then checked.
                 stateID = game.Data.StringListObj(slotZones).GetData(6, lockID, 0)
@@ -362,11 +362,11 @@ Partial Public Class CustomCombatCalls
                     locLeaderRow = game.Data.StringListObj(slotLeaders).FindRow(0, locLeader)
                     ' There is no chance roll at this level; every matching leader tied to the
                     ' lost location rolls skill against the bar.
-                    state = game.EventRelatedObj.CheckHardcoded_SkillRoll(locLeader, 10, False, 0, True, False, False, False, False) 'how many dice should be rolled
+                    leaderRoll = game.EventRelatedObj.CheckHardcoded_SkillRoll(locLeader, 10, False, 0, True, False, False, False, False) 'how many dice should be rolled
 
                     SL.AddWeight(locLeader, 1, 10, 0, 0, 0, 0, True, True, False)
-                    lock1 = DrawMod.RandyNumber.Next(0, randomizedDiff) + 70
-                    If state < lock1 Then
+                    deathBar = DrawMod.RandyNumber.Next(0, randomizedDiff) + 70
+                    If leaderRoll < deathBar Then
                         'start writing back into the leaderlist, killing that leader
                         sl_BF = game.Data.StringListObj(slotLeaders).GetData(0, locLeader, 3)
                         sl_master = game.Data.StringListObj(slotLeaders).GetData(0, locLeader, 4)
@@ -400,7 +400,7 @@ Partial Public Class CustomCombatCalls
                 ' The lost location equals the one in column 12 of the regime row, which the
                 ' message calls the capital. Every leader of the regime with role 5 or 6 then
                 ' rolls.
-                If locTo = locID Then
+                If capitalLoc = locID Then
                     'HQ leader check:
                     For i = 0 To game.Data.StringListObj(slotLeaders).Length
                         ' Val gives 0 for an empty or non-numeric cell, so such rows never
@@ -412,11 +412,11 @@ Partial Public Class CustomCombatCalls
                             If leaderCommand = 5 Or leaderCommand = 6 Then
                                 leader_id = Val(game.Data.StringListObj(slotLeaders).Data(i, 0))
                                 persRow = game.Data.StringListObj(slotLeaders).FindRow(0, leader_id)
-                                state = game.EventRelatedObj.CheckHardcoded_SkillRoll(leader_id, 10, False, 0, True, False, False, False, False) 'how many dice should be rolled
+                                leaderRoll = game.EventRelatedObj.CheckHardcoded_SkillRoll(leader_id, 10, False, 0, True, False, False, False, False) 'how many dice should be rolled
 
                                 SL.AddWeight(leader_id, 1, 10, 0, 0, 0, 0, True, True, False)
-                                lock1 = DrawMod.RandyNumber.Next(0, randomizedDiff) + 70
-                                If state < lock1 Then
+                                deathBar = DrawMod.RandyNumber.Next(0, randomizedDiff) + 70
+                                If leaderRoll < deathBar Then
                                     'start writing back into the leaderlist, killing that leader
                                     sl_BF = game.Data.StringListObj(slotLeaders).GetData(0, leader_id, 3)
                                     sl_master = game.Data.StringListObj(slotLeaders).GetData(0, leader_id, 4)
@@ -494,18 +494,18 @@ Partial Public Class CustomCombatCalls
     Public Sub PreCombatCall(ByRef cc As CombatClass, ByVal game As GameClass)
         Dim ut As Integer
         Dim x As Integer
-        Dim ui As Integer
+        Dim defHistorical As Integer
         Dim numb As Integer
-        Dim distance As Integer
+        Dim rdnGain As Integer
         Dim units As Integer
         Dim hisp As Integer
         Dim uF As Integer
         Dim ufeat As SimpleList
-        Dim maxHisp As Integer
-        Dim uiD1Cost As Integer
+        Dim maxFeatNr As Integer
+        Dim featUnitGroup As Integer
         Dim uiD2Max As Integer
         Dim uiD2MaxQ As Integer
-        Dim assignFeat As Integer
+        Dim drawWeight As Integer
         Dim assign3(,,) As Integer
         Dim combiCounter As Integer
         Dim combiD2Max As Integer
@@ -515,15 +515,15 @@ Partial Public Class CustomCombatCalls
         Dim waitingList As SimpleList
         Dim newAssign As Integer
         Dim featQty As Integer
-        Dim combiID As Integer
+        Dim starterNr As Integer
 
         For ut = 0 To cc.UCounter
             x = cc.UList(ut).UNr
             ' Defenders with historical type 8 or higher get UCanRetreat set to off-map (-1,
             ' -1), so they cannot retreat.
             If cc.UList(ut).Uattacker = 0 Then 'only the defenders
-                ui = game.Data.UnitObj(x).Historical
-                If game.Data.HistoricalUnitObj(ui).Type >= 8 Then
+                defHistorical = game.Data.UnitObj(x).Historical
+                If game.Data.HistoricalUnitObj(defHistorical).Type >= 8 Then
                     cc.UList(ut).UCanRetreat.x = -1
                     cc.UList(ut).UCanRetreat.y = -1
                     cc.UList(ut).UCanRetreat.onmap = False
@@ -555,11 +555,11 @@ Partial Public Class CustomCombatCalls
                             ' so (50 - 20) / 2 = 15 and the new IRdn is 35. CInt rounds halves
                             ' to even, so 7 / 2 gives 4 and 5 / 2 gives 2. A SupplyConsume at
                             ' or below IRdn gives no change, and readiness is never lowered.
-                            distance = System.Math.Min(game.Data.UnitObj(cc.IList(x).IUnr).SupplyConsume, 50) - cc.IList(x).IRdn
+                            rdnGain = System.Math.Min(game.Data.UnitObj(cc.IList(x).IUnr).SupplyConsume, 50) - cc.IList(x).IRdn
 
-                            distance = CInt(distance / 2)
-                            If distance > 0 Then
-                                cc.IList(x).IRdn += distance
+                            rdnGain = CInt(rdnGain / 2)
+                            If rdnGain > 0 Then
+                                cc.IList(x).IRdn += rdnGain
                                 If cc.IList(x).IRdn > 50 Then
                                     cc.IList(x).IRdn = 50
                                 End If
@@ -575,24 +575,24 @@ Partial Public Class CustomCombatCalls
         If slotUnitFeats > -1 Then
             ' Feature i is read from his var 100 + i, so the loop covers every feature number
             ' up to the highest in column 0.
-            maxHisp = game.Data.StringListObj(slotUnitFeats).GetHighestValue(0, False)
+            maxFeatNr = game.Data.StringListObj(slotUnitFeats).GetHighestValue(0, False)
             For x = 0 To cc.UCounter
                 units = cc.UList(x).UNr
                 hisp = game.Data.UnitObj(units).Historical
 
                 'make a list of unit features
                 ufeat = New SimpleList
-                For uF = 101 To 100 + maxHisp 'we only give plus features: this includes leader features
+                For uF = 101 To 100 + maxFeatNr 'we only give plus features: this includes leader features
                     numb = 0
                     If hisp > -1 Then numb = game.Data.HistoricalUnitObj(hisp).GiveHisVarValue(uF)
 
                     If numb > 0 Then
                         ' Data1 (column 11) is matched against the SF type's UnitGroup later,
                         ' and -1 matches any group. The weight holds the quantity.
-                        uiD1Cost = Val(game.Data.StringListObj(slotUnitFeats).GetData(0, uF - 100, 11))
+                        featUnitGroup = Val(game.Data.StringListObj(slotUnitFeats).GetData(0, uF - 100, 11))
                         uiD2Max = Val(game.Data.StringListObj(slotUnitFeats).GetData(0, uF - 100, 13))
 
-                        ufeat.Add(uF - 100, numb, uiD1Cost, uiD2Max, 0, 0, 0, True, False)
+                        ufeat.Add(uF - 100, numb, featUnitGroup, uiD2Max, 0, 0, 0, True, False)
                         ' uiD2MaxQ is never reset between units, so assign3 is sized for the
                         ' largest quantity seen so far.
                         If numb > uiD2MaxQ Then
@@ -626,11 +626,11 @@ Partial Public Class CustomCombatCalls
                                 ' unit group. Back-bench types with ArtRange below 1 get a
                                 ' tenth. Example: attack 45 gives CInt(4.5) = 4, and the
                                 ' waiting list weight becomes 40.
-                                assignFeat = game.Data.SFTypeObj(cc.IList(nn).ISFType).AttackPower(game.Data.SFTypeObj(cc.IList(nn).ISFType).UnitGroup)
+                                drawWeight = game.Data.SFTypeObj(cc.IList(nn).ISFType).AttackPower(game.Data.SFTypeObj(cc.IList(nn).ISFType).UnitGroup)
 
 
                                 If game.Data.SFTypeObj(cc.IList(nn).ISFType).ArtRange < 1 And game.Data.SFTypeObj(cc.IList(nn).ISFType).BackBench = True Then
-                                    assignFeat = CInt(assignFeat / 10)
+                                    drawWeight = CInt(drawWeight / 10)
                                 End If
 
                                 atAssignW = 0
@@ -646,7 +646,7 @@ Partial Public Class CustomCombatCalls
                                     atAssignW = 1
                                 End If
                                 If atAssignW = 0 Then
-                                    waitingList.Add(nn, 10 * assignFeat, 0, 0, 0, 0, 0, True, False)
+                                    waitingList.Add(nn, 10 * drawWeight, 0, 0, 0, 0, 0, True, False)
                                 End If
                             End If
                         Next
@@ -689,14 +689,14 @@ Partial Public Class CustomCombatCalls
                             If cc.IList(nn).IUnr = units AndAlso (ufeat.Data1(uF) = -1 Or ufeat.Data1(uF) = game.Data.SFTypeObj(cc.IList(nn).ISFType).UnitGroup) _
                                AndAlso cc.IList(nn).IunitFeat.FindNr(ufeat.Id(uF), -1, -1, -1, -1, -1) = -1 Then
 
-                                assignFeat = game.Data.SFTypeObj(cc.IList(nn).ISFType).AttackPower(game.Data.SFTypeObj(cc.IList(nn).ISFType).UnitGroup)
+                                drawWeight = game.Data.SFTypeObj(cc.IList(nn).ISFType).AttackPower(game.Data.SFTypeObj(cc.IList(nn).ISFType).UnitGroup)
 
                                 If game.Data.SFTypeObj(cc.IList(nn).ISFType).ArtRange < 1 And game.Data.SFTypeObj(cc.IList(nn).ISFType).BackBench = True Then
-                                    assignFeat = CInt(assignFeat / 10)
+                                    drawWeight = CInt(drawWeight / 10)
                                 End If
 
                                 If cc.IList(nn).IunitFeat.Counter <= 3 Then
-                                    waitingList.Add(nn, 10 * assignFeat, 0, 0, 0, 0, 0, True, False)
+                                    waitingList.Add(nn, 10 * drawWeight, 0, 0, 0, 0, 0, True, False)
                                 End If
                             End If
                         Next
@@ -716,7 +716,7 @@ Partial Public Class CustomCombatCalls
                                     ' An empty waiting list returns -1, so the remaining draws
                                     ' for this feature hand out nothing.
                                     If newAssign > -1 Then
-                                        combiID = assign3(uF, featQty, 1)
+                                        starterNr = assign3(uF, featQty, 1)
                                         If IsNothing(cc.IList(newAssign).IunitFeat) Then
                                             cc.IList(newAssign).IunitFeat = New SimpleList
                                         End If
@@ -724,7 +724,7 @@ Partial Public Class CustomCombatCalls
                                         ' The third field holds the recorded starter's IID
                                         ' rather than the receiver's own, which links the
                                         ' extra SF to that starter.
-                                        cc.IList(newAssign).IunitFeat.Add(ufeat.Id(uF), 1, cc.IList(combiID).IID, 0, 0, 0, 0, True, False)
+                                        cc.IList(newAssign).IunitFeat.Add(ufeat.Id(uF), 1, cc.IList(starterNr).IID, 0, 0, 0, 0, True, False)
                                         waitingList.Remove(newAssign)
                                     End If
                                 Next
