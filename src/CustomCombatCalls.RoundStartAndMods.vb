@@ -11,11 +11,11 @@ Partial Public Class CustomCombatCalls
 
         'Dim aircraft effectiveness
         Dim h4 As Integer
-        Dim airattacksnr As Integer = -1
-        Dim airdefensenr As Integer = -1
+        Dim topCorpsHisId As Integer = -1
+        Dim ownHisId As Integer = -1
 
-        'Dim Lahti dimens
-        Dim lahti As Integer = -1
+        'Dim topHqHisId dimens
+        Dim topHqHisId As Integer = -1
 
         'Dim individuals as counters
         Dim i, i2, i3 As Integer
@@ -27,10 +27,10 @@ Partial Public Class CustomCombatCalls
         Dim SL As New SimpleList
         Dim SL0r As Integer
         Dim SL0c As Integer
-        Dim currentRowFeature, currentRowBehaviour, hitond1, hitond2, hitond3, hitond4, th11, iu, th2 As Integer
+        Dim currentRowFeature, currentRowBehaviour, attackModeFlag, defenseModeFlag, phaseCode, targetUnitGroup, th11, effectCode, th2 As Integer
         Dim currentNameFeature As String
         Dim th1 As String
-        Dim DimEffect, dimca As Boolean
+        Dim applyEffect, individualOut As Boolean
         Dim featNr As Integer
 
 
@@ -50,11 +50,11 @@ Partial Public Class CustomCombatCalls
                 historicalId = game.Data.UnitObj(unitnr).Historical
                 regimeId = game.Data.RegimeObj(game.Data.UnitObj(cc.IList(individualCounter).IUnr).Regime).id
                 If historicalId > -1 Then
-                    airdefensenr = game.Data.HistoricalUnitObj(historicalId).ID
+                    ownHisId = game.Data.HistoricalUnitObj(historicalId).ID
                 End If
 
-                lahti = -1
-                airattacksnr = -1
+                topHqHisId = -1
+                topCorpsHisId = -1
                 Dim ILoop1 As Integer = unitnr
                 While ILoop1 > -1
                     historicalId = game.Data.UnitObj(ILoop1).Historical
@@ -64,9 +64,9 @@ Partial Public Class CustomCombatCalls
                     If game.Data.UnitObj(ILoop1).IsHQ = True Then
                         'if so, set BHQ for that civ
                         If game.Data.HistoricalUnitObj(historicalId).Type = 8 Then
-                            airattacksnr = game.Data.HistoricalUnitObj(historicalId).ID
+                            topCorpsHisId = game.Data.HistoricalUnitObj(historicalId).ID
                         ElseIf game.Data.HistoricalUnitObj(historicalId).Type >= 5 Then
-                            lahti = game.Data.HistoricalUnitObj(historicalId).ID
+                            topHqHisId = game.Data.HistoricalUnitObj(historicalId).ID
                         End If
                     End If
                     'loop up the chain of command until there is no HQ unit left
@@ -74,8 +74,8 @@ Partial Public Class CustomCombatCalls
                 End While
 
                 'Some counters to keep count of number of individuals; for later averaging
-                fx1 = game.EventRelatedObj.Helper_GetCharacterId(regimeId, 3, lahti, -1, slotChar)
-                fx2 = game.EventRelatedObj.Helper_GetCharacterId(regimeId, 4, airattacksnr, -1, slotChar)
+                fx1 = game.EventRelatedObj.Helper_GetCharacterId(regimeId, 3, topHqHisId, -1, slotChar)
+                fx2 = game.EventRelatedObj.Helper_GetCharacterId(regimeId, 4, topCorpsHisId, -1, slotChar)
 
                 ' Only individuals of the regime whose turn it is feed the averages, the unit-type
                 ' counts and the speaker list.
@@ -158,44 +158,44 @@ Partial Public Class CustomCombatCalls
 
                         'loop statlist unitfeatures
                         For n = 0 To game.Data.StringListObj(slotBehaviour).Length
-                            iu = Val(game.Data.StringListObj(slotBehaviour).Data(n, 0))
+                            effectCode = Val(game.Data.StringListObj(slotBehaviour).Data(n, 0))
                             currentRowBehaviour = Val(game.Data.StringListObj(slotBehaviour).Data(n, 1))
                             'is it this feature?
                             If currentRowBehaviour = currentRowFeature Then
-                                hitond1 = Val(game.Data.StringListObj(slotBehaviour).Data(n, 3))
-                                hitond2 = Val(game.Data.StringListObj(slotBehaviour).Data(n, 4))
-                                hitond3 = Val(game.Data.StringListObj(slotBehaviour).Data(n, 5))
-                                hitond4 = Val(game.Data.StringListObj(slotBehaviour).Data(n, 6))
+                                attackModeFlag = Val(game.Data.StringListObj(slotBehaviour).Data(n, 3))
+                                defenseModeFlag = Val(game.Data.StringListObj(slotBehaviour).Data(n, 4))
+                                phaseCode = Val(game.Data.StringListObj(slotBehaviour).Data(n, 5))
+                                targetUnitGroup = Val(game.Data.StringListObj(slotBehaviour).Data(n, 6))
                                 th11 = Val(game.Data.StringListObj(slotBehaviour).Data(n, 7))
                                 th1 = game.Data.StringListObj(slotBehaviour).Data(n, th2)
                                 fx2 = Val(game.Data.StringListObj(slotBehaviour).Data(n, 8))
                                 fx3 = Val(game.Data.StringListObj(slotBehaviour).Data(n, 9))
-                                DimEffect = False
+                                applyEffect = False
 
                                 'the unit feats which have effect DURING a combatround
 
 
                                 'check whether reasons present to continue with effects of this particular feature
-                                If cc.CombatType = 1 And hitond1 = 1 Then DimEffect = True
-                                If cc.CombatType = 3 And hitond2 = 1 Then DimEffect = True
-                                If hitond2 = 1 And cc.game.Data.SFTypeObj(cc.IList(individualCounter).ISFType).ArtRange > 0 Then DimEffect = True
+                                If cc.CombatType = 1 And attackModeFlag = 1 Then applyEffect = True
+                                If cc.CombatType = 3 And defenseModeFlag = 1 Then applyEffect = True
+                                If defenseModeFlag = 1 And cc.game.Data.SFTypeObj(cc.IList(individualCounter).ISFType).ArtRange > 0 Then applyEffect = True
                                 ' Column 5 must be 11 for effects that act during a round. Any
                                 ' other value cancels the combat-type matches above.
-                                If hitond3 <> 11 Then DimEffect = False
-                                dimca = False
-                                If cc.IList(individualCounter).IRetreat > 0 Then dimca = True
-                                If cc.IList(individualCounter).IKilled > 0 Then dimca = True
-                                If cc.IList(individualCounter).IRetreated > 0 Then dimca = True
-                                If dimca = True Then DimEffect = False
+                                If phaseCode <> 11 Then applyEffect = False
+                                individualOut = False
+                                If cc.IList(individualCounter).IRetreat > 0 Then individualOut = True
+                                If cc.IList(individualCounter).IKilled > 0 Then individualOut = True
+                                If cc.IList(individualCounter).IRetreated > 0 Then individualOut = True
+                                If individualOut = True Then applyEffect = False
 
-                                If DimEffect = True Then
+                                If applyEffect = True Then
 
 
 
                                     ' Applies to defenders only. It restores entrenchment toward
                                     ' the SF's current entrenchment by at most fx2 points, e.g.
                                     ' target 40, now 25 and fx2 10 give +10.
-                                    If iu = 17 AndAlso cc.IList(individualCounter).IAttacker <> 1 Then 'this is Digging In
+                                    If effectCode = 17 AndAlso cc.IList(individualCounter).IAttacker <> 1 Then 'this is Digging In
                                         fx1 = game.Data.SFObj(cc.IList(individualCounter).ISFNr).CurrentEntrench
                                         i2 = cc.IList(individualCounter).IEntrench
                                         i = fx1 - i2
@@ -206,7 +206,7 @@ Partial Public Class CustomCombatCalls
                                         End If
                                     End If
 
-                                    If iu = 26 Then 'Breakthrough
+                                    If effectCode = 26 Then 'Breakthrough
                                         i2 = cc.IList(individualCounter).IBreakTrough
                                         ' Only one breakthrough per individual: the round number
                                         ' is stored, and a stored value of 1 or more blocks
@@ -226,7 +226,7 @@ Partial Public Class CustomCombatCalls
 
                                     End If
 
-                                    If iu = 22 Then 'Morale restoration
+                                    If effectCode = 22 Then 'Morale restoration
                                         fx1 = game.Data.SFObj(cc.IList(individualCounter).ISFNr).Mor
                                         i2 = cc.IList(individualCounter).IMor
                                         i = fx1 - i2
@@ -241,7 +241,7 @@ Partial Public Class CustomCombatCalls
                                     End If
 
 
-                                    If iu = 5 Then 'Readiness restoration (doctrines)
+                                    If effectCode = 5 Then 'Readiness restoration (doctrines)
                                         fx1 = game.Data.SFObj(cc.IList(individualCounter).ISFNr).Rdn
                                         i2 = cc.IList(individualCounter).IRdn
                                         i = fx1 - i2
@@ -253,7 +253,7 @@ Partial Public Class CustomCombatCalls
                                     End If
 
                                     'DISCIPLINE effects due to Lead by Example feat
-                                    If iu = 29 And cc.UList(cc.IList(individualCounter).IUlistNr).URetreat < 1 Then
+                                    If effectCode = 29 And cc.UList(cc.IList(individualCounter).IUlistNr).URetreat < 1 Then
                                         ' Only runs when the owning unit is not retreating.
                                         ' Candidates are the other individuals of the same unit.
                                         Dim DisciplineIdList As New SimpleList
@@ -408,12 +408,12 @@ Partial Public Class CustomCombatCalls
                 Dim VoiceLanguage As Integer = 1
                 If leadernr > -1 Then VoiceLanguage = Val(game.Data.StringListObj(slotChar).GetData(0, leadernr, 15))
 
-                Dim strCharacter As Integer = 1
+                Dim voiceSetNr As Integer = 1
                 ' Like SS2 above, this is seeded with the leader's ID and drawn from only once. So
                 ' a given leader always gets the same voice set from 1 to 4, and the same clip
                 ' number within each category.
                 Dim SS22 As New Random(leadernr)
-                strCharacter = SS22.Next(1, 5)
+                voiceSetNr = SS22.Next(1, 5)
                 ' Clip priority: air recon, air strike, concentric, ammo, fuel, surprise, infantry
                 ' fire, tank, then general.
                 If airrecon = True Then
@@ -433,49 +433,49 @@ Partial Public Class CustomCombatCalls
                         ' Voice language 2 picks the female set in .ogg. Any other value uses the
                         ' default .wav set.
                         If VoiceLanguage = 2 Then
-                            strFile = game.AppPath + "sound/voiceovers_female" + strCharacter.ToString + "/concentric" + i.ToString + ".ogg"
+                            strFile = game.AppPath + "sound/voiceovers_female" + voiceSetNr.ToString + "/concentric" + i.ToString + ".ogg"
                         Else
                             strFile = game.AppPath + "sound/voiceovers/concentric" + i.ToString + ".wav"
                         End If
                     ElseIf ammo = True Then
                         i = 1
                         If VoiceLanguage = 2 Then
-                            strFile = game.AppPath + "sound/voiceovers_female" + strCharacter.ToString + "/ammo" + i.ToString + ".ogg"
+                            strFile = game.AppPath + "sound/voiceovers_female" + voiceSetNr.ToString + "/ammo" + i.ToString + ".ogg"
                         Else
                             strFile = game.AppPath + "sound/voiceovers/ammo" + i.ToString + ".wav"
                         End If
                     ElseIf fuel = True Then
                         i = SS2.Next(1, 3)
                         If VoiceLanguage = 2 Then
-                            strFile = game.AppPath + "sound/voiceovers_female" + strCharacter.ToString + "/fuel" + i.ToString + ".ogg"
+                            strFile = game.AppPath + "sound/voiceovers_female" + voiceSetNr.ToString + "/fuel" + i.ToString + ".ogg"
                         Else
                             strFile = game.AppPath + "sound/voiceovers/fuel" + i.ToString + ".wav"
                         End If
                     ElseIf deception = True Then
                         i = SS2.Next(1, 8)
                         If VoiceLanguage = 2 Then
-                            strFile = game.AppPath + "sound/voiceovers_female" + strCharacter.ToString + "/surprise" + i.ToString + ".ogg"
+                            strFile = game.AppPath + "sound/voiceovers_female" + voiceSetNr.ToString + "/surprise" + i.ToString + ".ogg"
                         Else
                             strFile = game.AppPath + "sound/voiceovers/surprise" + i.ToString + ".wav"
                         End If
                     ElseIf infant = True Then
                         i = SS2.Next(1, 7)
                         If VoiceLanguage = 2 Then
-                            strFile = game.AppPath + "sound/voiceovers_female" + strCharacter.ToString + "/fire" + i.ToString + ".ogg"
+                            strFile = game.AppPath + "sound/voiceovers_female" + voiceSetNr.ToString + "/fire" + i.ToString + ".ogg"
                         Else
                             strFile = game.AppPath + "sound/voiceovers/fire" + i.ToString + ".wav"
                         End If
                     ElseIf tank = True Then
                         i = SS2.Next(1, 5)
                         If VoiceLanguage = 2 Then
-                            strFile = game.AppPath + "sound/voiceovers_female" + strCharacter.ToString + "/tank" + i.ToString + ".ogg"
+                            strFile = game.AppPath + "sound/voiceovers_female" + voiceSetNr.ToString + "/tank" + i.ToString + ".ogg"
                         Else
                             strFile = game.AppPath + "sound/voiceovers/tank" + i.ToString + ".wav"
                         End If
                     Else
                         i = SS2.Next(1, 13)
                         If VoiceLanguage = 2 Then
-                            strFile = game.AppPath + "sound/voiceovers_female" + strCharacter.ToString + "/general" + i.ToString + ".ogg"
+                            strFile = game.AppPath + "sound/voiceovers_female" + voiceSetNr.ToString + "/general" + i.ToString + ".ogg"
                         Else
                             strFile = game.AppPath + "sound/voiceovers/general" + i.ToString + ".wav"
                         End If
@@ -546,21 +546,21 @@ Partial Public Class CustomCombatCalls
         Dim h1 As Integer
         Dim historicalId As Integer
         Dim regimeId As Integer
-        Dim lahtispec As Integer = -1
-        Dim bhqspec As Integer = -1
+        Dim attackerHisId As Integer = -1
+        Dim directHqHistorical As Integer = -1
         Dim h3 As Integer
         Dim lahti As Integer
-        Dim unitid As Integer = cc.IList(defnr).ISFType
-        Dim unitgroupid As Integer = game.Data.SFTypeObj(unitid).UnitGroup
+        Dim defenderSfType As Integer = cc.IList(defnr).ISFType
+        Dim unitgroupid As Integer = game.Data.SFTypeObj(defenderSfType).UnitGroup
         Dim percentage As Integer
-        Dim lahtispecval As Integer
+        Dim behaviourRow As Integer
         Dim lahtispecval2 As Integer
         Dim IEsplit As Integer
-        Dim currentRowFeature, currentRowBehaviour, currentNameBehaviour, hitond1, hitond2, hitond3, hitond4, th11, iu, th2, th3, th4, th5, th6, th7, th8, th9, th10, th14 As Integer
+        Dim currentRowFeature, currentRowBehaviour, currentNameBehaviour, preAttackMode, preDefenseMode, prePhaseCode, preTargetGroup, th11, iu, th2, th3, th4, th5, th6, th7, th8, th9, th10, th14 As Integer
         Dim currentNameFeature As String
         Dim th1 As String
-        Dim DimEffect, dimca As Boolean
-        Dim defatk1, defatk2, defatk3 As Integer
+        Dim applyStartEffect, dimca As Boolean
+        Dim startEffectCode, startEffectVal1, startEffectVal2 As Integer
 
         percentage = 100
 
@@ -569,74 +569,74 @@ Partial Public Class CustomCombatCalls
         historicalId = game.Data.UnitObj(unr).Historical
         regimeId = game.Data.RegimeObj(game.Data.UnitObj(cc.IList(attnr).IUnr).Regime).id
         If historicalId > -1 Then
-            lahtispec = game.Data.HistoricalUnitObj(historicalId).ID
+            attackerHisId = game.Data.HistoricalUnitObj(historicalId).ID
         End If
 
         If game.Data.UnitObj(unr).HQ > -1 Then
             If game.Data.UnitObj(game.Data.UnitObj(unr).HQ).Historical > -1 Then
-                bhqspec = game.Data.UnitObj(game.Data.UnitObj(unr).HQ).Historical
+                directHqHistorical = game.Data.UnitObj(game.Data.UnitObj(unr).HQ).Historical
             End If
         End If
 
         'CONSIDER THE MOVEMENT ORDERS GIVEN TO THE CIV OF THE UNIT HISTORIC BYHQ
-        If bhqspec > -1 Then
-            h3 = game.Data.HistoricalUnitObj(bhqspec).GiveHisVarValue(30)
-            ' bhqspec is a historical index of the direct HQ. A negative variable 30 there returns
+        If directHqHistorical > -1 Then
+            h3 = game.Data.HistoricalUnitObj(directHqHistorical).GiveHisVarValue(30)
+            ' directHqHistorical is a historical index of the direct HQ. A negative variable 30 there returns
             ' 0 at once, before any feat is checked.
             If h3 < 0 Then Return 0
         End If
 
-        Dim loopwyp, loopwyp2 As Integer
+        Dim passNr, featIdx As Integer
         ' Pass 1 reads the attacker's feats against the defender, and pass 2 the defender's feats
         ' against the attacker. Only pass 1 can change the result, because of the setNr = attnr
         ' test below.
-        For loopwyp = 1 To 2
+        For passNr = 1 To 2
             'this is for the attacker and defender
             Dim setNr, setNr2 As Integer
             setNr = -1
             setNr2 = -1
-            If loopwyp = 1 Then setNr = attnr : setNr2 = defnr
-            If loopwyp = 2 Then setNr = defnr : setNr2 = attnr
+            If passNr = 1 Then setNr = attnr : setNr2 = defnr
+            If passNr = 2 Then setNr = defnr : setNr2 = attnr
             If Not IsNothing(cc.IList(setNr).IunitFeat) Then
-                For loopwyp2 = 0 To cc.IList(setNr).IunitFeat.Counter
+                For featIdx = 0 To cc.IList(setNr).IunitFeat.Counter
                     Dim currentrow1, currentrow2 As Integer
                     'loop through all unitfeats
-                    If cc.IList(setNr).IunitFeat.Id(loopwyp2) > 0 Then
-                        If cc.IList(cc.FindISlot(cc.IList(setNr).IunitFeat.Data1(loopwyp2))).IKilled = 0 And cc.IList(cc.FindISlot(cc.IList(setNr).IunitFeat.Data1(loopwyp2))).IRetreated = 0 And cc.IList(cc.FindISlot(cc.IList(setNr).IunitFeat.Data1(loopwyp2))).IRetreat = 0 Then
-                            currentrow1 = cc.IList(setNr).IunitFeat.Id(loopwyp2)
+                    If cc.IList(setNr).IunitFeat.Id(featIdx) > 0 Then
+                        If cc.IList(cc.FindISlot(cc.IList(setNr).IunitFeat.Data1(featIdx))).IKilled = 0 And cc.IList(cc.FindISlot(cc.IList(setNr).IunitFeat.Data1(featIdx))).IRetreated = 0 And cc.IList(cc.FindISlot(cc.IList(setNr).IunitFeat.Data1(featIdx))).IRetreat = 0 Then
+                            currentrow1 = cc.IList(setNr).IunitFeat.Id(featIdx)
                             currentNameFeature = game.Data.StringListObj(slotUnitFeats).GetData(0, currentrow1, 2)
 
                             'loop statlist unitfeatures
-                            For lahtispecval = 0 To game.Data.StringListObj(slotBehaviour).Length
-                                defatk1 = Val(game.Data.StringListObj(slotBehaviour).Data(lahtispecval, 0))
-                                currentrow2 = Val(game.Data.StringListObj(slotBehaviour).Data(lahtispecval, 1))
+                            For behaviourRow = 0 To game.Data.StringListObj(slotBehaviour).Length
+                                startEffectCode = Val(game.Data.StringListObj(slotBehaviour).Data(behaviourRow, 0))
+                                currentrow2 = Val(game.Data.StringListObj(slotBehaviour).Data(behaviourRow, 1))
                                 'is it this feature?
                                 If currentrow2 = currentrow1 Then
-                                    hitond1 = Val(game.Data.StringListObj(slotBehaviour).Data(lahtispecval, 3))
-                                    hitond2 = Val(game.Data.StringListObj(slotBehaviour).Data(lahtispecval, 4))
-                                    hitond3 = Val(game.Data.StringListObj(slotBehaviour).Data(lahtispecval, 5))
-                                    hitond4 = Val(game.Data.StringListObj(slotBehaviour).Data(lahtispecval, 6))
-                                    th11 = Val(game.Data.StringListObj(slotBehaviour).Data(lahtispecval, 7))
-                                    th1 = game.Data.StringListObj(slotBehaviour).Data(lahtispecval, th2)
-                                    defatk2 = Val(game.Data.StringListObj(slotBehaviour).Data(lahtispecval, 8))
-                                    defatk3 = Val(game.Data.StringListObj(slotBehaviour).Data(lahtispecval, 9))
-                                    DimEffect = False
+                                    preAttackMode = Val(game.Data.StringListObj(slotBehaviour).Data(behaviourRow, 3))
+                                    preDefenseMode = Val(game.Data.StringListObj(slotBehaviour).Data(behaviourRow, 4))
+                                    prePhaseCode = Val(game.Data.StringListObj(slotBehaviour).Data(behaviourRow, 5))
+                                    preTargetGroup = Val(game.Data.StringListObj(slotBehaviour).Data(behaviourRow, 6))
+                                    th11 = Val(game.Data.StringListObj(slotBehaviour).Data(behaviourRow, 7))
+                                    th1 = game.Data.StringListObj(slotBehaviour).Data(behaviourRow, th2)
+                                    startEffectVal1 = Val(game.Data.StringListObj(slotBehaviour).Data(behaviourRow, 8))
+                                    startEffectVal2 = Val(game.Data.StringListObj(slotBehaviour).Data(behaviourRow, 9))
+                                    applyStartEffect = False
 
                                     'check whether reasons present to continue with effects of this particular feature
-                                    If cc.CombatType = 1 And hitond1 = 1 Then DimEffect = True
-                                    If cc.CombatType = 3 And hitond2 = 1 Then DimEffect = True
-                                    If hitond2 = 1 And cc.game.Data.SFTypeObj(cc.IList(setNr).ISFType).ArtRange > 0 Then DimEffect = True
+                                    If cc.CombatType = 1 And preAttackMode = 1 Then applyStartEffect = True
+                                    If cc.CombatType = 3 And preDefenseMode = 1 Then applyStartEffect = True
+                                    If preDefenseMode = 1 And cc.game.Data.SFTypeObj(cc.IList(setNr).ISFType).ArtRange > 0 Then applyStartEffect = True
                                     ' Column 5 must be 5 for effects that act before a round.
                                     ' Column 6, unless it is -1, must equal the opposing
                                     ' individual's unit group.
-                                    If hitond3 <> 5 Then DimEffect = False
-                                    If hitond4 > -1 And hitond4 <> game.Data.SFTypeObj(cc.IList(setNr2).ISFType).UnitGroup Then DimEffect = False
+                                    If prePhaseCode <> 5 Then applyStartEffect = False
+                                    If preTargetGroup > -1 And preTargetGroup <> game.Data.SFTypeObj(cc.IList(setNr2).ISFType).UnitGroup Then applyStartEffect = False
 
 
                                     'the unit feats which have effect BEFORE a combatround
-                                    If DimEffect = True Then
+                                    If applyStartEffect = True Then
 
-                                        If defatk1 = 1 AndAlso setNr = attnr Then
+                                        If startEffectCode = 1 AndAlso setNr = attnr Then
                                             ' Each match cuts a share of what is left, so cuts
                                             ' compound. Two 50% feats give 100, 50, 25, and two
                                             ' 33% feats give 67, then 45. s9 keeps only the last
@@ -650,9 +650,9 @@ Partial Public Class CustomCombatCalls
                             Next
                         End If
                     End If
-                Next loopwyp2
+                Next featIdx
             End If
-        Next loopwyp
+        Next passNr
         Return percentage
     End Function
     ''' <summary>
@@ -679,15 +679,15 @@ Partial Public Class CustomCombatCalls
         End If
         ' ID 0 is excluded as well as -1.
         If hqhisid > 0 Then
-            Dim algcid As Integer
-            algcid = Val(game.Data.StringListObj(slotChar).GetData2(6, 3, 7, hqhisid, 0))
-            If algcid > 0 Then
+            Dim commanderCharId As Integer
+            commanderCharId = Val(game.Data.StringListObj(slotChar).GetData2(6, 3, 7, hqhisid, 0))
+            If commanderCharId > 0 Then
                 ' HQ power is the percent chance that the commander acts at all.
                 If game.HandyFunctionsObj.Gethqpow(hqunr, False) > DrawMod.RandyNumber.Next(0, 100) Then
-                    Dim SL As Integer = CachedSkillRoll(game, algcid, 16)
+                    Dim skillRoll As Integer = CachedSkillRoll(game, commanderCharId, 16)
                     ' A skill 16 roll of exactly 100 already succeeds. Returns 1 when panic is
                     ' avoided and 0 otherwise.
-                    If SL >= 100 Then
+                    If skillRoll >= 100 Then
 
                         s9 = "Operational Commander managed to avoid the unit panicking by succesfull Against the Odds roll."
                         Return 1
@@ -722,13 +722,13 @@ Partial Public Class CustomCombatCalls
             End If
         End If
         If hqhisid > 0 Then
-            Dim algcid As Integer
-            algcid = Val(game.Data.StringListObj(slotChar).GetData2(6, 3, 7, hqhisid, 0))
-            If algcid > 0 Then
+            Dim hqCommanderId As Integer
+            hqCommanderId = Val(game.Data.StringListObj(slotChar).GetData2(6, 3, 7, hqhisid, 0))
+            If hqCommanderId > 0 Then
                 If game.HandyFunctionsObj.Gethqpow(hqunr, False) > DrawMod.RandyNumber.Next(0, 100) Then
-                    Dim SL As Integer = CachedSkillRoll(game, algcid, 55)
-                    If SL > 100 Then
-                        Return SL - 100
+                    Dim airBridgeRoll As Integer = CachedSkillRoll(game, hqCommanderId, 55)
+                    If airBridgeRoll > 100 Then
+                        Return airBridgeRoll - 100
 
                     End If
                 End If
