@@ -16,13 +16,13 @@ Partial Public Class CustomCombatCalls
 
         Dim ISFType As Integer
         Dim tempValue As Integer
-        Dim tempfauna As Integer
-        Dim combatType As Integer
+        Dim featSlot As Integer
+        Dim effectType As Integer
         Dim tempvalue2 As Integer
         Dim tempvalue3 As Integer
         Dim effect As String
         Dim tempKI As Integer
-        Dim adfauna As Integer
+        Dim featTypeId As Integer
         Dim normattack As Integer
         Dim historicalUnit As Integer
         Dim individualAttFeat As String
@@ -39,11 +39,11 @@ Partial Public Class CustomCombatCalls
         Dim defendingHQCapital As Integer
         Dim attackingHQCapital As Integer
         Dim attackShockFrontModifier As Integer
-        Dim defenseShockFrontModifier As Integer
+        Dim unitGroupFilter As Integer
         Dim attackType As Integer
         Dim defenseType As Integer
         Dim cycleNr As Integer
-        Dim oldFriendlies As Integer
+        Dim oldLandscapeValue As Integer
         Dim landscapeFilter As Integer
 
         attackingHQ = -1
@@ -93,23 +93,23 @@ Partial Public Class CustomCombatCalls
 
             'feats that modify impact
             If Not IsNothing(cc.IList(attackType).IunitFeat) Then
-                For tempfauna = 0 To cc.IList(attackType).IunitFeat.Counter
-                    If cc.IList(attackType).IunitFeat.Id(tempfauna) > 0 Then
+                For featSlot = 0 To cc.IList(attackType).IunitFeat.Counter
+                    If cc.IList(attackType).IunitFeat.Id(featSlot) > 0 Then
                         ' A feat counts only while the unit whose slot FindISlot finds for Data1
                         ' is not killed, not retreated and not retreating.
-                        If cc.IList(cc.FindISlot(cc.IList(attackType).IunitFeat.Data1(tempfauna))).IKilled = 0 And cc.IList(cc.FindISlot(cc.IList(attackType).IunitFeat.Data1(tempfauna))).IRetreated = 0 And cc.IList(cc.FindISlot(cc.IList(attackType).IunitFeat.Data1(tempfauna))).IRetreat = 0 Then
-                            adfauna = cc.IList(attackType).IunitFeat.Id(tempfauna)
-                            individualAttFeat = game.Data.StringListObj(slotUnitFeats).GetData(0, adfauna, 2)
+                        If cc.IList(cc.FindISlot(cc.IList(attackType).IunitFeat.Data1(featSlot))).IKilled = 0 And cc.IList(cc.FindISlot(cc.IList(attackType).IunitFeat.Data1(featSlot))).IRetreated = 0 And cc.IList(cc.FindISlot(cc.IList(attackType).IunitFeat.Data1(featSlot))).IRetreat = 0 Then
+                            featTypeId = cc.IList(attackType).IunitFeat.Id(featSlot)
+                            individualAttFeat = game.Data.StringListObj(slotUnitFeats).GetData(0, featTypeId, 2)
 
                             For featSearch = 0 To game.Data.StringListObj(slotBehaviour).Length
-                                combatType = Val(game.Data.StringListObj(slotBehaviour).Data(featSearch, 0))
+                                effectType = Val(game.Data.StringListObj(slotBehaviour).Data(featSearch, 0))
                                 tempvalue2 = Val(game.Data.StringListObj(slotBehaviour).Data(featSearch, 1))
 
-                                If tempvalue2 = adfauna Then
+                                If tempvalue2 = featTypeId Then
                                     normattack = Val(game.Data.StringListObj(slotBehaviour).Data(featSearch, 3))
                                     tempKI = Val(game.Data.StringListObj(slotBehaviour).Data(featSearch, 4))
                                     attackShockFrontModifier = Val(game.Data.StringListObj(slotBehaviour).Data(featSearch, 5))
-                                    defenseShockFrontModifier = Val(game.Data.StringListObj(slotBehaviour).Data(featSearch, 6))
+                                    unitGroupFilter = Val(game.Data.StringListObj(slotBehaviour).Data(featSearch, 6))
                                     landscapeFilter = Val(game.Data.StringListObj(slotBehaviour).Data(featSearch, 7))
                                     effect = game.Data.StringListObj(slotBehaviour).Data(featSearch, impactMinimum)
                                     impactModifier = Val(game.Data.StringListObj(slotBehaviour).Data(featSearch, 8))
@@ -137,15 +137,15 @@ Partial Public Class CustomCombatCalls
                                     If attackShockFrontModifier <> 12 Then
                                         blockLocalType = False
                                     End If
-                                    If defenseShockFrontModifier > -1 And defenseShockFrontModifier <> game.Data.SFTypeObj(cc.IList(defenseType).ISFType).UnitGroup Then
+                                    If unitGroupFilter > -1 And unitGroupFilter <> game.Data.SFTypeObj(cc.IList(defenseType).ISFType).UnitGroup Then
                                         blockLocalType = False
                                     End If
 
 
                                     If blockLocalType = True Then
-                                        If combatType = 36 AndAlso attackType = attnr AndAlso (landscapeFilter = -1 Or game.Data.MapObj(0).HexObj(cc.TargetX, cc.TargetY).LandscapeType = landscapeFilter) Then
+                                        If effectType = 36 AndAlso attackType = attnr AndAlso (landscapeFilter = -1 Or game.Data.MapObj(0).HexObj(cc.TargetX, cc.TargetY).LandscapeType = landscapeFilter) Then
 
-                                            oldFriendlies = tempValue
+                                            oldLandscapeValue = tempValue
 
                                             ' Raises the value by impactModifier but never past
                                             ' impactMaximum, and does nothing once it is already
@@ -162,12 +162,12 @@ Partial Public Class CustomCombatCalls
                                                 ' Values are reported as their distance from 100, so
                                                 ' 75 reads as -25%. Each firing feat overwrites s9,
                                                 ' so only the last message survives.
-                                                s9 = individualAttFeat + " changed landscape modifier from " + (oldFriendlies - 100).ToString + "% to " + (tempValue - 100).ToString + "%."
+                                                s9 = individualAttFeat + " changed landscape modifier from " + (oldLandscapeValue - 100).ToString + "% to " + (tempValue - 100).ToString + "%."
                                             End If
 
                                         End If
 
-                                        If combatType = 35 AndAlso attackType = defnr AndAlso (landscapeFilter = -1 Or riverType = landscapeFilter) Then
+                                        If effectType = 35 AndAlso attackType = defnr AndAlso (landscapeFilter = -1 Or riverType = landscapeFilter) Then
                                             tempvalue3 = tempValue
 
                                             ' River feats are capped at 100, so they can remove a
@@ -202,15 +202,15 @@ Partial Public Class CustomCombatCalls
     ''' False.
     ''' </summary>
     Public Function IndividualCombatCall_SmallSizeBGmodifierApplies(ByRef cc As CombatClass, ByVal game As GameClass, ByVal attnr As Integer, ByVal defnr As Integer) As Boolean
-        Dim idefSFT As Integer
-        Dim defSFT As Integer
-        Dim realModl As Integer
+        Dim attSfTypeNr As Integer
+        Dim attSfTypeId As Integer
+        Dim modelsRegimeId As Integer
         Dim realRegime As Integer
 
-        idefSFT = cc.IList(attnr).ISFType
-        defSFT = game.Data.SFTypeObj(idefSFT).Id
-        realModl = game.Data.StringListObj(slotModels).GetData(5, defSFT, 2)
-        realRegime = game.HandyFunctionsObj.GetRegimeByID(realModl)
+        attSfTypeNr = cc.IList(attnr).ISFType
+        attSfTypeId = game.Data.SFTypeObj(attSfTypeNr).Id
+        modelsRegimeId = game.Data.StringListObj(slotModels).GetData(5, attSfTypeId, 2)
+        realRegime = game.HandyFunctionsObj.GetRegimeByID(modelsRegimeId)
 
         If realRegime <= 0 Then
             Return (False)
@@ -228,9 +228,9 @@ Partial Public Class CustomCombatCalls
     Public Function IndividualCombatCall_ResultModifier(ByVal result As Integer, ByRef cc As CombatClass, ByVal game As GameClass, ByVal attnr As Integer, ByVal defnr As Integer _
                                                         , ByVal isCounterAttack As Boolean, ByVal attval As Single, ByVal defval As Single, ByRef s9 As String) As Integer
         Dim ISFType As Integer
-        Dim attributeInfo As Integer
-        Dim adfauna As Integer
-        Dim combatType As Integer
+        Dim chainUnit As Integer
+        Dim featIndex As Integer
+        Dim effectType As Integer
         Dim tempvalue As Integer
         Dim tempvalue2 As Integer
         Dim tempvalue3 As Integer
@@ -242,10 +242,10 @@ Partial Public Class CustomCombatCalls
         Dim historicalUnit As Integer
         Dim attackingHQ As Integer
         Dim attackingParentHQ As Integer
-        Dim attackingHQHistorical As Integer
+        Dim attackerRegimeId As Integer
         Dim defendingHQ As Integer
         Dim defendingParentHQ As Integer
-        Dim defendingHQHistorical As Integer
+        Dim unitHisNr As Integer
         Dim defendingHQCapital As Integer
         Dim defenseRegimeID As Integer
         Dim individualAttFeat As String
@@ -253,7 +253,7 @@ Partial Public Class CustomCombatCalls
         Dim impactMaximum As Integer
         Dim attackingHQCapital As Integer
         Dim attackShockFrontModifier As Integer
-        Dim defenseShockFrontModifier As Integer
+        Dim unitGroupFilter As Integer
         Dim impactMinimum As Integer
         Dim defenseUnit As Integer
         Dim attackType As Integer
@@ -271,7 +271,7 @@ Partial Public Class CustomCombatCalls
         normattack = game.Data.SFTypeObj(cc.IList(attnr).ISFType).UnitGroup
         attackType = cc.IList(attnr).IUnr
         historicalUnit = game.Data.UnitObj(attackType).Historical
-        attackingHQHistorical = game.Data.RegimeObj(game.Data.UnitObj(cc.IList(attnr).IUnr).Regime).id
+        attackerRegimeId = game.Data.RegimeObj(game.Data.UnitObj(cc.IList(attnr).IUnr).Regime).id
 
         If historicalUnit > -1 Then
             attackingHQ = game.Data.HistoricalUnitObj(historicalUnit).ID
@@ -281,18 +281,18 @@ Partial Public Class CustomCombatCalls
         ' Historical index is used unchecked, so every HQ on the chain needs a historical unit.
         ' Type 8 is kept as capital and type 5 or higher as parent HQ. A higher match overwrites a
         ' lower one, so the topmost wins.
-        attributeInfo = attackType
+        chainUnit = attackType
 
-        While attributeInfo > -1
-            defendingHQHistorical = game.Data.UnitObj(attributeInfo).Historical
-            If game.Data.UnitObj(attributeInfo).IsHQ = True Then
-                If game.Data.HistoricalUnitObj(defendingHQHistorical).Type = 8 Then
-                    attackingHQCapital = game.Data.HistoricalUnitObj(defendingHQHistorical).ID
-                ElseIf game.Data.HistoricalUnitObj(defendingHQHistorical).Type >= 5 Then
-                    attackingParentHQ = game.Data.HistoricalUnitObj(defendingHQHistorical).ID
+        While chainUnit > -1
+            unitHisNr = game.Data.UnitObj(chainUnit).Historical
+            If game.Data.UnitObj(chainUnit).IsHQ = True Then
+                If game.Data.HistoricalUnitObj(unitHisNr).Type = 8 Then
+                    attackingHQCapital = game.Data.HistoricalUnitObj(unitHisNr).ID
+                ElseIf game.Data.HistoricalUnitObj(unitHisNr).Type >= 5 Then
+                    attackingParentHQ = game.Data.HistoricalUnitObj(unitHisNr).ID
                 End If
             End If
-            attributeInfo = game.Data.UnitObj(attributeInfo).HQ
+            chainUnit = game.Data.UnitObj(chainUnit).HQ
         End While
 
         attackHQLevel = -1
@@ -303,26 +303,26 @@ Partial Public Class CustomCombatCalls
 
         defenseType = game.Data.SFTypeObj(cc.IList(defnr).ISFType).UnitGroup
         defenseUnit = cc.IList(defnr).IUnr
-        defendingHQHistorical = game.Data.UnitObj(defenseUnit).Historical
+        unitHisNr = game.Data.UnitObj(defenseUnit).Historical
         defenseRegimeID = game.Data.RegimeObj(game.Data.UnitObj(cc.IList(defnr).IUnr).Regime).id
 
-        If defendingHQHistorical > -1 Then
-            defendingHQ = game.Data.HistoricalUnitObj(defendingHQHistorical).ID
+        If unitHisNr > -1 Then
+            defendingHQ = game.Data.HistoricalUnitObj(unitHisNr).ID
         End If
 
         ' Same upward walk for the defender's chain.
-        attributeInfo = defenseUnit
+        chainUnit = defenseUnit
 
-        While attributeInfo > -1
-            defendingHQHistorical = game.Data.UnitObj(attributeInfo).Historical
-            If game.Data.UnitObj(attributeInfo).IsHQ = True Then
-                If game.Data.HistoricalUnitObj(defendingHQHistorical).Type = 8 Then
-                    defendingHQCapital = game.Data.HistoricalUnitObj(defendingHQHistorical).ID
-                ElseIf game.Data.HistoricalUnitObj(defendingHQHistorical).Type >= 5 Then
-                    defendingParentHQ = game.Data.HistoricalUnitObj(defendingHQHistorical).ID
+        While chainUnit > -1
+            unitHisNr = game.Data.UnitObj(chainUnit).Historical
+            If game.Data.UnitObj(chainUnit).IsHQ = True Then
+                If game.Data.HistoricalUnitObj(unitHisNr).Type = 8 Then
+                    defendingHQCapital = game.Data.HistoricalUnitObj(unitHisNr).ID
+                ElseIf game.Data.HistoricalUnitObj(unitHisNr).Type >= 5 Then
+                    defendingParentHQ = game.Data.HistoricalUnitObj(unitHisNr).ID
                 End If
             End If
-            attributeInfo = game.Data.UnitObj(attributeInfo).HQ
+            chainUnit = game.Data.UnitObj(chainUnit).HQ
         End While
 
         defenseHQLevel = -1
@@ -373,19 +373,19 @@ Partial Public Class CustomCombatCalls
 
             'feats that modify impact
             If Not IsNothing(cc.IList(attackType).IunitFeat) Then
-                For adfauna = 0 To cc.IList(attackType).IunitFeat.Counter
-                    If cc.IList(attackType).IunitFeat.Id(adfauna) > 0 Then
-                        If cc.IList(cc.FindISlot(cc.IList(attackType).IunitFeat.Data1(adfauna))).IKilled = 0 And cc.IList(cc.FindISlot(cc.IList(attackType).IunitFeat.Data1(adfauna))).IRetreated = 0 And cc.IList(cc.FindISlot(cc.IList(attackType).IunitFeat.Data1(adfauna))).IRetreat = 0 Then
-                            tempKI = cc.IList(attackType).IunitFeat.Id(adfauna)
+                For featIndex = 0 To cc.IList(attackType).IunitFeat.Counter
+                    If cc.IList(attackType).IunitFeat.Id(featIndex) > 0 Then
+                        If cc.IList(cc.FindISlot(cc.IList(attackType).IunitFeat.Data1(featIndex))).IKilled = 0 And cc.IList(cc.FindISlot(cc.IList(attackType).IunitFeat.Data1(featIndex))).IRetreated = 0 And cc.IList(cc.FindISlot(cc.IList(attackType).IunitFeat.Data1(featIndex))).IRetreat = 0 Then
+                            tempKI = cc.IList(attackType).IunitFeat.Id(featIndex)
                             individualAttFeat = game.Data.StringListObj(slotUnitFeats).GetData(0, tempKI, 2)
                             For attselect = 0 To game.Data.StringListObj(slotBehaviour).Length
-                                combatType = Val(game.Data.StringListObj(slotBehaviour).Data(attselect, 0))
+                                effectType = Val(game.Data.StringListObj(slotBehaviour).Data(attselect, 0))
                                 tempvalue3 = Val(game.Data.StringListObj(slotBehaviour).Data(attselect, 1))
                                 If tempvalue3 = tempKI Then
                                     normattack = Val(game.Data.StringListObj(slotBehaviour).Data(attselect, 3))
                                     tempvalue = Val(game.Data.StringListObj(slotBehaviour).Data(attselect, 4))
                                     attackShockFrontModifier = Val(game.Data.StringListObj(slotBehaviour).Data(attselect, 5))
-                                    defenseShockFrontModifier = Val(game.Data.StringListObj(slotBehaviour).Data(attselect, 6))
+                                    unitGroupFilter = Val(game.Data.StringListObj(slotBehaviour).Data(attselect, 6))
                                     featChance = Val(game.Data.StringListObj(slotBehaviour).Data(attselect, 7))
                                     effect = game.Data.StringListObj(slotBehaviour).Data(attselect, 2)
                                     impactModifier = Val(game.Data.StringListObj(slotBehaviour).Data(attselect, 8))
@@ -412,7 +412,7 @@ Partial Public Class CustomCombatCalls
                                         blockLocalType = False
                                     End If
 
-                                    If defenseShockFrontModifier > -1 And defenseShockFrontModifier <> game.Data.SFTypeObj(cc.IList(defenseType).ISFType).UnitGroup Then
+                                    If unitGroupFilter > -1 And unitGroupFilter <> game.Data.SFTypeObj(cc.IList(defenseType).ISFType).UnitGroup Then
                                         blockLocalType = False
                                     End If
 
@@ -421,7 +421,7 @@ Partial Public Class CustomCombatCalls
                                         ' Result codes used in this method: 0 no effect, 1 KILL, 3
                                         ' RETREAT, 4 PINNED. Feat 14 on the defender turns RETREAT
                                         ' into no effect.
-                                        If combatType = 14 AndAlso attackType = defnr AndAlso result = 3 Then
+                                        If effectType = 14 AndAlso attackType = defnr AndAlso result = 3 Then
                                             s9 = individualAttFeat + " tried to prevent RETREAT result. " + featChance.ToString + "% chance. "
                                             If RandyNumber.Next(0, 100) < featChance Then
                                                 result = 0
@@ -434,7 +434,7 @@ Partial Public Class CustomCombatCalls
                                         ' Feat 24 on the defender downgrades KILL to RETREAT, and
                                         ' feat 14 may then still cancel that RETREAT on a later
                                         ' behaviour row.
-                                        If combatType = 24 AndAlso attackType = defnr AndAlso result = 1 Then
+                                        If effectType = 24 AndAlso attackType = defnr AndAlso result = 1 Then
                                             s9 = individualAttFeat + " tried to prevent KILL result. " + featChance.ToString + "% chance. "
                                             If RandyNumber.Next(0, 100) < featChance Then
                                                 result = 3
@@ -444,7 +444,7 @@ Partial Public Class CustomCombatCalls
                                             End If
                                         End If
 
-                                        If combatType = 27 AndAlso attackType = attnr AndAlso result > 0 Then
+                                        If effectType = 27 AndAlso attackType = attnr AndAlso result > 0 Then
                                             ' Moves featChance percent of the target's readiness
                                             ' to the attacker. Example: readiness 80 at 25 moves
                                             ' 20. Anything pushed above 100 on the attacker side
@@ -456,7 +456,7 @@ Partial Public Class CustomCombatCalls
                                             s9 = individualAttFeat + " took " + tempvalue3.ToString + " readiness from target and added it to own readiness."
                                         End If
 
-                                        If combatType = 31 AndAlso attackType = attnr AndAlso result > 0 Then
+                                        If effectType = 31 AndAlso attackType = attnr AndAlso result > 0 Then
                                             ' Removes featChance percent of the target's
                                             ' experience; nothing is gained by the attacker.
                                             tempvalue3 = cc.IList(defnr).IXp * featChance / 100
@@ -466,7 +466,7 @@ Partial Public Class CustomCombatCalls
 
                                         ' Feat 6 upgrades no effect or PINNED to RETREAT. A
                                         ' defender feat 14 in cycle 2 can still cancel it.
-                                        If combatType = 6 AndAlso attackType = attnr AndAlso (result = 0 Or result = 4) Then
+                                        If effectType = 6 AndAlso attackType = attnr AndAlso (result = 0 Or result = 4) Then
                                             s9 = individualAttFeat + " tried to make enemy RETREAT. " + featChance.ToString + "% chance. "
                                             If RandyNumber.Next(0, 100) < featChance Then
                                                 result = 3
@@ -476,7 +476,7 @@ Partial Public Class CustomCombatCalls
                                             End If
                                         End If
 
-                                        If combatType = 4 AndAlso attackType = attnr AndAlso result = 1 Then
+                                        If effectType = 4 AndAlso attackType = attnr AndAlso result = 1 Then
                                             ' Plunder = impactModifier × defender hit points
                                             ' against the attacker's unit group / 1000, plus 1.
                                             ' Example: 50 × 100 / 1000 + 1 = 6. It is added to the
@@ -487,16 +487,16 @@ Partial Public Class CustomCombatCalls
                                             tempvalue += 1
                                             If tempvalue > 0 Then
                                                 s9 = individualAttFeat + " took " + tempvalue.ToString + " " + effect + " of plunder from killed target."
-                                                tempvalue3 = Val(game.Data.StringListObj(slotRegimeKey).GetData2(0, attackingHQHistorical, 1, effect, 2))
+                                                tempvalue3 = Val(game.Data.StringListObj(slotRegimeKey).GetData2(0, attackerRegimeId, 1, effect, 2))
                                                 tempvalue3 += tempvalue
-                                                game.Data.StringListObj(slotRegimeKey).SetData2(0, attackingHQHistorical, 1, effect, 2, tempvalue3, False)
+                                                game.Data.StringListObj(slotRegimeKey).SetData2(0, attackerRegimeId, 1, effect, 2, tempvalue3, False)
                                             End If
 
                                         End If
 
                                         ' Feat 28 rolls for an outright KILL on any result other
                                         ' than KILL.
-                                        If combatType = 28 AndAlso attackType = attnr AndAlso result <> 1 Then
+                                        If effectType = 28 AndAlso attackType = attnr AndAlso result <> 1 Then
                                             s9 = individualAttFeat + " tried to KILL the target. " + featChance.ToString + "% chance. "
                                             If RandyNumber.Next(0, 100) < featChance Then
                                                 result = 1
@@ -555,10 +555,10 @@ Partial Public Class CustomCombatCalls
                 Dim hazardType As Integer
                 Dim hazardRoll As Integer
                 Dim roll As Integer
-                Dim armorModifier As Integer
-                Dim tellesBool As Boolean
+                Dim armorTypeId As Integer
+                Dim hazardExempt As Boolean
                 Dim ee As Integer
-                Dim roll2 As Integer
+                Dim armorPoints As Integer
                 Dim roll3 As Integer
                 Dim percentChanceOfRiskAversion As Integer
 
@@ -572,49 +572,49 @@ Partial Public Class CustomCombatCalls
 
                     defCulture = Val(TGame.Data.StringListObj(slotCulture).GetData(0, defPeopleTax, 1))
 
-                    tellesBool = False
+                    hazardExempt = False
 
                     ' Any single exemption skips the hazard roll. The exemptions are SFTypeVar(82)
                     ' above 0, the listed culture values, culture equal to game key 58, and tv0
                     ' equal to game key 37.
                     If cc.game.Data.SFTypeObj(cc.IList(defnr).ISFType).SFTypeVar(82) > 0 Then 'ignore hazards on target
-                        tellesBool = True
+                        hazardExempt = True
                     End If
 
                     If defCulture = 105 Then
-                        tellesBool = True
+                        hazardExempt = True
                     End If
 
                     If defCulture = 108 Then
-                        tellesBool = True
+                        hazardExempt = True
                     End If
 
                     If defCulture = 109 Then
-                        tellesBool = True
+                        hazardExempt = True
                     End If
 
 
                     If defCulture = joyTaxRate Then
-                        tellesBool = True
+                        hazardExempt = True
                     End If
 
                     If defPeopleTax = taxrate Then
-                        tellesBool = True
+                        hazardExempt = True
                     End If
 
-                    If Not tellesBool Then
-                        armorModifier = game.Data.SFTypeObj(cc.IList(defnr).ISFType).SFTypeVar(42)
-                        roll2 = Val(game.Data.StringListObj(slotMM).GetData(0, armorModifier, 1))
+                    If Not hazardExempt Then
+                        armorTypeId = game.Data.SFTypeObj(cc.IList(defnr).ISFType).SFTypeVar(42)
+                        armorPoints = Val(game.Data.StringListObj(slotMM).GetData(0, armorTypeId, 1))
 
                         hazardType = TGame.Data.PeopleObj(defPeople).tv1
 
                         ' Exposure is drawn by Next(0, hazardLevel × 10 + 1). Resistance is 20
-                        ' plus a draw from Next(0, roll2 + 61), then raised by the entrenchment
+                        ' plus a draw from Next(0, armorPoints + 61), then raised by the entrenchment
                         ' percent. Example: entrenchment 50 turns a resistance of 60 into 90. The
                         ' hazard hits only when exposure is strictly greater.
                         roll = RandyNumber.Next(0, hazardLevel * 10 + 1)
 
-                        roll3 = RandyNumber.Next(0, roll2 + 61) + 20
+                        roll3 = RandyNumber.Next(0, armorPoints + 61) + 20
                         If cc.IList(defnr).IEntrench > 0 Then
                             roll3 = roll3 + CInt(roll3 * cc.IList(defnr).IEntrench / 100)
                         End If
@@ -664,7 +664,7 @@ Partial Public Class CustomCombatCalls
                             End If
 
 
-                            s9 = s9 + "Hazard Exposure Roll (1d" + (hazardLevel * 10).ToString + ") > 1d" + (roll2 + 60).ToString + "+20 => Suffered pressure loss. " + percentChanceOfRiskAversion.ToString + "% chance to avoid death. "
+                            s9 = s9 + "Hazard Exposure Roll (1d" + (hazardLevel * 10).ToString + ") > 1d" + (armorPoints + 60).ToString + "+20 => Suffered pressure loss. " + percentChanceOfRiskAversion.ToString + "% chance to avoid death. "
                             If RandyNumber.Next(0, 100) < percentChanceOfRiskAversion Then
                                 s9 = s9 + "Save roll is Succes!"
                             Else
