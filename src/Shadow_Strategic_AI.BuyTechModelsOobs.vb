@@ -55,11 +55,11 @@ Partial Public Class Shadow_Strategic_AI
         Dim newId, firstCount, projectId, newVersion, modelCost, previousVersion, oobRow As Integer
 
         Dim continuePurchases, isOffTurn, doublePool, isAirEnabled As Boolean
-        Dim inExecution, isTooOutdated, inProgress, noNextGen, needsTitanium, exitCritCore, cutting As Boolean
+        Dim inExecution, isTooOutdated, inProgress, noNextGen, upgradeAvailable, exitCritCore, cutting As Boolean
 
-        Dim idNeedRatio, oobNeedRatio, airWeight, modelWeightMod, oobGenericList_overall_AI_Score, oobWeightMod As Single
+        Dim modelNeedRatio, oobNeedRatio, airWeight, modelWeightMod, oobGenericList_overall_AI_Score, oobWeightMod As Single
 
-        Dim oobName, tmpStr, oobLogic, modelLogic, subStr, tmpOr, modelName, typeName As String
+        Dim oobName, tmpStr, oobLogic, modelLogic, subStr, tmpOr, modelName, aiTechLogic As String
 
         Dim dataList_SfType_KillPct() As Integer
         Dim oobModelTypeGenerics(,) As Integer
@@ -1229,9 +1229,9 @@ Partial Public Class Shadow_Strategic_AI
 
                             modelKind = Val(data.StringListObj(slotModelTypes).Data(n, 5))
                             modelCategory = Val(data.StringListObj(slotModelTypes).Data(n, 4))
-                            needsTitanium = False
+                            upgradeAvailable = False
 
-                            ' needsTitanium is set from pairs of a history value of the best
+                            ' upgradeAvailable is set from pairs of a history value of the best
                             ' version and a tech of this regime at 100 or more. It is checked only
                             ' for early versions (up to 5, 4, 3 or 4 by kind and category). A
                             ' history value below 24 sets it with no tech needed.
@@ -1240,25 +1240,25 @@ Partial Public Class Shadow_Strategic_AI
                                 tech308 = CInt(Val(Me.ai.game.Data.StringListObj(slotRegimeTech).GetData2(0, 308, 1, RegimeId, 2)))
                                 tech59 = CInt(Val(Me.ai.game.Data.StringListObj(slotRegimeTech).GetData2(0, 59, 1, RegimeId, 2)))
                                 armorHistory = CInt(Val(Me.ai.game.Data.StringListObj(slotModelHistory).GetData2(0, bestVersionId, 1, 42, 2)))
-                                If armorHistory < 24 Then needsTitanium = True
-                                If armorHistory = 24 And tech303 >= 100 Then needsTitanium = True
-                                If armorHistory = 25 And tech308 >= 100 Then needsTitanium = True
-                                If armorHistory = 26 And tech59 >= 100 Then needsTitanium = True
+                                If armorHistory < 24 Then upgradeAvailable = True
+                                If armorHistory = 24 And tech303 >= 100 Then upgradeAvailable = True
+                                If armorHistory = 25 And tech308 >= 100 Then upgradeAvailable = True
+                                If armorHistory = 26 And tech59 >= 100 Then upgradeAvailable = True
                             End If
 
                             If modelCategory = 1 And tmp3 <= 4 Then
                                 tech9 = CInt(Val(Me.ai.game.Data.StringListObj(slotRegimeTech).GetData2(0, 9, 1, RegimeId, 2)))
                                 tech43 = CInt(Val(Me.ai.game.Data.StringListObj(slotRegimeTech).GetData2(0, 43, 1, RegimeId, 2)))
                                 weaponHistory = CInt(Val(Me.ai.game.Data.StringListObj(slotModelHistory).GetData2(0, bestVersionId, 1, 41, 2)))
-                                If weaponHistory = 11 And tech9 >= 100 Then needsTitanium = True
-                                If weaponHistory = 12 And tech43 >= 100 Then needsTitanium = True
+                                If weaponHistory = 11 And tech9 >= 100 Then upgradeAvailable = True
+                                If weaponHistory = 12 And tech43 >= 100 Then upgradeAvailable = True
                             End If
 
                             If modelCategory = 4 And tmp3 <= 3 Then
                                 'laser upgrade
                                 tech307 = CInt(Val(Me.ai.game.Data.StringListObj(slotRegimeTech).GetData2(0, 307, 1, RegimeId, 2)))
                                 laserHistory = CInt(Val(Me.ai.game.Data.StringListObj(slotModelHistory).GetData2(0, bestVersionId, 1, 41, 2)))
-                                If laserHistory = 41 And tech307 >= 100 Then needsTitanium = True
+                                If laserHistory = 41 And tech307 >= 100 Then upgradeAvailable = True
                             End If
 
                             If modelKind = 20 And tmp3 <= 4 Then '20=comms
@@ -1267,17 +1267,17 @@ Partial Public Class Shadow_Strategic_AI
                                 commHistory = CInt(Val(Me.ai.game.Data.StringListObj(slotModelHistory).GetData2(0, bestVersionId, 1, 42, 2)))
                                 commHistory98 = CInt(Val(Me.ai.game.Data.StringListObj(slotModelHistory).GetData2(0, bestVersionId, 1, 98, 2)))
 
-                                If commHistory >= 200 And commHistory <= 207 And comm_ProtonGunned >= 100 Then needsTitanium = True
+                                If commHistory >= 200 And commHistory <= 207 And comm_ProtonGunned >= 100 Then upgradeAvailable = True
                                 modelTypeCheck = CInt(Val(data.StringListObj(slotModelTypes).Data(n, 0)))
                                 If modelTypeCheck >= 31 And modelTypeCheck <= 36 Then
-                                    If commHistory98 < 1 And comm_Lvl >= 100 Then needsTitanium = True
+                                    If commHistory98 < 1 And comm_Lvl >= 100 Then upgradeAvailable = True
                                     If commHistory98 > 0 Then
                                         tmp = tmp
                                     End If
                                 End If
                             End If
 
-                            If needsTitanium = True Then
+                            If upgradeAvailable = True Then
                                 If CInt(Val(data.StringListObj(slotModelTypes).Data(n, 0))) = 1 Then
                                     tmp = tmp
                                 End If
@@ -1454,9 +1454,9 @@ Partial Public Class Shadow_Strategic_AI
             ' Techs at 10,010 against models at 50,000 give a ratio near 5, a factor of 0.07 and
             ' about 3,500 of model weight. The factor is clamped to 0.02 to 20, and no entry drops
             ' below 1.
-            idNeedRatio = tmp / weightBeforeModels
-            If idNeedRatio > 0 Then
-                modelWeightMod = 0.35 / idNeedRatio
+            modelNeedRatio = tmp / weightBeforeModels
+            If modelNeedRatio > 0 Then
+                modelWeightMod = 0.35 / modelNeedRatio
                 If modelWeightMod > 20 Then modelWeightMod = 20
                 If modelWeightMod < 0.02 Then modelWeightMod = 0.02
                 Me.ai.AddLog("MODEL TYPE Weight MOD = " & modelWeightMod.ToString)
@@ -1840,10 +1840,10 @@ Partial Public Class Shadow_Strategic_AI
                 ' pass and only changed weights can vary the pick. A result of -1 buys nothing,
                 ' yet the pass still costs shqCost.
                 n = weightedModelTypesSL.GetRandomSlotbasedOnWeightWithSeed(3882 + data.Round * 19 + 123 * data.Turn * Math.Min(1800, totalAiPoints))
-                typeName = ""
+                aiTechLogic = ""
                 If n = -1 Then
                     pickedTechId = 0
-                    typeName = ""
+                    aiTechLogic = ""
                     pickedModelTypeId = 0
                     oobTypeId = 0
                     choice1 = 0
@@ -1855,7 +1855,7 @@ Partial Public Class Shadow_Strategic_AI
                     choice7 = 0
                 ElseIf weightedModelTypesSL.Data1(n) = 1 Then
                     pickedTechId = weightedModelTypesSL.Id(n)
-                    typeName = ""
+                    aiTechLogic = ""
                     pickedModelTypeId = 0
                     oobTypeId = 0
                     choice1 = 0
@@ -1867,7 +1867,7 @@ Partial Public Class Shadow_Strategic_AI
                     choice7 = 0
                 ElseIf weightedModelTypesSL.Data1(n) = 2 Then
                     pickedTechId = 0
-                    typeName = ""
+                    aiTechLogic = ""
                     pickedModelTypeId = weightedModelTypesSL.Id(n)
                     oobTypeId = 0
                     choice1 = 0
@@ -1879,7 +1879,7 @@ Partial Public Class Shadow_Strategic_AI
                     choice7 = 0
                 ElseIf weightedModelTypesSL.Data1(n) = 3 Then
                     pickedTechId = 0
-                    typeName = ""
+                    aiTechLogic = ""
                     pickedModelTypeId = 0
                     oobTypeId = weightedModelTypesSL.Id(n)
                     choice1 = 0
@@ -1904,7 +1904,7 @@ Partial Public Class Shadow_Strategic_AI
                     choice5 = 0
                     choice6 = 0
                     choice7 = 0
-                    typeName = data.StringListObj(slotAiTech).Data(n, 7)
+                    aiTechLogic = data.StringListObj(slotAiTech).Data(n, 7)
                 End If
 
                 ' Each purchase is a tenth of the starting points, at least 10 and never more than
@@ -1948,8 +1948,8 @@ Partial Public Class Shadow_Strategic_AI
                     ' reached.
                     If existingSearchCompletion >= 100 Then
                         existingSearchCompletion = 100
-                        If typeName.Length > 0 Then
-                            DrawMod.TGame.EventRelatedObj.ExecSetLogic(data.StringListObj(slotFlags).ID, data.StringListObj(slotFlagInstructions).ID, typeName, 0, "")
+                        If aiTechLogic.Length > 0 Then
+                            DrawMod.TGame.EventRelatedObj.ExecSetLogic(data.StringListObj(slotFlags).ID, data.StringListObj(slotFlagInstructions).ID, aiTechLogic, 0, "")
                         End If
                         Me.ai.AddLog("Research finished on tech id " & pickedTechId.ToString)
                     End If
@@ -2155,8 +2155,8 @@ Partial Public Class Shadow_Strategic_AI
                                 tmpSL = New SimpleStringList
                             End If
 
-                            If typeName.Length > 0 Then
-                                DrawMod.TGame.EventRelatedObj.ExecSetLogic(data.StringListObj(slotFlags).ID, data.StringListObj(slotFlagInstructions).ID, typeName, 0, "")
+                            If aiTechLogic.Length > 0 Then
+                                DrawMod.TGame.EventRelatedObj.ExecSetLogic(data.StringListObj(slotFlags).ID, data.StringListObj(slotFlagInstructions).ID, aiTechLogic, 0, "")
                             End If
                             Me.ai.AddLog("Finished modelType id " & pickedModelTypeId.ToString)
                         End If
@@ -2201,8 +2201,8 @@ Partial Public Class Shadow_Strategic_AI
                     If oobRow > -1 Then
                         ' The slotAiTech logic string runs on every pass that researches this OOB,
                         ' not only on completion.
-                        If typeName.Length > 0 Then
-                            DrawMod.TGame.EventRelatedObj.ExecSetLogic(data.StringListObj(slotFlags).ID, data.StringListObj(slotFlagInstructions).ID, typeName, 0, "")
+                        If aiTechLogic.Length > 0 Then
+                            DrawMod.TGame.EventRelatedObj.ExecSetLogic(data.StringListObj(slotFlags).ID, data.StringListObj(slotFlagInstructions).ID, aiTechLogic, 0, "")
                         End If
                         existingSearchCompletion = CInt(Val(data.StringListObj(slotRegimeOobs).GetData2(0, oobTypeId, 1, RegimeId, 5)))
                         tmp = CInt(Val(data.StringListObj(slotRegimeOobs).GetData2(0, oobTypeId, 1, RegimeId, 6)))
