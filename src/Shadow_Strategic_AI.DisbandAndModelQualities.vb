@@ -25,13 +25,13 @@ Partial Public Class Shadow_Strategic_AI
         ai.AddLog(s3)
         ai.AddLog("")
 
-        Dim sfType As Integer
+        Dim sfIndex As Integer
         Dim sfQty As Integer
-        Dim people As Integer
-        Dim hq As Integer
+        Dim sfTypeIndex As Integer
+        Dim sfModelId As Integer
         Dim thisValue As Integer
         Dim p As Integer
-        Dim nextIndep As Integer
+        Dim scrapQty As Integer
 
         For x = 0 To ShqList.Counter
             ' The shq fields are overwritten for each headquarters, so they only describe the one
@@ -46,30 +46,30 @@ Partial Public Class Shadow_Strategic_AI
             ' SFList is walked from the end so that, if a scrap removes an entry, the entries
             ' still to be visited keep their index.
             For s = data.UnitObj(shqUnitNr).SFCount To 0 Step -1
-                sfType = data.UnitObj(shqUnitNr).SFList(s)
-                ' people holds the SFType index and p the People index.
-                people = data.SFObj(sfType).Type
-                sfQty = data.SFObj(sfType).Qty
+                sfIndex = data.UnitObj(shqUnitNr).SFList(s)
+                ' sfTypeIndex holds the SFType index and p the People index.
+                sfTypeIndex = data.SFObj(sfIndex).Type
+                sfQty = data.SFObj(sfIndex).Qty
 
-                p = data.SFObj(sfType).People
-                hq = data.SFTypeObj(people).SFTypeVar(81)
+                p = data.SFObj(sfIndex).People
+                sfModelId = data.SFTypeObj(sfTypeIndex).SFTypeVar(81)
                 thisValue = data.PeopleObj(p).tv1
 
-                If thisValue < 10 And hq > 0 And sfQty > 0 Then
-                    ai.AddLog("We have " & sfQty.ToString & "x " & data.SFTypeObj(people).Name & " present. Lets half that!")
+                If thisValue < 10 And sfModelId > 0 And sfQty > 0 Then
+                    ai.AddLog("We have " & sfQty.ToString & "x " & data.SFTypeObj(sfTypeIndex).Name & " present. Lets half that!")
 
                     ' Inputs are cleared first so values from the previous subformation do not
                     ' carry into this scrap.
                     DrawMod.TGame.EditObj.UDSClearInput()
-                    DrawMod.TGame.EditObj.UDSAddInput("SFNR", sfType)
+                    DrawMod.TGame.EditObj.UDSAddInput("SFNR", sfIndex)
                     DrawMod.TGame.EditObj.UDSAddInput("UNR", shqUnitNr)
-                    ' hq, the type's SFTypeVar(81), is passed as the scrap choice. The test above
+                    ' sfModelId, the type's SFTypeVar(81), is passed as the scrap choice. The test above
                     ' guarantees it is above 0.
-                    DrawMod.TGame.EditObj.UDSAddInput("CHOICE", hq)
+                    DrawMod.TGame.EditObj.UDSAddInput("CHOICE", sfModelId)
                     ' sfQty / 2 is floating division rounded up, so 5 scraps 3 and leaves 2. A
                     ' quantity of 1 scraps the whole subformation.
-                    nextIndep = Math.Max(1, CInt(Math.Ceiling(sfQty / 2)))
-                    DrawMod.TGame.EditObj.UDSAddInput("QTY", nextIndep)
+                    scrapQty = Math.Max(1, CInt(Math.Ceiling(sfQty / 2)))
+                    DrawMod.TGame.EditObj.UDSAddInput("QTY", scrapQty)
                     DrawMod.TGame.EventRelatedObj.Hardcoded_Gui_Scrap_Commence(0)
                     DrawMod.TGame.EventRelatedObj.IO_AddClear()
                 End If
@@ -110,13 +110,13 @@ Partial Public Class Shadow_Strategic_AI
         Dim foundRelevant As Boolean
         Dim highestResult As Integer
         Dim highestBomberResult As Integer
-        Dim topList As Integer
+        Dim otherTypeIndex As Integer
         Dim topVersion As Integer
-        Dim highestNUK_N As Integer
+        Dim highestLevel As Integer
         Dim y As Integer
         Dim z As Integer
 
-        Dim topModelFlakReduction As Integer
+        Dim otherModelBpRAM As Integer
         Dim topModelVersion As Integer
 
         Dim modelVar64 As Integer
@@ -163,9 +163,9 @@ Partial Public Class Shadow_Strategic_AI
                             End If
 
                             If DrawMod.TGame.Data.SFTypeObj(combat).Theater = 2 Then
-                                Dim ofInterest1 As Integer
-                                Dim gndVal As Integer
-                                Dim airVal As Integer
+                                Dim otherModelId As Integer
+                                Dim combatVal As Integer
+                                Dim prodCostScore As Integer
 
                                 Dim enemySimilFighterStrength As Integer
                                 Dim enemySimilFighterDefense As Integer
@@ -192,28 +192,28 @@ Partial Public Class Shadow_Strategic_AI
                                     enemyFighterStrength = 0
                                     enemyFighterDefense = 0
 
-                                    For topList = 0 To ai.game.Data.SFTypeCounter
-                                        If data.SFTypeObj(topList).Theater = 2 Then
-                                            ofInterest1 = ai.game.Data.SFTypeObj(topList).SFTypeVar(81)
-                                            topModelFlakReduction = Val(data.StringListObj(slotRegimeModels).GetData((0), (ofInterest1), (6)))
+                                    For otherTypeIndex = 0 To ai.game.Data.SFTypeCounter
+                                        If data.SFTypeObj(otherTypeIndex).Theater = 2 Then
+                                            otherModelId = ai.game.Data.SFTypeObj(otherTypeIndex).SFTypeVar(81)
+                                            otherModelBpRAM = Val(data.StringListObj(slotRegimeModels).GetData((0), (otherModelId), (6)))
 
-                                            enemySimilRegime = Val(data.StringListObj(slotRegimeModels).GetData((0), (ofInterest1), (2)))
+                                            enemySimilRegime = Val(data.StringListObj(slotRegimeModels).GetData((0), (otherModelId), (2)))
 
                                             ' A type counts as matched when the row keyed by its
                                             ' SFTypeVar(81) shares column 6 with modelBpRAM, or
                                             ' when SFTypeVar(81) equals this modelId. Otherwise it
                                             ' goes to the second group, but only when that row's
                                             ' column 2 equals RegimeId.
-                                            If topModelFlakReduction = modelBpRAM Or modelId = ofInterest1 Then
+                                            If otherModelBpRAM = modelBpRAM Or modelId = otherModelId Then
                                                 ' Matched fighter defense adds SFTypeVar(6) plus a
                                                 ' tenth of SFTypeVar(4). The second group uses
                                                 ' SFTypeVar(4) in full.
-                                                enemySimilFighterStrength = enemySimilFighterStrength + data.SFTypeObj(topList).SFTypeVar(3) + 1
-                                                enemySimilFighterDefense = enemySimilFighterDefense + data.SFTypeObj(topList).SFTypeVar(6) + 1
-                                                enemySimilFighterDefense = enemySimilFighterDefense + CInt(data.SFTypeObj(topList).SFTypeVar(4) / 10)
+                                                enemySimilFighterStrength = enemySimilFighterStrength + data.SFTypeObj(otherTypeIndex).SFTypeVar(3) + 1
+                                                enemySimilFighterDefense = enemySimilFighterDefense + data.SFTypeObj(otherTypeIndex).SFTypeVar(6) + 1
+                                                enemySimilFighterDefense = enemySimilFighterDefense + CInt(data.SFTypeObj(otherTypeIndex).SFTypeVar(4) / 10)
                                             ElseIf enemySimilRegime = RegimeId Then
-                                                enemyFighterStrength = enemyFighterStrength + data.SFTypeObj(topList).SFTypeVar(3) + 1
-                                                enemyFighterDefense = enemyFighterDefense + data.SFTypeObj(topList).SFTypeVar(4) + 1
+                                                enemyFighterStrength = enemyFighterStrength + data.SFTypeObj(otherTypeIndex).SFTypeVar(3) + 1
+                                                enemyFighterDefense = enemyFighterDefense + data.SFTypeObj(otherTypeIndex).SFTypeVar(4) + 1
                                             End If
                                         End If
                                     Next
@@ -273,19 +273,19 @@ Partial Public Class Shadow_Strategic_AI
                                     enemyBomberStrength = 0
                                     enemyBomberDefense = 0
 
-                                    For topList = 0 To ai.game.Data.SFTypeCounter
-                                        If data.SFTypeObj(topList).Theater = 2 Then
-                                            ofInterest1 = ai.game.Data.SFTypeObj(topList).SFTypeVar(81)
-                                            topModelFlakReduction = Val(data.StringListObj(slotRegimeModels).GetData((0), (ofInterest1), (6)))
+                                    For otherTypeIndex = 0 To ai.game.Data.SFTypeCounter
+                                        If data.SFTypeObj(otherTypeIndex).Theater = 2 Then
+                                            otherModelId = ai.game.Data.SFTypeObj(otherTypeIndex).SFTypeVar(81)
+                                            otherModelBpRAM = Val(data.StringListObj(slotRegimeModels).GetData((0), (otherModelId), (6)))
 
-                                            enemySimilRegime = Val(data.StringListObj(slotRegimeModels).GetData((0), (ofInterest1), (2)))
+                                            enemySimilRegime = Val(data.StringListObj(slotRegimeModels).GetData((0), (otherModelId), (2)))
 
-                                            If topModelFlakReduction = modelBpRAM Or modelId = ofInterest1 Then
-                                                enemySimilBomberStrength = enemySimilBomberStrength + data.SFTypeObj(topList).SFTypeVar(3) + 1
-                                                enemySimilBomberDefense = enemySimilBomberDefense + data.SFTypeObj(topList).SFTypeVar(4) + 1
+                                            If otherModelBpRAM = modelBpRAM Or modelId = otherModelId Then
+                                                enemySimilBomberStrength = enemySimilBomberStrength + data.SFTypeObj(otherTypeIndex).SFTypeVar(3) + 1
+                                                enemySimilBomberDefense = enemySimilBomberDefense + data.SFTypeObj(otherTypeIndex).SFTypeVar(4) + 1
                                             ElseIf enemySimilRegime = RegimeId Then
-                                                enemyBomberStrength = enemyBomberStrength + data.SFTypeObj(topList).SFTypeVar(3) + 1
-                                                enemyBomberDefense = enemyBomberDefense + data.SFTypeObj(topList).SFTypeVar(4) + 1
+                                                enemyBomberStrength = enemyBomberStrength + data.SFTypeObj(otherTypeIndex).SFTypeVar(3) + 1
+                                                enemyBomberDefense = enemyBomberDefense + data.SFTypeObj(otherTypeIndex).SFTypeVar(4) + 1
                                             End If
                                         End If
                                     Next
@@ -349,19 +349,19 @@ Partial Public Class Shadow_Strategic_AI
                                     combatMissionLevel = CInt(combatMissionLevel * 1.5)
                                 End If
 
-                                gndVal = (DrawMod.TGame.HandyFunctionsObj.GetSFTypeCombatValueScore(combat) * 10)
-                                airVal = DrawMod.TGame.HandyFunctionsObj.GetSFTypeProdCostScore(combat)
+                                combatVal = (DrawMod.TGame.HandyFunctionsObj.GetSFTypeCombatValueScore(combat) * 10)
+                                prodCostScore = DrawMod.TGame.HandyFunctionsObj.GetSFTypeProdCostScore(combat)
 
-                                If airVal < 1 Then
-                                    airVal = 1
+                                If prodCostScore < 1 Then
+                                    prodCostScore = 1
                                 End If
 
-                                ' The weight scales with the square of gndVal and inversely with
+                                ' The weight scales with the square of combatVal and inversely with
                                 ' the cost score, which was clamped to 1 to avoid dividing by
-                                ' zero. Example: 156 with combat score 5 (gndVal 50) and cost
+                                ' zero. Example: 156 with combat score 5 (combatVal 50) and cost
                                 ' score 20 gives 236, then 590.
-                                combatMissionLevel = CInt(combatMissionLevel * gndVal / 33)
-                                combatMissionLevel = CInt(combatMissionLevel * gndVal / airVal)
+                                combatMissionLevel = CInt(combatMissionLevel * combatVal / 33)
+                                combatMissionLevel = CInt(combatMissionLevel * combatVal / prodCostScore)
 
                                 topPerformer.Add(y, combatMissionLevel, modelProductionCost, 0, 0, 0, 0, True, False)
                             Else
@@ -478,7 +478,7 @@ Partial Public Class Shadow_Strategic_AI
                 ' position 0, 3 to position 1 and 2 to the rest.
                 topPerformer.ReverseSort()
 
-                highestNUK_N = 0
+                highestLevel = 0
                 For y = 0 To topPerformer.Counter
                     If y = 0 Then
                         'targetlevel
@@ -549,7 +549,7 @@ Partial Public Class Shadow_Strategic_AI
                         End If
                     End If
                     ' A Theater 2 type with AirAPRule above 15 is marked 1. It counts as 1 for
-                    ' highestNUK_N but is stored as 2 after the clamp below. Other Theater 2 types
+                    ' highestLevel but is stored as 2 after the clamp below. Other Theater 2 types
                     ' keep their position level.
                     If data.SFTypeObj(combat).Theater = 2 Then
                         If data.SFTypeObj(combat).AirAPRule > 15 Then
@@ -557,10 +557,10 @@ Partial Public Class Shadow_Strategic_AI
                         End If
                     End If
 
-                    ' highestNUK_N is taken before the floor of 2. Only rows outside Theater 2 can
+                    ' highestLevel is taken before the floor of 2. Only rows outside Theater 2 can
                     ' reach 5 here, and only through the cost rule.
-                    If newLevel > highestNUK_N Then
-                        highestNUK_N = newLevel
+                    If newLevel > highestLevel Then
+                        highestLevel = newLevel
                     End If
 
                     If newLevel < 2 Then
@@ -575,7 +575,7 @@ Partial Public Class Shadow_Strategic_AI
                 Next
                 ' When no model reached 5, a Theater 0 top entry is raised one level from its
                 ' stored value, capped at 5.
-                If highestNUK_N < 5 Then
+                If highestLevel < 5 Then
                     modelRow = topPerformer.Id(0)
                     modelId = Val(data.StringListObj(slotRegimeModels).Data(modelRow, 0))
                     modelVersion = Val(data.StringListObj(slotRegimeModels).Data(modelRow, 4))
@@ -598,10 +598,10 @@ Partial Public Class Shadow_Strategic_AI
 
                 End If
 
-                ' The same unchanged highestNUK_N is tested again, and the theater checks keep the
+                ' The same unchanged highestLevel is tested again, and the theater checks keep the
                 ' two raises apart. A Theater 2 top entry goes straight to 5, while other theaters
                 ' are left alone.
-                If highestNUK_N < 5 Then
+                If highestLevel < 5 Then
                     modelRow = topPerformer.Id(0)
                     modelId = Val(data.StringListObj(slotRegimeModels).Data(modelRow, 0))
                     modelVersion = Val(data.StringListObj(slotRegimeModels).Data(modelRow, 4))
