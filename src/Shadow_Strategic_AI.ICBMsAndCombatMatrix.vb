@@ -26,26 +26,26 @@ Partial Public Class Shadow_Strategic_AI
     Public Sub FireICBMs()
         Dim RegimeCounter As Integer
         Dim unitIndex As Integer
-        Dim maxUnit As Integer
-        Dim targetUnit As Integer
+        Dim mapMaxX As Integer
+        Dim assetPoints As Integer
         Dim slot As Integer
         Dim a As Integer
 
-        Dim sfTypeId As Integer
+        Dim sfObjIndex As Integer
         Dim locId As Integer
 
         Dim value As Integer
-        Dim regimeRatio As Integer
+        Dim hexRegime As Integer
 
         Dim RepeatTurn As Boolean
         Dim Repeats As Integer
 
         Dim x As Integer
         Dim y As Integer
-        Dim f As Integer
+        Dim mapMaxY As Integer
         Dim targetmatrix As AIMatrix
         Dim WCmatrix As AIMatrix
-        Dim AntiParachutCm As AIMatrix
+        Dim struckHexes As AIMatrix
 
         Dim aiStratName As String
         aiStratName = "9901_AI_FireICBMs"
@@ -56,17 +56,17 @@ Partial Public Class Shadow_Strategic_AI
 
         RepeatTurn = True
         Repeats = 0
-        maxUnit = data.MapObj(0).MapWidth
+        mapMaxX = data.MapObj(0).MapWidth
 
-        f = data.MapObj(0).MapHeight
+        mapMaxY = data.MapObj(0).MapHeight
         targetmatrix = New AIMatrix(ai)
-        AntiParachutCm = New AIMatrix(ai)
+        struckHexes = New AIMatrix(ai)
 
 
         ' Only our own land hexes holding at least one unit are seeded; sea hexes are left out
         ' even when occupied.
-        For x = 0 To maxUnit
-            For y = 0 To f
+        For x = 0 To mapMaxX
+            For y = 0 To mapMaxY
                 If Not ai.game.HandyFunctionsObj.isHexSea(x, y, 0) And data.MapObj(0).HexObj(x, y).Regime = data.Turn Then
                     If ai.game.Data.MapObj(0).HexObj(x, y).UnitCounter > -1 Then
                         targetmatrix.Value(x, y) = 1
@@ -79,14 +79,14 @@ Partial Public Class Shadow_Strategic_AI
         Dim attackList As SimpleList
 
         Dim availableList As SimpleList
-        Dim totalvalueWoman As Integer
+        Dim enemyValueSum As Integer
         Dim isICBM As Boolean
         Dim canFire As Boolean
         Dim value3 As Single
         Dim regimeMOd() As Single
         Dim targetLoc As Coordinate
 
-        ' Each pass rebuilds the candidate lists from scratch, but AntiParachutCm is created once
+        ' Each pass rebuilds the candidate lists from scratch, but struckHexes is created once
         ' before the loop, so hexes struck in earlier passes stay marked.
         While RepeatTurn = True And Repeats < 9
             attackList = New SimpleList
@@ -107,15 +107,15 @@ Partial Public Class Shadow_Strategic_AI
                         For slot = 0 To data.UnitObj(unitIndex).SFCount
 
 
-                            sfTypeId = data.UnitObj(unitIndex).SFList(slot)
-                            a = data.SFObj(sfTypeId).Type
+                            sfObjIndex = data.UnitObj(unitIndex).SFList(slot)
+                            a = data.SFObj(sfObjIndex).Type
 
                             ' Subformation types with SFTypeVar(41) from 190 to 199 count as
                             ' ICBMs; value collects what they need, SFTypeVar(48) / 10 per piece.
                             ' Example: SFTypeVar(48) = 25 and Qty = 2 give 5.
                             If data.SFTypeObj(a).SFTypeVar(41) >= 190 AndAlso data.SFTypeObj(a).SFTypeVar(41) <= 199 Then
                                 isICBM = True
-                                value = value + data.SFTypeObj(a).SFTypeVar(48) / 10 * data.SFObj(sfTypeId).Qty
+                                value = value + data.SFTypeObj(a).SFTypeVar(48) / 10 * data.SFObj(sfObjIndex).Qty
                             End If
                         Next
                         If isICBM Then
@@ -145,13 +145,13 @@ Partial Public Class Shadow_Strategic_AI
                         If a = 1 Then
 
                             If data.RegimeObj(data.Turn).RegimeRel(RegimeCounter) = 0 Then
-                                totalvalueWoman = 0
+                                enemyValueSum = 0
                                 value = 0
                                 ' Sums over every ShqList slot, so the ratio compares our whole
                                 ' value with the whole value counted against this regime.
                                 For slot = 0 To ShqList.Counter
                                     value = value + friendlyMilitaryValue(slot)
-                                    totalvalueWoman = totalvalueWoman + enemyMilitaryValueWeAtt(slot, RegimeCounter)
+                                    enemyValueSum = enemyValueSum + enemyMilitaryValueWeAtt(slot, RegimeCounter)
                                 Next
                                 ' A total of 0 would divide by zero, so such a regime keeps
                                 ' modifier 0.
@@ -159,7 +159,7 @@ Partial Public Class Shadow_Strategic_AI
                                     ' Example: 300 against this regime over 1000 of ours gives
                                     ' 0.3; a regime not run by the AI doubles that to 0.6. The cap
                                     ' is 8.
-                                    value3 = totalvalueWoman / value
+                                    value3 = enemyValueSum / value
                                     If data.RegimeObj(RegimeCounter).AI = False Then
                                         value3 = value3 * 2
                                     End If
@@ -189,40 +189,40 @@ Partial Public Class Shadow_Strategic_AI
                 WCmatrix.ExpandAndAddValueForAnyRegime(99, False, 9999, False)
                 For x = 0 To data.MapObj(0).MapWidth
                     For y = 0 To data.MapObj(0).MapHeight
-                        regimeRatio = data.MapObj(0).HexObj(x, y).Regime
-                        If regimeRatio > -1 Then
+                        hexRegime = data.MapObj(0).HexObj(x, y).Regime
+                        If hexRegime > -1 Then
                             canFire = False
                             ' Any one pair is enough: the higher the modifier, the lower the
                             ' targetmatrix value it accepts. Example: 0.3 fails the 0.33 test, so
                             ' the hex needs a value above 12.
-                            If regimeMOd(regimeRatio) > 0.66 And targetmatrix.Value(x, y) > 3 Then
+                            If regimeMOd(hexRegime) > 0.66 And targetmatrix.Value(x, y) > 3 Then
                                 canFire = True
                             End If
-                            If regimeMOd(regimeRatio) > 0.5 And targetmatrix.Value(x, y) > 6 Then
+                            If regimeMOd(hexRegime) > 0.5 And targetmatrix.Value(x, y) > 6 Then
                                 canFire = True
                             End If
-                            If regimeMOd(regimeRatio) > 0.33 And targetmatrix.Value(x, y) > 9 Then
+                            If regimeMOd(hexRegime) > 0.33 And targetmatrix.Value(x, y) > 9 Then
                                 canFire = True
                             End If
-                            If regimeMOd(regimeRatio) > 0.25 And targetmatrix.Value(x, y) > 12 Then
+                            If regimeMOd(hexRegime) > 0.25 And targetmatrix.Value(x, y) > 12 Then
                                 canFire = True
                             End If
-                            If regimeMOd(regimeRatio) > 0.17 And targetmatrix.Value(x, y) > 15 Then
+                            If regimeMOd(hexRegime) > 0.17 And targetmatrix.Value(x, y) > 15 Then
                                 canFire = True
                             End If
-                            If regimeMOd(regimeRatio) > 0.13 And targetmatrix.Value(x, y) > 20 Then
+                            If regimeMOd(hexRegime) > 0.13 And targetmatrix.Value(x, y) > 20 Then
                                 canFire = True
                             End If
 
-                            If regimeMOd(regimeRatio) > 0.09 And targetmatrix.Value(x, y) > 25 Then
+                            If regimeMOd(hexRegime) > 0.09 And targetmatrix.Value(x, y) > 25 Then
                                 canFire = True
                             End If
-                            If regimeMOd(regimeRatio) > 0.05 And targetmatrix.Value(x, y) > 35 Then
+                            If regimeMOd(hexRegime) > 0.05 And targetmatrix.Value(x, y) > 35 Then
                                 canFire = True
                             End If
                             ' A hex already struck during this call is skipped, so later passes
                             ' spread their missiles over other targets.
-                            If AntiParachutCm.Value(x, y) > 0 Then
+                            If struckHexes.Value(x, y) > 0 Then
                                 canFire = False
                             End If
                             If canFire Then
@@ -231,21 +231,21 @@ Partial Public Class Shadow_Strategic_AI
                                 If locId > -1 Then
                                     value = 0
                                     ' Adds 100 per point of the asset type's column 2 for every
-                                    ' asset on this hex; unitIndex and targetUnit are reused here,
-                                    ' and unitIndex is set again before firing.
+                                    ' asset on this hex; unitIndex is reused here for the asset type
+                                    ' and is set again before firing.
                                     For a = 0 To data.StringListObj(slotAssets).Length
                                         If CInt(Val(data.StringListObj(slotAssets).Data(a, 3))) = x Then
                                             If CInt(Val(data.StringListObj(slotAssets).Data(a, 4))) = y Then
                                                 unitIndex = Val(data.StringListObj(slotAssets).Data(a, 1))
-                                                targetUnit = Val(data.StringListObj(slotAssetTypes).GetData(0, unitIndex, 2))
-                                                value = value + targetUnit * 100
+                                                assetPoints = Val(data.StringListObj(slotAssetTypes).GetData(0, unitIndex, 2))
+                                                value = value + assetPoints * 100
                                             End If
                                         End If
                                     Next
                                     If value > 0 Then
 
                                         ' Assigning back to Integer rounds the scaled value.
-                                        value = value * regimeMOd(regimeRatio)
+                                        value = value * regimeMOd(hexRegime)
                                         ' WCmatrix bands: over 50 divides by 10, over 40 by 7,
                                         ' over 30 by 4, over 20 by 5, over 10 by 10, over 5 by 20;
                                         ' 5 or less drops the hex. Example: 500 with modifier 0.6
@@ -304,7 +304,7 @@ Partial Public Class Shadow_Strategic_AI
                         TGame.EditObj.TempUnitList = New UnitList
                         targetLoc.x = x
                         targetLoc.y = y
-                        AntiParachutCm.Value(x, y) = AntiParachutCm.Value(x, y) + 1
+                        struckHexes.Value(x, y) = struckHexes.Value(x, y) + 1
                         ai.AddLog("---------------------------------------------------------------------")
                         ai.AddLog(data.UnitObj(unitIndex).Name & " doesICBM STRIKE on " & x.ToString & "," & y.ToString & ".")
                         ai.AddLog("---------------------------------------------------------------------")
@@ -343,17 +343,17 @@ Partial Public Class Shadow_Strategic_AI
         Dim Durability As Integer
         Dim x As Integer
         Dim y As Integer
-        Dim currentDef As Integer
+        Dim buildingLevel As Integer
         Dim sfType As Integer
-        Dim CultureMod As Integer
-        Dim CultureMod2 As Integer
+        Dim freefolkVar As Integer
+        Dim perkVar As Integer
 
         Dim AssetId As Integer
         Dim xfa As Integer
         Dim yfa As Integer
         Dim kingId As Integer
         Dim BlockHex(,) As Boolean
-        Dim CultureValue As Integer
+        Dim zoneCityLevel As Integer
 
         Dim aiStratName As String
         aiStratName = "8000_RegimeCombatMatrixLog_Garrison_VP_Log"
@@ -523,13 +523,13 @@ Partial Public Class Shadow_Strategic_AI
                 If x > 0 Then
                     x = TGame.HandyFunctionsObj.GetLocationByID(x)
                     If x > -1 Then
-                        CultureValue = Val(data.StringListObj(slotZoneKeys).GetData2(0, UnitIndex, 1, "city", 2))
+                        zoneCityLevel = Val(data.StringListObj(slotZoneKeys).GetData2(0, UnitIndex, 1, "city", 2))
                         If data.LocObj(x).ID = kingId Then
-                            ' Example with CultureValue 5: capital 40, other own city 25, any
+                            ' Example with zoneCityLevel 5: capital 40, other own city 25, any
                             ' other regime's city 35.
-                            value = 20 + CultureValue * 4
+                            value = 20 + zoneCityLevel * 4
                         Else
-                            value = 10 + CultureValue * 3
+                            value = 10 + zoneCityLevel * 3
                         End If
                         BlockHex(data.LocObj(x).X, data.LocObj(x).Y) = True
 
@@ -542,8 +542,8 @@ Partial Public Class Shadow_Strategic_AI
                 If x > 0 Then
                     x = TGame.HandyFunctionsObj.GetLocationByID(x)
                     If x > -1 Then
-                        CultureValue = Val(data.StringListObj(slotZoneKeys).GetData2(0, UnitIndex, 1, "city", 2))
-                        value = 20 + CultureValue * 3
+                        zoneCityLevel = Val(data.StringListObj(slotZoneKeys).GetData2(0, UnitIndex, 1, "city", 2))
+                        value = 20 + zoneCityLevel * 3
 
                         data.RegimeObj(data.Turn).AIVP(0).Value(data.LocObj(x).X, data.LocObj(x).Y) = value
 
@@ -559,7 +559,7 @@ Partial Public Class Shadow_Strategic_AI
             AssetId = Val(data.StringListObj(slotAssets).Data(counter, 1))
             xfa = Val(data.StringListObj(slotAssets).Data(counter, 3))
             yfa = Val(data.StringListObj(slotAssets).Data(counter, 4))
-            currentDef = Val(data.StringListObj(slotAssetTypes).GetData(0, AssetId, 2))
+            buildingLevel = Val(data.StringListObj(slotAssetTypes).GetData(0, AssetId, 2))
             Durability = Val(data.StringListObj(slotAssetTypes).GetData(0, AssetId, 5))
             ' Asset types 551 to 559 add 10 + (type - 550) * 2, from 12 for 551 to 28 for 559,
             ' whether or not the checks below pass.
@@ -568,12 +568,12 @@ Partial Public Class Shadow_Strategic_AI
             End If
 
             If xfa > -1 And yfa > -1 Then
-                ' Rows with a column 0 value above 0 and durability above 0 add currentDef * 3
+                ' Rows with a column 0 value above 0 and durability above 0 add buildingLevel * 3
                 ' clamped to 2–9: 0 gives 2, 2 gives 6, 3 or more gives 9.
                 If UnitIndex > 0 And Durability > 0 Then
 
                     'building:
-                    value = currentDef * 3
+                    value = buildingLevel * 3
                     If value < 2 Then
                         value = 2
                     End If
@@ -592,13 +592,13 @@ Partial Public Class Shadow_Strategic_AI
         Next
         'Kings perk:
         purpose = "SE_Data"
-        CultureMod = TGame.Data.FindLibVar("freefolk", purpose)
-        CultureMod2 = TGame.Data.FindLibVar("perk", purpose)
+        freefolkVar = TGame.Data.FindLibVar("freefolk", purpose)
+        perkVar = TGame.Data.FindLibVar("perk", purpose)
 
         'go through all hexes
         For x = 0 To TGame.Data.MapObj(0).MapWidth
             For y = 0 To TGame.Data.MapObj(0).MapHeight
-                value = TGame.Data.MapObj(0).HexObj(x, y).GetHexLibVarValue(CultureMod)
+                value = TGame.Data.MapObj(0).HexObj(x, y).GetHexLibVarValue(freefolkVar)
 
                 ' Freefolk bands: over 180 adds 4, over 120 adds 3, over 60 adds 2, over 20 adds
                 ' 1; 20 or less adds nothing.
@@ -611,7 +611,7 @@ Partial Public Class Shadow_Strategic_AI
                 ElseIf value > 20 Then
                     data.RegimeObj(TGame.Data.Turn).AIVP(0).Value(x, y) = data.RegimeObj(TGame.Data.Turn).AIVP(0).Value(x, y) + 1
                 End If
-                value = TGame.Data.MapObj(0).HexObj(x, y).GetHexLibVarValue(CultureMod2)
+                value = TGame.Data.MapObj(0).HexObj(x, y).GetHexLibVarValue(perkVar)
                 ' Any positive perk value adds a flat 1, however large.
                 If value > 0 Then
                     data.RegimeObj(TGame.Data.Turn).AIVP(0).Value(x, y) = data.RegimeObj(TGame.Data.Turn).AIVP(0).Value(x, y) + 1
