@@ -54,7 +54,7 @@ Partial Public Class Shadow_Strategic_AI
         Dim zoneNr As Integer
         Dim asOwner As Integer
         Dim asLocation As Integer
-        Dim tempDoesLoc As Integer
+        Dim ownZoneLoc As Integer
         Dim assetID As Integer
         Dim assetX As Integer
         Dim assetY As Integer
@@ -175,7 +175,7 @@ Partial Public Class Shadow_Strategic_AI
         ' below.
         ourAirHighest = ourAirHighest + 5
 
-        Dim enemyHexTotal As Integer = 0
+        Dim maxEnemyHexes As Integer = 0
 
         ' The loop starts at index 2, so regimes 0 and 1 are never weighed. This also skips
         ' ourselves.
@@ -183,12 +183,12 @@ Partial Public Class Shadow_Strategic_AI
             If q <> data.Turn Then
                 atWar = CInt(Val(data.StringListObj(slotRegimes).GetData(0, data.RegimeObj(q).id, 1)))
                 If atWar = 1 Then
-                    If enemyHexes(q) > enemyHexTotal Then enemyHexTotal = enemyHexes(q)
+                    If enemyHexes(q) > maxEnemyHexes Then maxEnemyHexes = enemyHexes(q)
                 End If
             End If
         Next
 
-        enemyHexTotal = enemyHexTotal + 3
+        maxEnemyHexes = maxEnemyHexes + 3
 
 
         Dim enemyAirHighestTemp As Integer = 0
@@ -227,7 +227,7 @@ Partial Public Class Shadow_Strategic_AI
                         End If
                     End If
 
-                    Dim pct As Integer = CInt((loyalMod * (enemyHexes(q) + 3)) / enemyHexTotal)
+                    Dim pct As Integer = CInt((loyalMod * (enemyHexes(q) + 3)) / maxEnemyHexes)
 
                     ' When pct rounds to 0, the enemy is left out of both the highest value and
                     ' the weighted average.
@@ -254,12 +254,12 @@ Partial Public Class Shadow_Strategic_AI
 
         End If
 
-        Dim tempTotal As Integer = 0
+        Dim miningHexCount As Integer = 0
         Dim tempAir As Integer = 0
         Dim tempKey As Integer = 0
 
-        Dim MonthTotal As Integer = 0
-        Dim MonthLoss As Integer = 0
+        Dim heldHexCount As Integer = 0
+        Dim ourHexCount As Integer = 0
 
 
 
@@ -270,14 +270,14 @@ Partial Public Class Shadow_Strategic_AI
 
         For x = 0 To data.MapObj(0).MapWidth
             For y = 0 To data.MapObj(0).MapHeight
-                ' MonthTotal counts hexes held by any regime, and MonthLoss counts ours. tempTotal
+                ' heldHexCount counts hexes held by any regime, and ourHexCount counts ours. miningHexCount
                 ' counts mining hexes and tempAir counts our mining hexes.
-                If data.MapObj(0).hexobj(x, y).Regime > -1 Then MonthTotal += 1
-                If data.MapObj(0).hexobj(x, y).Regime = data.Turn Then MonthLoss += 1
+                If data.MapObj(0).hexobj(x, y).Regime > -1 Then heldHexCount += 1
+                If data.MapObj(0).hexobj(x, y).Regime = data.Turn Then ourHexCount += 1
                 Dim tempMining As Integer = data.MapObj(0).hexobj(x, y).GetHexLibVarValue(tempId)
                 Dim tempAir2 As Integer = data.MapObj(0).hexobj(x, y).GetHexLibVarValue(tempKey)
                 If tempMining = 1 Then
-                    tempTotal = tempTotal + 1
+                    miningHexCount = miningHexCount + 1
                     If data.MapObj(0).hexobj(x, y).Regime = data.Turn Then
                         tempAir = tempAir + 1
                     End If
@@ -285,18 +285,18 @@ Partial Public Class Shadow_Strategic_AI
             Next
         Next
 
-        Dim MonthlyLostPercentage As Single = 0
+        Dim miningHexPct As Single = 0
 
-        If MonthTotal > 0 Then
+        If heldHexCount > 0 Then
             ' This is the percentage of held hexes that are mining hexes. Example: 2 of 400 gives
             ' 0.5.
-            MonthlyLostPercentage = CSng((100 * tempTotal) / MonthTotal)
+            miningHexPct = CSng((100 * miningHexCount) / heldHexCount)
         End If
 
-        Dim LostPercentage As Single = 0
+        Dim ourMiningHexPct As Single = 0
 
-        If MonthLoss > 0 Then
-            LostPercentage = CSng((100 * tempAir) / MonthLoss)
+        If ourHexCount > 0 Then
+            ourMiningHexPct = CSng((100 * tempAir) / ourHexCount)
         End If
 
 
@@ -386,20 +386,20 @@ Partial Public Class Shadow_Strategic_AI
 
         ' The larger of the map-wide and our own mining share drives the scaling below. The
         ' thresholds are in percent, so all of them are under 1%.
-        If LostPercentage > MonthlyLostPercentage Then MonthlyLostPercentage = LostPercentage
+        If ourMiningHexPct > miningHexPct Then miningHexPct = ourMiningHexPct
 
 
         'reduce by raiding tendency
 
-        If MonthlyLostPercentage > 0.8 Then
+        If miningHexPct > 0.8 Then
             Air_Aircraft_AsPercentage_Of_Land = CInt(Air_Aircraft_AsPercentage_Of_Land * 1.3)
-        ElseIf MonthlyLostPercentage > 0.5 Then
+        ElseIf miningHexPct > 0.5 Then
             Air_Aircraft_AsPercentage_Of_Land = CInt(Air_Aircraft_AsPercentage_Of_Land * 1.2)
-        ElseIf MonthlyLostPercentage > 0.3 Then
+        ElseIf miningHexPct > 0.3 Then
             Air_Aircraft_AsPercentage_Of_Land = CInt(Air_Aircraft_AsPercentage_Of_Land * 1.1)
-        ElseIf MonthlyLostPercentage > 0.1 Then
+        ElseIf miningHexPct > 0.1 Then
             Air_Aircraft_AsPercentage_Of_Land = Air_Aircraft_AsPercentage_Of_Land * 1
-        ElseIf MonthlyLostPercentage > 0.05 Then
+        ElseIf miningHexPct > 0.05 Then
             Air_Aircraft_AsPercentage_Of_Land = CInt(Air_Aircraft_AsPercentage_Of_Land * 0.9)
         Else
             Air_Aircraft_AsPercentage_Of_Land = CInt(Air_Aircraft_AsPercentage_Of_Land * 0.8)
@@ -437,9 +437,9 @@ Partial Public Class Shadow_Strategic_AI
         ' For Designer below 176, the aircraft share is capped at 10, 8 or 6.
         If CInt(Val(ai.game.Data.Designer)) < 176 Then
             If Air_Aircraft_AsPercentage_Of_Land > 10 Then
-                If MonthlyLostPercentage > 0.5 Then
+                If miningHexPct > 0.5 Then
                     Air_Aircraft_AsPercentage_Of_Land = 10
-                ElseIf MonthlyLostPercentage > 0.1 Then
+                ElseIf miningHexPct > 0.1 Then
                     Air_Aircraft_AsPercentage_Of_Land = 8
                 Else
                     Air_Aircraft_AsPercentage_Of_Land = 6
@@ -622,23 +622,23 @@ Partial Public Class Shadow_Strategic_AI
                     End If
                 Next
 
-                Dim airBasesHeld As Integer = 0
+                Dim ownZoneCount As Integer = 0
 
                 For zone = 0 To DrawMod.TGame.Data.StringListObj(slotZones).Length
                     zoneNr = CInt(Val(DrawMod.TGame.Data.StringListObj(slotZones).Data(zone, 0)))
                     asOwner = CInt(Val(DrawMod.TGame.Data.StringListObj(slotZones).Data(zone, 8)))
                     If asOwner = RegimeId Then
                         asLocation = CInt(Val(DrawMod.TGame.Data.StringListObj(slotZones).Data(zone, 6)))
-                        tempDoesLoc = DrawMod.TGame.HandyFunctionsObj.GetLocationByID(asLocation)
-                        If tempDoesLoc > -1 Then
-                            airBasesHeld = airBasesHeld + 1
+                        ownZoneLoc = DrawMod.TGame.HandyFunctionsObj.GetLocationByID(asLocation)
+                        If ownZoneLoc > -1 Then
+                            ownZoneCount = ownZoneCount + 1
                         End If
                     End If
                 Next
 
                 ' Scales the shortfall per held zone or unit. Example: a shortfall of 4 with 3
                 ' zones gives 400 / 20 = 20.
-                neededCityFlakByCount = CInt((neededCityFlakByCount * 100) / (5 * (airBasesHeld + 1)))
+                neededCityFlakByCount = CInt((neededCityFlakByCount * 100) / (5 * (ownZoneCount + 1)))
                 neededUnitFlakByCount = CInt((neededUnitFlakByCount * 100) / (5 * (ourUnitCount + 1)))
 
                 Dim extraMod As Integer = CInt((100 * enemyAirWeightedAverage) / (ourAirHighest + 1))
@@ -725,11 +725,11 @@ Partial Public Class Shadow_Strategic_AI
                 If asOwner = RegimeId Then
 
                     asLocation = CInt(Val(DrawMod.TGame.Data.StringListObj(slotZones).Data(zone, 6)))
-                    tempDoesLoc = DrawMod.TGame.HandyFunctionsObj.GetLocationByID(asLocation)
+                    ownZoneLoc = DrawMod.TGame.HandyFunctionsObj.GetLocationByID(asLocation)
 
-                    If tempDoesLoc > -1 Then
+                    If ownZoneLoc > -1 Then
 
-                        tempKey = DrawMod.TGame.EventRelatedObj.CheckHardcoded_AssetFamilyLevel(zoneNr, 551, DrawMod.TGame.Data.LocObj(tempDoesLoc).X, DrawMod.TGame.Data.LocObj(tempDoesLoc).Y, False)
+                        tempKey = DrawMod.TGame.EventRelatedObj.CheckHardcoded_AssetFamilyLevel(zoneNr, 551, DrawMod.TGame.Data.LocObj(ownZoneLoc).X, DrawMod.TGame.Data.LocObj(ownZoneLoc).Y, False)
                         'lets adjust level 0 first
 
                         If tempKey < 1 Then
