@@ -32,7 +32,7 @@ Partial Public Class Shadow_Strategic_AI
         Dim unitID As Integer
         Dim HisID As Integer
         Dim upX As Integer
-        Dim tLoc As Integer
+        Dim zoneOwnerRegime As Integer
         Dim tText As String
         Dim tmpS As String
         Dim i As Integer
@@ -68,7 +68,7 @@ Partial Public Class Shadow_Strategic_AI
         Dim fac_desc As String
         Dim fac_leader_id As Integer 'Current leader ID
         Dim fac_leader As String
-        Dim fac_base_data As Integer
+        Dim fac_support_pts As Integer
         Dim fac_regime As Integer
         Dim fac_ai_id As Integer
 
@@ -81,7 +81,7 @@ Partial Public Class Shadow_Strategic_AI
                 fac_name = data.StringListObj(slotFactions).Data(i, 10)
 
                 fac_leader_id = Val(data.StringListObj(slotFactions).Data(i, 6)) 'Leader ID
-                fac_base_data = Val(data.StringListObj(slotFactions).Data(i, 13))
+                fac_support_pts = Val(data.StringListObj(slotFactions).Data(i, 13))
 
                 ' Only leader IDs above 0 are looked up, and anything else is logged as "none".
                 If fac_leader_id > 0 Then
@@ -91,7 +91,7 @@ Partial Public Class Shadow_Strategic_AI
                 End If
 
                 fac_ai_id = Val(data.StringListObj(slotFactions).Data(i, 12)) 'Pl-Ai
-                ai.AddLog(fac_desc & " (" & fac_name & "), Leader: " & fac_leader & ", Ai-id: " & fac_ai_id.ToString & ", supportPts: " & fac_base_data.ToString) 'Pl-Ai
+                ai.AddLog(fac_desc & " (" & fac_name & "), Leader: " & fac_leader & ", Ai-id: " & fac_ai_id.ToString & ", supportPts: " & fac_support_pts.ToString) 'Pl-Ai
             End If
 
         Next
@@ -208,9 +208,9 @@ Partial Public Class Shadow_Strategic_AI
         ai.AddLog("")
 
         For i = 0 To data.StringListObj(slotZones).Length
-            tLoc = Val(data.StringListObj(slotZones).Data(i, 8))
+            zoneOwnerRegime = Val(data.StringListObj(slotZones).Data(i, 8))
 
-            If tLoc = regID = True Then 'on the right regime
+            If zoneOwnerRegime = regID = True Then 'on the right regime
                 ' For zones, charID holds the zone ID. It is also stored in character column 7.
                 charID = Val(data.StringListObj(slotZones).Data(i, 0))
                 ' Role 10 is the governor role, the same value used for GovSuit and written to
@@ -317,7 +317,7 @@ Partial Public Class Shadow_Strategic_AI
         Dim slotORTypes As Integer = DrawMod.TGame.HandyFunctionsObj.GetStringListByID(DrawMod.TGame.EventRelatedObj.CheckStringlistID("SE_Data", 402, 0, 0))
         Dim reqCur As Integer
         Dim reqMax As Integer
-        Dim minimalSupCost As Integer
+        Dim sfQtyTotal As Integer
         For unitID = 0 To data.UnitCounter
             If data.UnitObj(unitID).PreDef = -1 And data.UnitObj(unitID).Regime = turn Then
                 If Not data.UnitObj(unitID).IsHQ Then
@@ -335,11 +335,11 @@ Partial Public Class Shadow_Strategic_AI
                     End If
                     'P2: Check Unit size
                     'Check # of SF
-                    minimalSupCost = 0
+                    sfQtyTotal = 0
                     ' Example: three SF with quantities 4, 6 and 5 give 15.
                     For tmpI = 0 To data.UnitObj(unitID).SFCount
                         switch = data.UnitObj(unitID).SFList(tmpI)
-                        minimalSupCost += data.SFObj(switch).Qty
+                        sfQtyTotal += data.SFObj(switch).Qty
                     Next
                     If HisID > -1 Then
                         'Pr1: Decrease ExpPool (stops new expansion)
@@ -351,7 +351,7 @@ Partial Public Class Shadow_Strategic_AI
                         ' (10) but level 2 fails (20).
                         If tmpI > 0 And data.Round > 50 And DrawMod.RandyNumber.Next(0, 1000) < 15 Then
                             tmpX = data.HistoricalUnitObj(HisID).GiveHisVarValue(140)
-                            If (tmpX + 1) * 10 <= minimalSupCost Then
+                            If (tmpX + 1) * 10 <= sfQtyTotal Then
                                 tmpX += 1
                                 data.HistoricalUnitObj(HisID).SetHisVarValue(140, tmpX)
                                 tmpI -= 1
@@ -367,7 +367,7 @@ Partial Public Class Shadow_Strategic_AI
                         ' here cannot reach 140 in the same pass.
                         If tmpI > 0 And data.Round > 30 And DrawMod.RandyNumber.Next(0, 1000) < 20 Then
                             tmpX = data.HistoricalUnitObj(HisID).GiveHisVarValue(139)
-                            If (tmpX + 1) * 10 <= minimalSupCost Then
+                            If (tmpX + 1) * 10 <= sfQtyTotal Then
                                 tmpX += 1
                                 data.HistoricalUnitObj(HisID).SetHisVarValue(139, tmpX)
                                 tmpI -= 1
@@ -376,10 +376,10 @@ Partial Public Class Shadow_Strategic_AI
                         End If
 
                         'Pr1: increase Expansion level (starts new adjustment)
-                        If minimalSupCost > reqMax Then
+                        If sfQtyTotal > reqMax Then
                             If data.Round > 0 And DrawMod.RandyNumber.Next(0, 1000) < 25 Then
                                 tmpI = data.HistoricalUnitObj(HisID).GiveHisVarValue(138)
-                                If (tmpI + 1) * 10 <= minimalSupCost Then
+                                If (tmpI + 1) * 10 <= sfQtyTotal Then
                                     tmpI += 1
                                     data.HistoricalUnitObj(HisID).SetHisVarValue(138, tmpI)
                                 End If
