@@ -20,9 +20,9 @@ Partial Public Class Shadow_Strategic_AI
         Dim regime As Integer
         Dim sfTypeId As Integer
         Dim sfType As Integer
-        Dim mainRegime As Integer
-        Dim modChoiceSFType As Integer
-        Dim modChoiceUnit As Integer
+        Dim strengthListNr As Integer
+        Dim ownStrength As Integer
+        Dim choiceMinStage As Integer
         Dim modMaxStrength As Integer
         Dim modChoiceMinStrength As Integer
         Dim modChoiceChoiceSlot As Integer
@@ -118,7 +118,7 @@ Partial Public Class Shadow_Strategic_AI
 
         ' Table keyed by id in column 0 with a strength in column 1, read for both enemy and own
         ' strengths.
-        mainRegime = TGame.HandyFunctionsObj.GetStringListByID(TGame.EventRelatedObj.CheckStringlistID("SE_Data", 446, 0, 0))
+        strengthListNr = TGame.HandyFunctionsObj.GetStringListByID(TGame.EventRelatedObj.CheckStringlistID("SE_Data", 446, 0, 0))
 
 
         maxCombatantStrength = 0
@@ -137,10 +137,10 @@ Partial Public Class Shadow_Strategic_AI
                     If sfType > -1 Then
                         If data.RegimeObj(regime).AI = False And data.SFTypeObj(sfType).UnitGroup = unitGroup Or unitGroup = 1 And data.SFTypeObj(sfType).UnitGroup = 0 Then
                             ' SFTypeVar(41) keys the combatant strength and SFTypeVar(42) the
-                            ' anti-tank value in the mainRegime list. Values of 0 or below, or 999
+                            ' anti-tank value in the strengthListNr list. Values of 0 or below, or 999
                             ' and up, are ignored.
                             max_modela = data.SFTypeObj(sfType).SFTypeVar(41)
-                            modMaxStrength = Val(data.StringListObj(mainRegime).GetData(0, max_modela, 1))
+                            modMaxStrength = Val(data.StringListObj(strengthListNr).GetData(0, max_modela, 1))
                             If modMaxStrength > 0 And modMaxStrength < 999 Then
 
 
@@ -151,7 +151,7 @@ Partial Public Class Shadow_Strategic_AI
                             End If
 
                             max_modela = data.SFTypeObj(sfType).SFTypeVar(42)
-                            modMaxStrength = Val(data.StringListObj(mainRegime).GetData(0, max_modela, 1))
+                            modMaxStrength = Val(data.StringListObj(strengthListNr).GetData(0, max_modela, 1))
                             If modMaxStrength > 0 And modMaxStrength < 999 Then
 
 
@@ -222,12 +222,12 @@ Partial Public Class Shadow_Strategic_AI
 
         ' Index 0 stays unused. Indices 1 to 3 hold the choice types from columns 4, 5 and 15, and
         ' a value of 0 leaves that group out.
-        Dim ModelHardlimits(3) As Integer
+        Dim groupChoiceTypes(3) As Integer
 
 
-        ModelHardlimits(1) = Val(data.StringListObj(slotModelTypes).GetData(0, modelTypeId, 4))
-        ModelHardlimits(2) = Val(data.StringListObj(slotModelTypes).GetData(0, modelTypeId, 5))
-        ModelHardlimits(3) = Val(data.StringListObj(slotModelTypes).GetData(0, modelTypeId, 15))
+        groupChoiceTypes(1) = Val(data.StringListObj(slotModelTypes).GetData(0, modelTypeId, 4))
+        groupChoiceTypes(2) = Val(data.StringListObj(slotModelTypes).GetData(0, modelTypeId, 5))
+        groupChoiceTypes(3) = Val(data.StringListObj(slotModelTypes).GetData(0, modelTypeId, 15))
 
         Dim max_techknow As Integer = 0
         'Determine highest techknow
@@ -272,7 +272,7 @@ Partial Public Class Shadow_Strategic_AI
         Dim bestAdjWeightTotal As Integer = 0
         Dim groupsWithChoices As Integer = 0
         Dim maxSizeOfUnit As Integer = 0
-        Dim sizeOfModel As Integer
+        Dim weightBeforeStrength As Integer
         Dim bestAdjWeight As Integer
         Dim averageSize As Integer
         Dim transportNeed As Integer
@@ -287,25 +287,25 @@ Partial Public Class Shadow_Strategic_AI
         ' type 24 against that total. Only passes 1 and 2 add to the returned list.
         For choicegroupcount = 0 To 2
             For challengergroup As Integer = 1 To 3
-                If modelHardlimits(challengergroup) > 0 And choicegroupcount = 0 Then
+                If groupChoiceTypes(challengergroup) > 0 And choicegroupcount = 0 Then
                     groupsWithChoices += 1
                 End If
 
                 ' And binds tighter than Or, so this reads as: pass 1 takes positive types other
                 ' than 24, while passes 0 and 2 take only type 24.
-                If modelHardlimits(challengergroup) > 0 And choicegroupcount = 1 And modelHardlimits(challengergroup) <> 24 Or (choicegroupcount = 2 Or choicegroupcount = 0) And modelHardlimits(challengergroup) = 24 Then
+                If groupChoiceTypes(challengergroup) > 0 And choicegroupcount = 1 And groupChoiceTypes(challengergroup) <> 24 Or (choicegroupcount = 2 Or choicegroupcount = 0) And groupChoiceTypes(challengergroup) = 24 Then
 
-                    ai.AddLog("***** ChoiceType: " + modelHardlimits(challengergroup).ToString)
+                    ai.AddLog("***** ChoiceType: " + groupChoiceTypes(challengergroup).ToString)
 
 
                     Dim iteration1List As New SimpleList
                     For n As Integer = 0 To data.StringListObj(slotModelTypeChoices).Length
                         modelTypeIdChoice = Val(data.StringListObj(slotModelTypeChoices).Data(n, 0))
-                        modChoiceUnit = Val(data.StringListObj(slotModelTypeChoices).Data(n, 12))
+                        choiceMinStage = Val(data.StringListObj(slotModelTypeChoices).Data(n, 12))
 
                         'sort out the modelChoiceType
 
-                        If modelTypeIdChoice = modelHardlimits(challengergroup) And modChoiceUnit <= max_techknow Then
+                        If modelTypeIdChoice = groupChoiceTypes(challengergroup) And choiceMinStage <= max_techknow Then
 
 
                             newLogic = data.StringListObj(slotModelTypeChoices).Data(n, 4)
@@ -481,34 +481,34 @@ Partial Public Class Shadow_Strategic_AI
                                 ' bounded to between a fifth and three times this value and then
                                 ' blended three parts to one. Example: 400 pushed to 1600 is
                                 ' capped at 1200, then (3600 + 400) / 4 gives 1000.
-                                sizeOfModel = max_modela
-                                modChoiceSFType = Val(data.StringListObj(mainRegime).GetData(0, sfTypeId, 1))
+                                weightBeforeStrength = max_modela
+                                ownStrength = Val(data.StringListObj(strengthListNr).GetData(0, sfTypeId, 1))
 
-                                ' modChoiceSFType is this design's own strength from the
-                                ' mainRegime list. A design whose modelstats(2) exceeds
+                                ' ownStrength is this design's own strength from the
+                                ' strengthListNr list. A design whose modelstats(2) exceeds
                                 ' modelstats(4) is measured against maxAT, the reverse case
                                 ' against maxCombatantStrength, and equal values skip this step.
                                 ' Either way the weight is multiplied by the squared ratio of the
                                 ' smaller to the larger value. Example with maxAT 100: own
                                 ' strength 200 gives 0.25, and so does own strength 50.
-                                If modChoiceSFType > 0 And (unitGroup = 1 Or unitGroup = 3 Or unitGroup = 4) Then
+                                If ownStrength > 0 And (unitGroup = 1 Or unitGroup = 3 Or unitGroup = 4) Then
                                     If modelstats(2) > modelstats(4) Then
                                         If maxAT < 20 Then
                                             maxAT = 20
                                         End If
                                         If maxAT > 0 Then
-                                            If modChoiceSFType > maxAT Then
-                                                max_modela = max_modela * maxAT / modChoiceSFType
-                                                max_modela = max_modela * maxAT / modChoiceSFType
+                                            If ownStrength > maxAT Then
+                                                max_modela = max_modela * maxAT / ownStrength
+                                                max_modela = max_modela * maxAT / ownStrength
                                             Else
 
                                                 ' Raising own strength to a tenth of the reference
                                                 ' keeps this factor at 0.01 or above; own strength 5
                                                 ' against maxAT 100 counts as 10.
-                                                If modChoiceSFType < CInt(maxAT / 10) Then
-                                                    modChoiceSFType = CInt(maxAT / 10)
+                                                If ownStrength < CInt(maxAT / 10) Then
+                                                    ownStrength = CInt(maxAT / 10)
                                                 End If
-                                                max_modela = max_modela * (modChoiceSFType / maxAT) * (modChoiceSFType / maxAT)
+                                                max_modela = max_modela * (ownStrength / maxAT) * (ownStrength / maxAT)
                                             End If
                                         End If
                                     ElseIf modelstats(4) > modelstats(2) Then
@@ -516,34 +516,34 @@ Partial Public Class Shadow_Strategic_AI
                                             maxCombatantStrength = 20
                                         End If
                                         If maxCombatantStrength > 0 Then
-                                            If modChoiceSFType > maxCombatantStrength Then
-                                                max_modela = max_modela * maxCombatantStrength / modChoiceSFType
-                                                max_modela = max_modela * maxCombatantStrength / modChoiceSFType
+                                            If ownStrength > maxCombatantStrength Then
+                                                max_modela = max_modela * maxCombatantStrength / ownStrength
+                                                max_modela = max_modela * maxCombatantStrength / ownStrength
                                             Else
-                                                If modChoiceSFType < CInt(maxCombatantStrength / 10) Then
-                                                    modChoiceSFType = CInt(maxCombatantStrength / 10)
+                                                If ownStrength < CInt(maxCombatantStrength / 10) Then
+                                                    ownStrength = CInt(maxCombatantStrength / 10)
                                                 End If
-                                                max_modela = max_modela * (modChoiceSFType / maxCombatantStrength) * (modChoiceSFType / maxCombatantStrength)
+                                                max_modela = max_modela * (ownStrength / maxCombatantStrength) * (ownStrength / maxCombatantStrength)
                                             End If
                                         End If
                                     End If
                                 End If
 
-                                If max_modela > sizeOfModel * 3 Then
-                                    max_modela = sizeOfModel * 3
+                                If max_modela > weightBeforeStrength * 3 Then
+                                    max_modela = weightBeforeStrength * 3
                                 End If
 
-                                If max_modela < sizeOfModel / 5 Then
-                                    max_modela = sizeOfModel / 5
+                                If max_modela < weightBeforeStrength / 5 Then
+                                    max_modela = weightBeforeStrength / 5
                                 End If
-                                max_modela = (max_modela + max_modela + max_modela + sizeOfModel) / 4
+                                max_modela = (max_modela + max_modela + max_modela + weightBeforeStrength) / 4
 
                                 If CInt(Val(TGame.Data.Designer)) >= 205 AndAlso sfTypeId = 132 Then
                                     max_modela = max_modela * 1.75
                                 End If
                                 ' Uses the requireWinterTech threshold set from fast modes and
                                 ' minimum temperature.
-                                If modelHardlimits(challengergroup) = 2 AndAlso requireWinterTech > sfTypeId Then
+                                If groupChoiceTypes(challengergroup) = 2 AndAlso requireWinterTech > sfTypeId Then
                                     max_modela = 0
                                 End If
                                 If modelstats(402) > 0 Then
