@@ -40,7 +40,7 @@ Partial Public Class Shadow_Strategic_AI
 
         ai.ClearLog()
 
-        Dim sTurn As String = "8003_DoOceansAnalysis_NewSHQs"
+        Dim logLabel As String = "8003_DoOceansAnalysis_NewSHQs"
 
         slotRegimes = DrawMod.TGame.HandyFunctionsObj.GetStringListByID(DrawMod.TGame.EventRelatedObj.CheckStringlistID("SE_Data", 143, 0, 0))
         Dim RegimeSHQ As Integer
@@ -95,23 +95,23 @@ Partial Public Class Shadow_Strategic_AI
         Dim zonePop As Integer
         Dim zoneFreefolk As Integer
         Dim zoneWorker As Integer
-        Dim zoneLoc As Integer
+        Dim shqIsland As Integer
 
         Dim attackValue As Single
 
-        Dim troops As Integer
+        Dim storedLevel As Integer
 
         Dim hisNr As Integer
 
-        Dim HisVarAsset As Integer
+        Dim assetCategory As Integer
 
-        Dim testSlotLoc As Integer
+        Dim abandonFlag As Integer
 
         Dim isAbandonableIsland As Boolean
         Dim canAbandon As Boolean
 
         Dim testRegime As Integer
-        Dim factionNr As Integer
+        Dim hqLocId As Integer
         Dim hqLoc As Integer
         Dim hqX As Integer
         Dim hqY As Integer
@@ -119,7 +119,7 @@ Partial Public Class Shadow_Strategic_AI
         Dim mainBloc() As Boolean
 
         Dim closestEnemy() As Integer
-        Dim closestFriendly() As Integer
+        Dim farthestFriendly() As Integer
 
         Dim factionShqIsland() As Integer
         Dim availSHQ() As Integer
@@ -188,14 +188,14 @@ Partial Public Class Shadow_Strategic_AI
         Next
 
         Dim newIslandRange As AIMatrix
-        Dim newIslandForeign As AIMatrix
+        Dim friendlyRefDist As AIMatrix
         newIslandRange = New AIMatrix(ai)
-        newIslandForeign = New AIMatrix(ai)
+        friendlyRefDist = New AIMatrix(ai)
 
         For x = 0 To mapWidth
             For y = 0 To mapHeight
 
-                ' newIslandRange marks foreign land hexes that hold units. newIslandForeign marks
+                ' newIslandRange marks foreign land hexes that hold units. friendlyRefDist marks
                 ' an island's reference hex when it is friendly land holding units.
                 If iMap.Value(x, y) > 0 Then
 
@@ -209,7 +209,7 @@ Partial Public Class Shadow_Strategic_AI
                     If islandX(iMap.Value(x, y)) = x And islandY(iMap.Value(x, y)) = y Then
                         If ai.game.HandyFunctionsObj.IsHexSea(x, y, 0) = False And data.MapObj(0).HexObj(x, y).Regime = data.Turn Then
                             If ai.game.Data.MapObj(0).HexObj(x, y).UnitCounter > -1 Then
-                                newIslandForeign.Value(x, y) = 1
+                                friendlyRefDist.Value(x, y) = 1
                             End If
                         End If
 
@@ -225,8 +225,8 @@ Partial Public Class Shadow_Strategic_AI
         newIslandRange.ExpandAndAddValueForAnyRegime(19, True, 9999, False)
         newIslandRange.SetValueXToValueY(0, 99)
 
-        newIslandForeign.ExpandAndAddValueForAnyRegime(19, True, 9999, False)
-        newIslandForeign.SetValueXToValueY(0, 99)
+        friendlyRefDist.ExpandAndAddValueForAnyRegime(19, True, 9999, False)
+        friendlyRefDist.SetValueXToValueY(0, 99)
 
         found = 0
         ' This reads iMap the same way as the first pass, so found ends at the same highest island
@@ -268,7 +268,7 @@ Partial Public Class Shadow_Strategic_AI
         ReDim NeutralTroops(found)
 
         ReDim closestEnemy(found)
-        ReDim closestFriendly(found)
+        ReDim farthestFriendly(found)
 
         ' Indexed by unit number and holds the island that first claimed that unit as its SHQ. A
         ' later island finding its SHQ already claimed has its SHQ reset to 0, which the checks
@@ -279,12 +279,12 @@ Partial Public Class Shadow_Strategic_AI
 
         testRegime = data.RegimeObj(data.Turn).id
 
-        factionNr = Val(DrawMod.TGame.Data.StringListObj(slotRegimes).GetData(0, testRegime, 12))
+        hqLocId = Val(DrawMod.TGame.Data.StringListObj(slotRegimes).GetData(0, testRegime, 12))
         ' hqX stays -1 when the regime has no faction HQ location, and then no island is marked as
         ' main bloc.
         hqX = -1
-        If factionNr > 0 Then
-            hqLoc = DrawMod.TGame.HandyFunctionsObj.GetLocationByID(factionNr)
+        If hqLocId > 0 Then
+            hqLoc = DrawMod.TGame.HandyFunctionsObj.GetLocationByID(hqLocId)
             If hqLoc > -1 Then
                 hqX = data.LocObj(hqLoc).X
                 hqY = data.LocObj(hqLoc).Y
@@ -449,10 +449,10 @@ Partial Public Class Shadow_Strategic_AI
                 found = iMap.Value(x, y)
                 If found > 0 Then
                     If data.MapObj(0).HexObj(x, y).Regime = data.Turn Then
-                        HisVarAsset = Val(data.StringListObj(slotAssetTypes).GetData(0, fnr, 27))
-                        If HisVarAsset = 4 Or HisVarAsset = 5 Then
+                        assetCategory = Val(data.StringListObj(slotAssetTypes).GetData(0, fnr, 27))
+                        If assetCategory = 4 Or assetCategory = 5 Then
                             friendlyarmyAsset(found) += LE
-                        ElseIf HisVarAsset = 1 Or HisVarAsset = 2 Or HisVarAsset = 3 Then
+                        ElseIf assetCategory = 1 Or assetCategory = 2 Or assetCategory = 3 Then
                             friendlyEconomyAsset(found) += LE
                         End If
                     End If
@@ -477,10 +477,10 @@ Partial Public Class Shadow_Strategic_AI
                     If data.Turn = data.MapObj(0).HexObj(x, y).Regime Then
 
                         friendlyTroops(found) += zoneRegimeLoc
-                        ' Keeps the largest newIslandForeign value under a friendly unit. That is
+                        ' Keeps the largest friendlyRefDist value under a friendly unit. That is
                         ' why the log labels it FarthestFr.
-                        If newIslandForeign.Value(x, y) > closestFriendly(found) Then
-                            closestFriendly(found) = newIslandForeign.Value(x, y)
+                        If friendlyRefDist.Value(x, y) > farthestFriendly(found) Then
+                            farthestFriendly(found) = friendlyRefDist.Value(x, y)
                         End If
 
                     ElseIf data.MapObj(0).HexObj(x, y).Regime > 0 Then
@@ -578,7 +578,7 @@ Partial Public Class Shadow_Strategic_AI
                 helpstring += "NeutralTr: " & NeutralTroops(fnr).ToString & ", "
                 helpstring += "EnemyTr: " & enemyTroops(fnr).ToString & ", "
                 helpstring += "ClosestEn: " & closestEnemy(fnr).ToString & ", "
-                helpstring += "FarthestFr: " & closestFriendly(fnr).ToString & "."
+                helpstring += "FarthestFr: " & farthestFriendly(fnr).ToString & "."
 
                 ai.AddLog(helpstring)
 
@@ -753,8 +753,8 @@ Partial Public Class Shadow_Strategic_AI
         Next
 
         For fnr = 1 To maxZone
-            testSlotLoc = Val(data.StringListObj(slotRegimeKeys).GetData2(0, RegimeId, 1, "System_abandon_island" & fnr.ToString, 2))
-            If friendlyHexes(fnr) > 0 And islandEconomicLevel(fnr) < 1 And testSlotLoc < 1 Then
+            abandonFlag = Val(data.StringListObj(slotRegimeKeys).GetData2(0, RegimeId, 1, "System_abandon_island" & fnr.ToString, 2))
+            If friendlyHexes(fnr) > 0 And islandEconomicLevel(fnr) < 1 And abandonFlag < 1 Then
 
                 isAbandonableIsland = False
                 If friendlyTroops(fnr) > 0 Then
@@ -826,7 +826,7 @@ Partial Public Class Shadow_Strategic_AI
 
                     hisNr = data.UnitObj(factionShqIsland(fnr)).Historical
 
-                    troops = data.HistoricalUnitObj(hisNr).GiveHisVarValue(1025001)
+                    storedLevel = data.HistoricalUnitObj(hisNr).GiveHisVarValue(1025001)
                     zoneWorker = data.HistoricalUnitObj(hisNr).GiveHisVarValue(1025003)
 
 
@@ -947,7 +947,7 @@ Partial Public Class Shadow_Strategic_AI
 
                         hisNr = data.UnitObj(factionShqIsland(fnr)).Historical
 
-                        troops = data.HistoricalUnitObj(hisNr).GiveHisVarValue(1025001)
+                        storedLevel = data.HistoricalUnitObj(hisNr).GiveHisVarValue(1025001)
                         zoneWorker = data.HistoricalUnitObj(hisNr).GiveHisVarValue(1025003)
 
 
@@ -957,8 +957,8 @@ Partial Public Class Shadow_Strategic_AI
                             data.HistoricalUnitObj(hisNr).SetHisVarValue(1025001, islandEconomicLevel(fnr))
                             data.HistoricalUnitObj(hisNr).SetHisVarValue(1025003, data.Round)
 
-                            zoneLoc = iMap.Value(data.UnitObj(factionShqIsland(fnr)).X, data.UnitObj(factionShqIsland(fnr)).Y)
-                            If zoneLoc = fnr Then
+                            shqIsland = iMap.Value(data.UnitObj(factionShqIsland(fnr)).X, data.UnitObj(factionShqIsland(fnr)).Y)
+                            If shqIsland = fnr Then
 
                             Else
                                 islandMustHaveNewSHQ(fnr) = True
@@ -972,7 +972,7 @@ Partial Public Class Shadow_Strategic_AI
                             islandEconomicLevel(fnr) = 1
                             islandMustHaveNewSHQ(fnr) = True
 
-                        ElseIf troops > islandEconomicLevel(fnr) And troops > 1 And islandEconomicLevel(fnr) > -1 Then
+                        ElseIf storedLevel > islandEconomicLevel(fnr) And storedLevel > 1 And islandEconomicLevel(fnr) > -1 Then
 
                             If zoneWorker < 1 Then
                                 'if not yet set, set it to current
@@ -986,11 +986,11 @@ Partial Public Class Shadow_Strategic_AI
 
                                 Else
                                     'keep the historical level
-                                    islandEconomicLevel(fnr) = troops
+                                    islandEconomicLevel(fnr) = storedLevel
 
                                 End If
                             End If
-                        ElseIf islandEconomicLevel(fnr) > troops And troops = -1 Then
+                        ElseIf islandEconomicLevel(fnr) > storedLevel And storedLevel = -1 Then
 
                             If zoneWorker < 1 Then
                                 'if not yet set, set it to current
@@ -1004,7 +1004,7 @@ Partial Public Class Shadow_Strategic_AI
 
                                 Else
                                     'keep the historical level
-                                    islandEconomicLevel(fnr) = troops
+                                    islandEconomicLevel(fnr) = storedLevel
 
                                 End If
                             End If
@@ -1049,8 +1049,8 @@ Partial Public Class Shadow_Strategic_AI
 
         ai.AddLog("")
 
-        ai.WriteLog(sTurn)
-        ai.WriteLog(sTurn)
+        ai.WriteLog(logLabel)
+        ai.WriteLog(logLabel)
 
     End Sub
 
