@@ -87,24 +87,24 @@ Partial Public Class Shadow_Strategic_AI
 
         Dim [lib] As Integer
         Dim maxW As Integer = data.MapObj(0).MapWidth
-        Dim lvl As Int32
+        Dim zonePopulation As Int32
         Dim maxH As Integer = data.MapObj(0).MapHeight
 
 
         [lib] = data.FindLibVar("Zones", "SE_Data")
 
-        Dim distMapMaxVal As Int32 = 0
-        Dim distMap As New AIMatrix(ai)
+        Dim iMapMaxVal As Int32 = 0
+        Dim hexZonesMap As New AIMatrix(ai)
         For x As Int32 = 0 To maxW
             For y As Int32 = 0 To maxH
-                distMap.Value(x, y) = data.MapObj(0).HexObj(x, y).GetHexLibVarValue([lib])
-                If iMap.Value(x, y) > distMapMaxVal Then distMapMaxVal = iMap.Value(x, y)
+                hexZonesMap.Value(x, y) = data.MapObj(0).HexObj(x, y).GetHexLibVarValue([lib])
+                If iMap.Value(x, y) > iMapMaxVal Then iMapMaxVal = iMap.Value(x, y)
             Next y
         Next x
 
         ' Exiting here skips WriteLog, so the request stats logged above are not written. The LIS
         ' restore above has already been applied.
-        If distMapMaxVal < 1 Then Exit Sub
+        If iMapMaxVal < 1 Then Exit Sub
 
 
         Dim oceanShqList As New SimpleList
@@ -135,7 +135,7 @@ Partial Public Class Shadow_Strategic_AI
         ' Pair flags are indexed by list position, not unit number, and are set symmetrically.
         Dim oceanShqs_used(oceanShqList.Counter + 2, oceanShqList.Counter + 2) As Boolean
 
-        Dim first, second, distBetweenShqs, zoneRow, iii, lShq1pool, step1, popLeft1, popLeft2 As Int32, update As Boolean
+        Dim first, second, zoneLoc, zoneRow, iii, lShq1pool, step1, popLeft1, popLeft2 As Int32, update As Boolean
         Dim ghg, gg As Int32
 
         Dim checkSmallest As Boolean = True
@@ -219,15 +219,15 @@ Partial Public Class Shadow_Strategic_AI
 
                                 update1 = data.HistoricalUnitObj(data.UnitObj(first).Historical).GiveHisVarValue((1025000 + 100) + g)
 
-                                Dim ghh2 As Int32 = data.HistoricalUnitObj(data.UnitObj(first).Historical).GiveHisVarValue((1025000 + 300) + g)
+                                Dim donorShortage As Int32 = data.HistoricalUnitObj(data.UnitObj(first).Historical).GiveHisVarValue((1025000 + 300) + g)
 
 
-                                Dim ghh3 As Int32 = data.HistoricalUnitObj(data.UnitObj(first).Historical).GiveHisVarValue(1025000 + 1)
+                                Dim donorNeedLevel As Int32 = data.HistoricalUnitObj(data.UnitObj(first).Historical).GiveHisVarValue(1025000 + 1)
 
                                 ' A donor whose own shortage of this item exceeds a tenth of the
                                 ' offer and whose need level is 3 or more offers nothing, e.g.
                                 ' offer 10 and shortage 2 gives 2 > 1, so 0.
-                                If ghh2 > transfer / 10 And ghh3 >= 3 Then
+                                If donorShortage > transfer / 10 And donorNeedLevel >= 3 Then
                                     transfer = 0
                                 End If
 
@@ -346,16 +346,16 @@ Partial Public Class Shadow_Strategic_AI
                                                     ' that SHQ as its HQ.
                                                     For zoneRow = 0 To data.StringListObj(slotZones).Length
                                                         zoneKey = Val(data.StringListObj(slotZones).Data(zoneRow, 0))
-                                                        distBetweenShqs = Val(data.StringListObj(slotZones).Data(zoneRow, 6))
-                                                        If distBetweenShqs > 0 Then
-                                                            distBetweenShqs = DrawMod.TGame.HandyFunctionsObj.GetLocationByID(distBetweenShqs)
-                                                            If distBetweenShqs > -1 Then
-                                                                If iMap.Value(data.LocObj(distBetweenShqs).X, data.LocObj(distBetweenShqs).Y) = zone1 Then
-                                                                    If data.MapObj(0).HexObj(data.LocObj(distBetweenShqs).X, data.LocObj(distBetweenShqs).Y).Regime = data.Turn Then
-                                                                        If data.LocObj(distBetweenShqs).HQ = first Then
-                                                                            lvl = Val(data.StringListObj(slotZoneKeys).GetData2(0, zoneKey, 1, "pop", 2))
+                                                        zoneLoc = Val(data.StringListObj(slotZones).Data(zoneRow, 6))
+                                                        If zoneLoc > 0 Then
+                                                            zoneLoc = DrawMod.TGame.HandyFunctionsObj.GetLocationByID(zoneLoc)
+                                                            If zoneLoc > -1 Then
+                                                                If iMap.Value(data.LocObj(zoneLoc).X, data.LocObj(zoneLoc).Y) = zone1 Then
+                                                                    If data.MapObj(0).HexObj(data.LocObj(zoneLoc).X, data.LocObj(zoneLoc).Y).Regime = data.Turn Then
+                                                                        If data.LocObj(zoneLoc).HQ = first Then
+                                                                            zonePopulation = Val(data.StringListObj(slotZoneKeys).GetData2(0, zoneKey, 1, "pop", 2))
 
-                                                                            updatedTotalNeed2 += lvl
+                                                                            updatedTotalNeed2 += zonePopulation
 
                                                                         End If
                                                                     End If
@@ -381,29 +381,29 @@ Partial Public Class Shadow_Strategic_AI
 
                                                         For zoneRow = 0 To data.StringListObj(slotZones).Length
                                                             zoneKey = Val(data.StringListObj(slotZones).Data(zoneRow, 0))
-                                                            distBetweenShqs = Val(data.StringListObj(slotZones).Data(zoneRow, 6))
-                                                            If distBetweenShqs > 0 And popLeft1 > 0 Then
-                                                                distBetweenShqs = DrawMod.TGame.HandyFunctionsObj.GetLocationByID(distBetweenShqs)
-                                                                If distBetweenShqs > -1 Then
-                                                                    If iMap.Value(data.LocObj(distBetweenShqs).X, data.LocObj(distBetweenShqs).Y) = zone1 Then
-                                                                        If data.MapObj(0).HexObj(data.LocObj(distBetweenShqs).X, data.LocObj(distBetweenShqs).Y).Regime = data.Turn Then
-                                                                            If data.LocObj(distBetweenShqs).HQ = first Then
-                                                                                lvl = Val(data.StringListObj(slotZoneKeys).GetData2(0, zoneKey, 1, "pop", 2))
+                                                            zoneLoc = Val(data.StringListObj(slotZones).Data(zoneRow, 6))
+                                                            If zoneLoc > 0 And popLeft1 > 0 Then
+                                                                zoneLoc = DrawMod.TGame.HandyFunctionsObj.GetLocationByID(zoneLoc)
+                                                                If zoneLoc > -1 Then
+                                                                    If iMap.Value(data.LocObj(zoneLoc).X, data.LocObj(zoneLoc).Y) = zone1 Then
+                                                                        If data.MapObj(0).HexObj(data.LocObj(zoneLoc).X, data.LocObj(zoneLoc).Y).Regime = data.Turn Then
+                                                                            If data.LocObj(zoneLoc).HQ = first Then
+                                                                                zonePopulation = Val(data.StringListObj(slotZoneKeys).GetData2(0, zoneKey, 1, "pop", 2))
 
 
                                                                                 ' Each zone gives a share proportional to its level,
                                                                                 ' rounded up, e.g. 8 * 30 / 90 = 2.67, so 3. Rows
                                                                                 ' are skipped once popLeft1 reaches 0.
-                                                                                j1 = Min(popLeft1, CInt(Ceiling(transfer * lvl / updatedTotalNeed2)))
+                                                                                j1 = Min(popLeft1, CInt(Ceiling(transfer * zonePopulation / updatedTotalNeed2)))
 
-                                                                                lvl -= j1
+                                                                                zonePopulation -= j1
                                                                                 popLeft1 -= j1
 
                                                                                 ai.AddLog("------- Removed " & j1.ToString & " Pop from " & data.StringListObj(slotZones).Data(zoneRow, 7))
 
-                                                                                If lvl < 0 Then lvl = 0
+                                                                                If zonePopulation < 0 Then zonePopulation = 0
 
-                                                                                data.StringListObj(slotZoneKeys).SetData2(0, zoneKey, 1, "pop", 2, lvl, False)
+                                                                                data.StringListObj(slotZoneKeys).SetData2(0, zoneKey, 1, "pop", 2, zonePopulation, False)
 
                                                                             End If
                                                                         End If
@@ -419,18 +419,18 @@ Partial Public Class Shadow_Strategic_AI
                                                         updatedTotalNeed2 = 0
                                                         For zoneRow = 0 To data.StringListObj(slotZones).Length
                                                             zoneKey = Val(data.StringListObj(slotZones).Data(zoneRow, 0))
-                                                            distBetweenShqs = Val(data.StringListObj(slotZones).Data(zoneRow, 6))
+                                                            zoneLoc = Val(data.StringListObj(slotZones).Data(zoneRow, 6))
 
 
-                                                            If distBetweenShqs > 0 Then
-                                                                distBetweenShqs = DrawMod.TGame.HandyFunctionsObj.GetLocationByID(distBetweenShqs)
-                                                                If distBetweenShqs > -1 Then
-                                                                    If iMap.Value(data.LocObj(distBetweenShqs).X, data.LocObj(distBetweenShqs).Y) = zone2 Then
-                                                                        If data.MapObj(0).HexObj(data.LocObj(distBetweenShqs).X, data.LocObj(distBetweenShqs).Y).Regime = data.Turn Then
-                                                                            If data.LocObj(distBetweenShqs).HQ = second Then
-                                                                                lvl = Val(data.StringListObj(slotZoneKeys).GetData2(0, zoneKey, 1, "pop", 2))
+                                                            If zoneLoc > 0 Then
+                                                                zoneLoc = DrawMod.TGame.HandyFunctionsObj.GetLocationByID(zoneLoc)
+                                                                If zoneLoc > -1 Then
+                                                                    If iMap.Value(data.LocObj(zoneLoc).X, data.LocObj(zoneLoc).Y) = zone2 Then
+                                                                        If data.MapObj(0).HexObj(data.LocObj(zoneLoc).X, data.LocObj(zoneLoc).Y).Regime = data.Turn Then
+                                                                            If data.LocObj(zoneLoc).HQ = second Then
+                                                                                zonePopulation = Val(data.StringListObj(slotZoneKeys).GetData2(0, zoneKey, 1, "pop", 2))
 
-                                                                                updatedTotalNeed2 += lvl
+                                                                                updatedTotalNeed2 += zonePopulation
 
                                                                             End If
                                                                         End If
@@ -443,29 +443,29 @@ Partial Public Class Shadow_Strategic_AI
 
                                                         For zoneRow = 0 To data.StringListObj(slotZones).Length
                                                             zoneKey = Val(data.StringListObj(slotZones).Data(zoneRow, 0))
-                                                            distBetweenShqs = Val(data.StringListObj(slotZones).Data(zoneRow, 6))
+                                                            zoneLoc = Val(data.StringListObj(slotZones).Data(zoneRow, 6))
 
 
-                                                            If distBetweenShqs > 0 And popLeft2 > 0 Then
-                                                                distBetweenShqs = DrawMod.TGame.HandyFunctionsObj.GetLocationByID(distBetweenShqs)
-                                                                If distBetweenShqs > -1 Then
-                                                                    If iMap.Value(data.LocObj(distBetweenShqs).X, data.LocObj(distBetweenShqs).Y) = zone2 Then
-                                                                        If data.MapObj(0).HexObj(data.LocObj(distBetweenShqs).X, data.LocObj(distBetweenShqs).Y).Regime = data.Turn Then
-                                                                            If data.LocObj(distBetweenShqs).HQ = second Then
-                                                                                lvl = Val(data.StringListObj(slotZoneKeys).GetData2(0, zoneKey, 1, "pop", 2))
+                                                            If zoneLoc > 0 And popLeft2 > 0 Then
+                                                                zoneLoc = DrawMod.TGame.HandyFunctionsObj.GetLocationByID(zoneLoc)
+                                                                If zoneLoc > -1 Then
+                                                                    If iMap.Value(data.LocObj(zoneLoc).X, data.LocObj(zoneLoc).Y) = zone2 Then
+                                                                        If data.MapObj(0).HexObj(data.LocObj(zoneLoc).X, data.LocObj(zoneLoc).Y).Regime = data.Turn Then
+                                                                            If data.LocObj(zoneLoc).HQ = second Then
+                                                                                zonePopulation = Val(data.StringListObj(slotZoneKeys).GetData2(0, zoneKey, 1, "pop", 2))
 
                                                                                 ' The same proportional share is added to the
                                                                                 ' receiver's zones, e.g. 8 * 30 / 90 gives 3.
-                                                                                j1 = Min(popLeft2, CInt(Ceiling(transfer * lvl / updatedTotalNeed2)))
-                                                                                lvl += j1
+                                                                                j1 = Min(popLeft2, CInt(Ceiling(transfer * zonePopulation / updatedTotalNeed2)))
+                                                                                zonePopulation += j1
 
                                                                                 popLeft2 -= j1
 
                                                                                 ai.AddLog("------- Added " & j1.ToString & " Pop from " & data.StringListObj(slotZones).Data(zoneRow, 7))
 
-                                                                                If lvl < 0 Then lvl = 0
+                                                                                If zonePopulation < 0 Then zonePopulation = 0
 
-                                                                                data.StringListObj(slotZoneKeys).SetData2(0, zoneKey, 1, "pop", 2, lvl, False)
+                                                                                data.StringListObj(slotZoneKeys).SetData2(0, zoneKey, 1, "pop", 2, zonePopulation, False)
 
                                                                             End If
                                                                         End If
