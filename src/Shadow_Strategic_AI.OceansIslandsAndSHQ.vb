@@ -13,7 +13,7 @@ Partial Public Class Shadow_Strategic_AI
     Sub DoOceansAnalysis_IslandsAndSHQ()
         Dim sName As String = "8000_DoOceansAnalysis_IslandsAndSHQ"
         iNeighbours = New SimpleList
-        Dim X, Y, K, x3, y3, k3, w, h, s, X1, Y1, A, iRegionsNR, iNeedsNR As Integer
+        Dim X, Y, K, x3, y3, k3, w, h, s, X1, Y1, A, otherZoneNr, otherZoneFlag As Integer
         Dim iMapZones As New AIMatrix(ai)
         w = data.MapObj(0).MapWidth
         h = data.MapObj(0).MapHeight
@@ -44,8 +44,8 @@ Partial Public Class Shadow_Strategic_AI
         mines(15) = 5
         ' This location index is matched at 231, where that location's mines count three times (K
         ' plus 2K).
-        Dim iyLoc As Integer = CInt(Val(Data.StringListObj(slotRegimes).GetData(0, RegimeId, 12)))
-        Dim iLoc As Integer = TGame.HandyFunctionsObj.GetLocationByID(iyLoc)
+        Dim rowLocId As Integer = CInt(Val(Data.StringListObj(slotRegimes).GetData(0, RegimeId, 12)))
+        Dim iLoc As Integer = TGame.HandyFunctionsObj.GetLocationByID(rowLocId)
 
         Dim sl2 As Integer = TGame.Data.FindLibVar("zones", "SE_Data")
         Dim iMapZones2 As New AIMatrix(ai.game.DC2AIObj)
@@ -77,14 +77,14 @@ Partial Public Class Shadow_Strategic_AI
         Dim bOK As Boolean = True
         Dim iAll As New SimpleList
         Dim iFriendly As New SimpleList
-        Dim iIslandCounter As Integer = 0
-        Dim iIslandBigCounter As Integer = 0
+        Dim bigIslandCounter As Integer = 0
+        Dim zonedIslandCounter As Integer = 0
         Dim totMapHexes As Integer = 0
         Dim totSeaHexes As Integer = 0
         Dim locSea As Boolean = False
         Dim iValue As Integer = 0
-        Dim totIslHexes As Integer = 0
-        Dim totAllHexes As Integer = 0
+        Dim ownIslHexes As Integer = 0
+        Dim otherIslHexes As Integer = 0
         ' Each pass numbers the next unlabelled land hex and expands it. Hexes already carrying an
         ' id are then skipped. The loop ends after a full pass that labels nothing.
         While bOK = True
@@ -103,15 +103,15 @@ Partial Public Class Shadow_Strategic_AI
                             iMapIslands.Value(x3, y3) = iLastIsland
                             iMapIslands.ExpandUniquesValuesForAnyRegime(9999, False, -1)
                             bOK = True
-                            totIslHexes = 0
-                            totAllHexes = 0
+                            ownIslHexes = 0
+                            otherIslHexes = 0
                             For X = 0 To ai.game.Data.MapObj(0).MapWidth
                                 For Y = 0 To ai.game.Data.MapObj(0).MapHeight
                                     If iMapIslands.Value(X, Y) = iLastIsland Then
                                         If ai.game.Data.MapObj(0).HexObj(X, Y).Regime = ai.game.Data.Turn Then
-                                            totIslHexes += 1
+                                            ownIslHexes += 1
                                         Else
-                                            totAllHexes += 1
+                                            otherIslHexes += 1
                                         End If
                                     End If
                                 Next
@@ -119,14 +119,14 @@ Partial Public Class Shadow_Strategic_AI
                             ' Add puts its third argument in Data1 and its seventh in Data5. Data1
                             ' is the island's hex count, and iFriendly's Data5 keeps the own-hex
                             ' count checked at 295.
-                            iAll.Add(iLastIsland, 0, totIslHexes + totAllHexes, 0, 0, 0, 0, True, False)
-                            iFriendly.Add(iLastIsland, 0, totIslHexes, 0, 0, 0, totIslHexes, True, False)
+                            iAll.Add(iLastIsland, 0, ownIslHexes + otherIslHexes, 0, 0, 0, 0, True, False)
+                            iFriendly.Add(iLastIsland, 0, ownIslHexes, 0, 0, 0, ownIslHexes, True, False)
                             ' Only islands whose first hex lies in a zone count, and
-                            ' iIslandCounter only counts those larger than 4 hexes.
+                            ' bigIslandCounter only counts those larger than 4 hexes.
                             If iMapZones.Value(x3, y3) > 0 Then
-                                iIslandBigCounter += 1
-                                If totIslHexes + totAllHexes > 4 Then
-                                    iIslandCounter += 1
+                                zonedIslandCounter += 1
+                                If ownIslHexes + otherIslHexes > 4 Then
+                                    bigIslandCounter += 1
                                 End If
                             End If
                         End If
@@ -137,7 +137,7 @@ Partial Public Class Shadow_Strategic_AI
 
 
         Dim iNotUsingNavy As Boolean = False
-        If iIslandCounter < 3 And iLastIsland < 5 Then iNotUsingNavy = True
+        If bigIslandCounter < 3 And iLastIsland < 5 Then iNotUsingNavy = True
         ' Sea share in percent, e.g. 300 sea hexes of 1000 gives 30.
         iValue = CInt((totSeaHexes * 100) / totMapHexes)
         If iValue < 20 And iLastIsland < 4 Then iNotUsingNavy = True
@@ -174,30 +174,30 @@ Partial Public Class Shadow_Strategic_AI
             If iSL.Counter > 0 Then
                 For X = 1 To iSL.Counter
                     iLastIsland += 1
-                    totIslHexes = 0
-                    totAllHexes = 0
+                    ownIslHexes = 0
+                    otherIslHexes = 0
                     For X1 = 0 To ai.game.Data.MapObj(0).MapWidth
                         For Y1 = 0 To ai.game.Data.MapObj(0).MapHeight
                             If iMapIslands.Value(X1, Y1) = k3 Then
                                 If iMapIslands_Analysis.Value(X1, Y1) = iSL.Id(X) Then
                                     If ai.game.Data.MapObj(0).HexObj(X1, Y1).Regime = ai.game.Data.Turn Then
-                                        totIslHexes += 1
+                                        ownIslHexes += 1
                                     Else
-                                        totAllHexes += 1
+                                        otherIslHexes += 1
                                     End If
                                     iMapIslands.Value(X1, Y1) = iLastIsland
                                 End If
                             End If
                         Next
                     Next
-                    iAll.Add(iLastIsland, 0, totIslHexes + totAllHexes, 0, 0, 0, 0, True, False)
-                    iFriendly.Add(iLastIsland, 0, totIslHexes, 0, 0, 0, totIslHexes, True, False)
+                    iAll.Add(iLastIsland, 0, ownIslHexes + otherIslHexes, 0, 0, 0, 0, True, False)
+                    iFriendly.Add(iLastIsland, 0, ownIslHexes, 0, 0, 0, ownIslHexes, True, False)
                     'sottrae
                     iPos = iAll.FindNr(k3, -1, -1, -1, -1, -1)
-                    iAll.Data1(iPos) -= (totIslHexes + totAllHexes)
+                    iAll.Data1(iPos) -= (ownIslHexes + otherIslHexes)
                     iPos = iFriendly.FindNr(k3, -1, -1, -1, -1, -1)
-                    iFriendly.Data1(iPos) -= (totIslHexes)
-                    iFriendly.Data5(iPos) -= (totIslHexes)
+                    iFriendly.Data1(iPos) -= (ownIslHexes)
+                    iFriendly.Data5(iPos) -= (ownIslHexes)
                 Next
             End If
         Next
@@ -215,25 +215,25 @@ Partial Public Class Shadow_Strategic_AI
         Dim SlMiningType As Integer = data.FindLibVar("miningType", "SE_Data")
         Dim SlMiningBase As Integer = data.FindLibVar("miningEase", "SE_Data")
         Dim SlMiningPossibleReserves As Integer = data.FindLibVar("miningReserve", "SE_Data")
-        Dim iPriority As Integer
+        Dim hexMiningType As Integer
         For X = 0 To ai.game.Data.MapObj(0).MapWidth
             For Y = 0 To ai.game.Data.MapObj(0).MapHeight
                 If iMapIslands.Value(X, Y) > 0 Then
-                    Dim round As Integer = iAll.FindNr(iMapIslands.Value(X, Y), -1, -1, -1, -1, -1)
-                    Dim round2 As Integer = iFriendly.FindNr(iMapIslands.Value(X, Y), -1, -1, -1, -1, -1)
+                    Dim allPos As Integer = iAll.FindNr(iMapIslands.Value(X, Y), -1, -1, -1, -1, -1)
+                    Dim friendlyPos As Integer = iFriendly.FindNr(iMapIslands.Value(X, Y), -1, -1, -1, -1, -1)
 
-                    iPriority = data.MapObj(0).HexObj(X, Y).GetHexLibVarValue(SlMiningType)
+                    hexMiningType = data.MapObj(0).HexObj(X, Y).GetHexLibVarValue(SlMiningType)
                     ' Hex mining counts only types 1 to 4. K is ease times reserve (capped at
                     ' 9000) times the type weight divided by 500. Example: ease 5 and reserve
                     ' 12000 give 5×9000×20/500 = 1800 for type 2.
-                    If iPriority > 0 And iPriority < 5 Then
+                    If hexMiningType > 0 And hexMiningType < 5 Then
                         K = data.MapObj(0).HexObj(X, Y).GetHexLibVarValue(SlMiningBase) _
                             * min(9000, data.MapObj(0).HexObj(X, Y).GetHexLibVarValue(SlMiningPossibleReserves))
-                        K = CInt(K * mines(iPriority) / 500)
-                        iAll.Weight(round) += K
-                        iAll.Data3(round) += K
+                        K = CInt(K * mines(hexMiningType) / 500)
+                        iAll.Weight(allPos) += K
+                        iAll.Data3(allPos) += K
                         If data.MapObj(0).HexObj(X, Y).Regime = data.Turn Then
-                            iFriendly.Weight(round2) += K
+                            iFriendly.Weight(friendlyPos) += K
                         End If
                     End If
 
@@ -251,21 +251,21 @@ Partial Public Class Shadow_Strategic_AI
                                     K = y3 * mines(x3)
                                     If K > 0 Then
                                         If iLoc = k3 Then K += (y3 * mines(x3) * 2)
-                                        iAll.Weight(round) += K
-                                        If ai.game.Data.MapObj(0).HexObj(ai.game.Data.LocObj(k3).X, ai.game.Data.LocObj(k3).Y).Regime = ai.game.Data.Turn Then iFriendly.Weight(round2) += K
+                                        iAll.Weight(allPos) += K
+                                        If ai.game.Data.MapObj(0).HexObj(ai.game.Data.LocObj(k3).X, ai.game.Data.LocObj(k3).Y).Regime = ai.game.Data.Turn Then iFriendly.Weight(friendlyPos) += K
                                     End If
                                 End If
                             End If
                         Next
                         K = 100
                         If ai.game.Data.MapObj(0).HexObj(X, Y).Regime = ai.game.Data.Turn Then K = 300
-                        iAll.Weight(round) += K
-                        If ai.game.Data.MapObj(0).HexObj(X, Y).Regime = ai.game.Data.Turn Then iFriendly.Weight(round2) += K
+                        iAll.Weight(allPos) += K
+                        If ai.game.Data.MapObj(0).HexObj(X, Y).Regime = ai.game.Data.Turn Then iFriendly.Weight(friendlyPos) += K
                     End If
 
                     If ai.game.Data.MapObj(0).HexObj(X, Y).Regime = ai.game.Data.Turn Then K = 30 Else K = 10
-                    iAll.Weight(round) += K
-                    If ai.game.Data.MapObj(0).HexObj(X, Y).Regime = ai.game.Data.Turn Then iFriendly.Weight(round2) += K
+                    iAll.Weight(allPos) += K
+                    If ai.game.Data.MapObj(0).HexObj(X, Y).Regime = ai.game.Data.Turn Then iFriendly.Weight(friendlyPos) += K
                 End If
             Next
         Next
@@ -274,16 +274,16 @@ Partial Public Class Shadow_Strategic_AI
         ' freefolk/3) × 10. Example: 20, 10 and 9 give 330. From here w and h no longer hold the
         ' map size.
         For s = 0 To data.StringListObj(slotZones).Length
-            iyLoc = CInt(Val(Data.StringListObj(slotZones).Data(s, 6)))
-            If iyLoc > 0 Then
-                k3 = ai.game.HandyFunctionsObj.GetLocationByID(iyLoc)
+            rowLocId = CInt(Val(Data.StringListObj(slotZones).Data(s, 6)))
+            If rowLocId > 0 Then
+                k3 = ai.game.HandyFunctionsObj.GetLocationByID(rowLocId)
                 If k3 > -1 Then
                     X = Data.LocObj(k3).X
                     Y = Data.LocObj(k3).Y
                     If iMapIslands.Value(X, Y) > 0 And iMapZones.Value(X, Y) > 0 Then
 
-                        Dim round As Integer = iAll.FindNr(iMapIslands.Value(X, Y), -1, -1, -1, -1, -1)
-                        Dim round2 As Integer = iFriendly.FindNr(iMapIslands.Value(X, Y), -1, -1, -1, -1, -1)
+                        Dim allPos As Integer = iAll.FindNr(iMapIslands.Value(X, Y), -1, -1, -1, -1, -1)
+                        Dim friendlyPos As Integer = iFriendly.FindNr(iMapIslands.Value(X, Y), -1, -1, -1, -1, -1)
 
                         K = CInt(Val(Data.StringListObj(slotZoneKeys).GetData2(0, iMapZones.Value(X, Y), 1, "pop", 2)))
                         w = CInt(Val(Data.StringListObj(slotZoneKeys).GetData2(0, iMapZones.Value(X, Y), 1, "worker", 2)))
@@ -291,10 +291,10 @@ Partial Public Class Shadow_Strategic_AI
                         k3 = K + w + h
                         k3 *= 10
 
-                        iAll.Weight(round) += k3
-                        iAll.Data2(round) += k3
+                        iAll.Weight(allPos) += k3
+                        iAll.Data2(allPos) += k3
 
-                        If ai.game.Data.MapObj(0).HexObj(X, Y).Regime = ai.game.Data.Turn Then iFriendly.Weight(round2) += k3
+                        If ai.game.Data.MapObj(0).HexObj(X, Y).Regime = ai.game.Data.Turn Then iFriendly.Weight(friendlyPos) += k3
 
                     End If
                 End If
@@ -332,8 +332,8 @@ Partial Public Class Shadow_Strategic_AI
             End If
         Next
 
-        Dim iClosestIslands As New SimpleList
-        Dim iFarestIslands As New SimpleList
+        Dim allIslandNodes As New SimpleList
+        Dim friendlyIslandNodes As New SimpleList
         ' Zero ratings are dropped, and the descending sort puts the top-rated island at index 0,
         ' which 343 and 345 take as tree roots.
         iAll.removeWeight0orLower()
@@ -374,8 +374,8 @@ Partial Public Class Shadow_Strategic_AI
         ' Case 2 builds one over friendly islands only. The root gets level 1 in Data2.
         While iCase < 3
 
-            If iCase = 1 Then iLis = iClosestIslands : iLis2 = iAll
-            If iCase = 2 Then iLis = iFarestIslands : iLis2 = iFriendly
+            If iCase = 1 Then iLis = allIslandNodes : iLis2 = iAll
+            If iCase = 2 Then iLis = friendlyIslandNodes : iLis2 = iFriendly
 
             If iLis2.Counter > -1 Then
 
@@ -423,18 +423,18 @@ Partial Public Class Shadow_Strategic_AI
 
                             If iLis.Counter > -1 Then
 
-                                ' iOldifLowerThan maps island id to tree index (-1 when not in the
-                                ' tree); V2 maps it to tree level.
-                                Dim iOldifLowerThan As Integer() = New Integer(Math.Max(iLastIsland + 10, iLis.getHighestId())) {}
-                                Dim iOldifLowerThanV2 As Integer() = New Integer(Math.Max(iLastIsland + 10, iLis.getHighestId())) {}
+                                ' treeIndexById maps island id to tree index (-1 when not in the
+                                ' tree); treeLevelById maps it to tree level.
+                                Dim treeIndexById As Integer() = New Integer(Math.Max(iLastIsland + 10, iLis.getHighestId())) {}
+                                Dim treeLevelById As Integer() = New Integer(Math.Max(iLastIsland + 10, iLis.getHighestId())) {}
 
 
-                                For X = 0 To iOldifLowerThan.GetUpperBound(0)
-                                    iOldifLowerThan(X) = -1
+                                For X = 0 To treeIndexById.GetUpperBound(0)
+                                    treeIndexById(X) = -1
                                 Next
                                 For X = 0 To iLis.Counter
-                                    iOldifLowerThan(iLis.Id(X)) = X
-                                    iOldifLowerThanV2(iLis.Id(X)) = iLis.Data2(X)
+                                    treeIndexById(iLis.Id(X)) = X
+                                    treeLevelById(iLis.Id(X)) = iLis.Data2(X)
                                 Next
 
 
@@ -447,9 +447,9 @@ Partial Public Class Shadow_Strategic_AI
                                             If iMapIslands.Value(X, Y) > 0 Then
                                                 If iMapIslands.Value(X, Y) <> ic Then
 
-                                                    Dim antSLselected As Integer = iMapIslands.Value(X, Y)
-                                                    If iOldifLowerThan(antSLselected) > -1 Then
-                                                        Dim Value As Integer = iOldifLowerThanV2(antSLselected)
+                                                    Dim reachedIslandId As Integer = iMapIslands.Value(X, Y)
+                                                    If treeIndexById(reachedIslandId) > -1 Then
+                                                        Dim Value As Integer = treeLevelById(reachedIslandId)
 
                                                         ' For tree level L and distance d, cost is
                                                         ' L²×(1000×max(0, d−t) + d), with t = 32, 20, 12, 8,
@@ -487,7 +487,7 @@ Partial Public Class Shadow_Strategic_AI
                                                         ' count w: ×0.75 if h > 2w, ×1 if h > w, then ×2, ×4
                                                         ' or ×8. Example: w=40, h=15 gives ×4.
                                                         w = iLis2.Data1(s)
-                                                        h = iLis2.FindData(antSLselected, 1)
+                                                        h = iLis2.FindData(reachedIslandId, 1)
 
                                                         If h / 2 > w Then
                                                             K = CInt(K * 0.75)
@@ -510,12 +510,12 @@ Partial Public Class Shadow_Strategic_AI
 
                                                         ' A zero cell means unset; otherwise the lower cost
                                                         ' is kept.
-                                                        If iDistancesActual(ic, antSLselected) < 1 Then
-                                                            iDistancesActual(ic, antSLselected) = K
+                                                        If iDistancesActual(ic, reachedIslandId) < 1 Then
+                                                            iDistancesActual(ic, reachedIslandId) = K
                                                         Else
-                                                            If K < iDistancesActual(ic, antSLselected) Then
-                                                                iDistancesActual(ic, antSLselected) = K
-                                                                iDistancesVia(ic, antSLselected) = iVisitedOcea.Value(X, Y)
+                                                            If K < iDistancesActual(ic, reachedIslandId) Then
+                                                                iDistancesActual(ic, reachedIslandId) = K
+                                                                iDistancesVia(ic, reachedIslandId) = iVisitedOcea.Value(X, Y)
                                                             End If
                                                         End If
                                                     End If
@@ -535,7 +535,7 @@ Partial Public Class Shadow_Strategic_AI
 
                     'chooseTheBest
                     Dim iBestId As Integer = -1
-                    Dim iBestNode As Integer = 999999
+                    Dim bestCost As Integer = 999999
                     Dim iBestVia As Integer
                     Dim iBestTarget As Integer
 
@@ -543,23 +543,23 @@ Partial Public Class Shadow_Strategic_AI
                     ' Starts at 1, so island id 0 is never linked.
                     For X = 1 To iRequiredOceansNR
                         For Y = 1 To iRequiredOceansNR
-                            If iDistancesActual(X, Y) < iBestNode And iDistancesActual(X, Y) > 0 And iDistancesVia(X, Y) > 0 Then
+                            If iDistancesActual(X, Y) < bestCost And iDistancesActual(X, Y) > 0 And iDistancesVia(X, Y) > 0 Then
                                 iBestId = X
                                 iBestTarget = Y
-                                iBestNode = iDistancesActual(X, Y)
+                                bestCost = iDistancesActual(X, Y)
                                 iBestVia = iDistancesVia(X, Y)
                             End If
                         Next
                     Next
 
                     If iBestId > -1 Then
-                        Dim iIdIs As Integer = iBestId
-                        Dim iIdForce As Integer = iBestTarget
+                        Dim newNodeId As Integer = iBestId
+                        Dim parentNodeId As Integer = iBestTarget
 
                         ' The new node's Weight is the via value (logged as Dist), Data1 is its
                         ' parent, and Data2 is its parent's level plus one.
-                        K = iLis.FindData(iIdForce, 2) + 1
-                        iLis.Add(iIdIs, iBestVia, iIdForce, K, 0, 0, 0, True, False)
+                        K = iLis.FindData(parentNodeId, 2) + 1
+                        iLis.Add(newNodeId, iBestVia, parentNodeId, K, 0, 0, 0, True, False)
 
                         readCycle = True 'keep found this loop to see if i can set an other node
                     End If
@@ -567,12 +567,12 @@ Partial Public Class Shadow_Strategic_AI
 
             End If
 
-            If iCase = 1 Then iClosestIslands = iLis.Clone
-            If iCase = 2 Then iFarestIslands = iLis.Clone
+            If iCase = 1 Then allIslandNodes = iLis.Clone
+            If iCase = 2 Then friendlyIslandNodes = iLis.Clone
             iCase += 1
         End While
         Me.iMap = iMapIslands.Clone
-        iAttach = iFarestIslands.Clone
+        iAttach = friendlyIslandNodes.Clone
         Me.iAll = iAll.Clone
         Me.iFriendly = iFriendly.Clone
         Dim iCentralOcean As Integer = -1
@@ -584,16 +584,16 @@ Partial Public Class Shadow_Strategic_AI
             End If
         Next
 
-        For K = iClosestIslands.Counter To 0 Step -1
-            If iAttach.FindNr(iClosestIslands.Id(K), -1, -1, -1, -1, -1) > -1 Then
+        For K = allIslandNodes.Counter To 0 Step -1
+            If iAttach.FindNr(allIslandNodes.Id(K), -1, -1, -1, -1, -1) > -1 Then
 
             Else
-                ' Closest-tree islands missing from iAttach are appended, and parentless ones are
+                ' allIslandNodes entries missing from iAttach are appended, and parentless ones are
                 ' hung under the central node when there is one.
-                If iClosestIslands.Data1(K) < 1 And iCentralOcean > -1 Then
-                    iAttach.Add(iClosestIslands.Id(K), iClosestIslands.Weight(K), iCentralOcean, iClosestIslands.Data2(K), iClosestIslands.Data3(K), 0, 0, True, False)
+                If allIslandNodes.Data1(K) < 1 And iCentralOcean > -1 Then
+                    iAttach.Add(allIslandNodes.Id(K), allIslandNodes.Weight(K), iCentralOcean, allIslandNodes.Data2(K), allIslandNodes.Data3(K), 0, 0, True, False)
                 Else
-                    iAttach.Add(iClosestIslands.Id(K), iClosestIslands.Weight(K), iClosestIslands.Data1(K), iClosestIslands.Data2(K), iClosestIslands.Data3(K), 0, 0, True, False)
+                    iAttach.Add(allIslandNodes.Id(K), allIslandNodes.Weight(K), allIslandNodes.Data1(K), allIslandNodes.Data2(K), allIslandNodes.Data3(K), 0, 0, True, False)
                 End If
             End If
         Next
@@ -617,9 +617,9 @@ Partial Public Class Shadow_Strategic_AI
         iNeighbours = New SimpleList
         ' Both arrays are indexed by zone number, so zone numbers must not exceed the highest
         ' column-0 value plus 10.
-        Dim iSlZone As Integer = data.StringListObj(slotZones).GetHighestValue(0, False)
-        Dim iZonesDistances(iSlZone + 10, iSlZone + 10) As Integer
-        Dim iZonesDistancesCalculated(iSlZone + 10, iSlZone + 10) As Boolean
+        Dim maxZoneNr As Integer = data.StringListObj(slotZones).GetHighestValue(0, False)
+        Dim iZonesDistances(maxZoneNr + 10, maxZoneNr + 10) As Integer
+        Dim iZonesDistancesCalculated(maxZoneNr + 10, maxZoneNr + 10) As Boolean
         For K = 0 To data.StringListObj(slotZones).Length
             x3 = CInt(Val(data.StringListObj(slotZones).Data(K, 0)))
             y3 = CInt(Val(data.StringListObj(slotZones).Data(K, 1)))
@@ -661,11 +661,11 @@ Partial Public Class Shadow_Strategic_AI
             y3 = CInt(Val(data.StringListObj(slotZones).Data(K, 1)))
             If y3 = 1 Then
                 For A = 0 To data.StringListObj(slotZones).Length
-                    iRegionsNR = CInt(Val(data.StringListObj(slotZones).Data(A, 0)))
-                    iNeedsNR = CInt(Val(data.StringListObj(slotZones).Data(A, 1)))
-                    If iNeedsNR = 1 And x3 <> iRegionsNR Then
-                        If iZonesDistancesCalculated(x3, iRegionsNR) = True Then
-                            iNeighbours.Add(x3, iZonesDistances(x3, iRegionsNR), iRegionsNR, 0, 0, 0, 0, False, False)
+                    otherZoneNr = CInt(Val(data.StringListObj(slotZones).Data(A, 0)))
+                    otherZoneFlag = CInt(Val(data.StringListObj(slotZones).Data(A, 1)))
+                    If otherZoneFlag = 1 And x3 <> otherZoneNr Then
+                        If iZonesDistancesCalculated(x3, otherZoneNr) = True Then
+                            iNeighbours.Add(x3, iZonesDistances(x3, otherZoneNr), otherZoneNr, 0, 0, 0, 0, False, False)
                         End If
                     End If
                 Next
@@ -702,28 +702,28 @@ Partial Public Class Shadow_Strategic_AI
         ai.AddLog("")
         ai.AddLog("All Islands NODES")
         ai.AddLog("")
-        For X = 0 To iClosestIslands.Counter
-            Dim logX As String = "#" & iClosestIslands.Id(X).ToString & " "
-            If iClosestIslands.Data2(X) = 1 Then
+        For X = 0 To allIslandNodes.Counter
+            Dim logX As String = "#" & allIslandNodes.Id(X).ToString & " "
+            If allIslandNodes.Data2(X) = 1 Then
                 logX += ", CENTRAL NODE"
             Else
-                logX += " => #" & iClosestIslands.Data1(X).ToString & ", Node Level " & iClosestIslands.Data2(X).ToString
+                logX += " => #" & allIslandNodes.Data1(X).ToString & ", Node Level " & allIslandNodes.Data2(X).ToString
             End If
-            logX = logX & ", Dist=" & iClosestIslands.Weight(X).ToString
+            logX = logX & ", Dist=" & allIslandNodes.Weight(X).ToString
             ai.AddLog(logX)
         Next
 
         ai.AddLog("")
         ai.AddLog("Friendly Islands NODES")
         ai.AddLog("")
-        For X = 0 To iFarestIslands.Counter
-            Dim logX As String = "#" & iFarestIslands.Id(X).ToString & " "
-            If iFarestIslands.Data2(X) = 1 Then
+        For X = 0 To friendlyIslandNodes.Counter
+            Dim logX As String = "#" & friendlyIslandNodes.Id(X).ToString & " "
+            If friendlyIslandNodes.Data2(X) = 1 Then
                 logX += ", CENTRAL NODE"
             Else
-                logX += " => #" & iFarestIslands.Data1(X).ToString & ", " & " Node Level " & iFarestIslands.Data2(X).ToString
+                logX += " => #" & friendlyIslandNodes.Data1(X).ToString & ", " & " Node Level " & friendlyIslandNodes.Data2(X).ToString
             End If
-            logX = logX & ", Dist=" & iFarestIslands.Weight(X).ToString
+            logX = logX & ", Dist=" & friendlyIslandNodes.Weight(X).ToString
             ai.AddLog(logX)
         Next
 
