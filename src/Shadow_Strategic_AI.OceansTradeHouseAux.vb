@@ -31,7 +31,7 @@ Partial Public Class Shadow_Strategic_AI
 
         Dim n As Integer
         Dim y As Integer
-        Dim vontest As Integer
+        Dim listPos As Integer
 
         Dim searchX As Integer
         Dim searchY As Integer
@@ -102,10 +102,10 @@ Partial Public Class Shadow_Strategic_AI
 
         Dim iMapSeaJetties As New SimpleList
 
-        Dim SeaZone As Integer = 0
+        Dim coastHouse As Integer = 0
         Dim iModSeaZone As Integer = (100 + Val(data.StringListObj(slotTradeHouseProcessBids).GetHighestValue(0, False)))
         Dim i As Integer
-        Dim mth As Integer
+        Dim regimeIdx As Integer
 
         For searchX = 0 To DrawMod.TGame.Data.MapObj(0).MapWidth
             For searchY = 0 To DrawMod.TGame.Data.MapObj(0).MapHeight
@@ -134,14 +134,14 @@ Partial Public Class Shadow_Strategic_AI
         For i = 0 To iMapSeaJetties.Counter
             ' Column 1 of the contract list for this sea zone gives the trade house. Zones with
             ' none (0) are skipped.
-            Dim iRZ As Integer = Val(data.StringListObj(slotTradeHouseContract).GetData(0, iMapSeaJetties.Id(i), 1))
-            If iRZ > 0 Then
+            Dim seaZoneHouse As Integer = Val(data.StringListObj(slotTradeHouseContract).GetData(0, iMapSeaJetties.Id(i), 1))
+            If seaZoneHouse > 0 Then
                 ' Data1 keeps the sea zone so card plays can target it through FindData.
-                iSeaZoneList.AddWeight(iRZ, 1, iMapSeaJetties.Id(i), 0, 0, 0, 0, True, False, False)
-                SeaZone = iRZ
+                iSeaZoneList.AddWeight(seaZoneHouse, 1, iMapSeaJetties.Id(i), 0, 0, 0, 0, True, False, False)
+                coastHouse = seaZoneHouse
                 ' Marks the house with "comm" = 1 for our regime. The bid filter at 475 reads this
                 ' flag.
-                DrawMod.TGame.Data.StringListObj(slotTradeHouseReputation).SetData3(0, SeaZone, 1, RegimeId, 2, "comm", 3, 1, True)
+                DrawMod.TGame.Data.StringListObj(slotTradeHouseReputation).SetData3(0, coastHouse, 1, RegimeId, 2, "comm", 3, 1, True)
             End If
         Next
 
@@ -158,7 +158,7 @@ Partial Public Class Shadow_Strategic_AI
         Dim LISStep As Integer
         Dim LISStepTotal As Integer
         Dim USID As Integer
-        Dim portaltic As Integer
+        Dim creditShift As Integer
         Dim relCap As Integer
         Dim takenton As Integer
         Dim bang As Integer
@@ -179,7 +179,7 @@ Partial Public Class Shadow_Strategic_AI
         Dim freeCenteredUS As Integer = 0
         Dim fCUS As Integer = 0
 
-        Dim bidCounter As Integer = 0
+        Dim houseOwnStock As Integer = 0
 
 
         ai.AddLog("CONTRACTS")
@@ -224,24 +224,24 @@ Partial Public Class Shadow_Strategic_AI
                         fCUS += 1
                     Else
 
-                        mth = ai.game.HandyFunctionsObj.GetRegimeByID(mthRegime)
+                        regimeIdx = ai.game.HandyFunctionsObj.GetRegimeByID(mthRegime)
 
-                        If mth > -1 Then
-                            Dim rel As Integer = Val(data.StringListObj(slotRegRegKeys).GetData3(0, data.RegimeObj(data.Turn).id, 1, data.RegimeObj(mth).id, 2, "relation", 3))
-                            Dim aiIntention As Integer = Val(data.StringListObj(slotRegRegKeys).GetData3(0, data.RegimeObj(data.Turn).id, 1, data.RegimeObj(mth).id, 2, "aiIntention", 3))
+                        If regimeIdx > -1 Then
+                            Dim rel As Integer = Val(data.StringListObj(slotRegRegKeys).GetData3(0, data.RegimeObj(data.Turn).id, 1, data.RegimeObj(regimeIdx).id, 2, "relation", 3))
+                            Dim aiIntention As Integer = Val(data.StringListObj(slotRegRegKeys).GetData3(0, data.RegimeObj(data.Turn).id, 1, data.RegimeObj(regimeIdx).id, 2, "aiIntention", 3))
 
                             ' The lower of relation and AI intention sets the scale, so a weak
                             ' relation inflates a rival contract's weight. With 30 LIS: below 10
                             ' gives 120, below 25 gives 60, below 40 gives 30, below 60 gives 10,
                             ' else 5. The Double results round on assignment.
-                            Dim mod4 As Integer = Min(rel, aiIntention)
-                            If mod4 < 10 Then
+                            Dim minRelation As Integer = Min(rel, aiIntention)
+                            If minRelation < 10 Then
                                 LISSupply = LISSupply * 4
-                            ElseIf mod4 < 25 Then
+                            ElseIf minRelation < 25 Then
                                 LISSupply = LISSupply * 2
-                            ElseIf mod4 < 40 Then
+                            ElseIf minRelation < 40 Then
                                 LISSupply = LISSupply
-                            ElseIf mod4 < 60 Then
+                            ElseIf minRelation < 60 Then
                                 LISSupply = LISSupply / 3
                             Else
                                 LISSupply = LISSupply / 6
@@ -249,7 +249,7 @@ Partial Public Class Shadow_Strategic_AI
 
                             ' A RegimeRel of 1 with the contract's regime cuts its weight to a
                             ' third in both lists.
-                            If data.RegimeObj(data.Turn).RegimeRel(mth) = 1 Then
+                            If data.RegimeObj(data.Turn).RegimeRel(regimeIdx) = 1 Then
                                 USAddOthers.AddWeight(mthID, LISSupply / 3, 0, 0, 0, 0, 0, True, False, False)
                                 ' USAddWithReg keeps the contract's regime in Data1 for choice 3
                                 ' below.
@@ -446,11 +446,11 @@ Partial Public Class Shadow_Strategic_AI
         Next
         actualBidsOrdered.ReverseSort()
 
-        Dim bangList As Integer
-        ' Counter is the last index, -1 when empty. With 10 houses Counter is 9, so bangList is
-        ' Ceiling(3) = 3 and positions 0..3 pass the cut. For Counter >= 0, bangList never exceeds
-        ' Counter, so loops 0 To bangList stay inside the list.
-        bangList = Ceiling(actualBidsOrdered.Counter / 3)
+        Dim topRankCutoff As Integer
+        ' Counter is the last index, -1 when empty. With 10 houses Counter is 9, so topRankCutoff is
+        ' Ceiling(3) = 3 and positions 0..3 pass the cut. For Counter >= 0, topRankCutoff never exceeds
+        ' Counter, so loops 0 To topRankCutoff stay inside the list.
+        topRankCutoff = Ceiling(actualBidsOrdered.Counter / 3)
 
         ai.AddLog("")
         ai.AddLog("NAVYauxCREDITS")
@@ -465,25 +465,25 @@ Partial Public Class Shadow_Strategic_AI
         If LISManpower >= 100 Then
             'move part of the credits into the aux credits
             USID = 200 + LISStep / 7
-            portaltic = (LISManpower - USID) * 0.2
-            If portaltic > 0 Then
-                LISManpower -= portaltic
-                LISStep += portaltic
+            creditShift = (LISManpower - USID) * 0.2
+            If creditShift > 0 Then
+                LISManpower -= creditShift
+                LISStep += creditShift
             End If
 
             'move aux credits back if they pile up
             If LISStep > 16000 And LISStep / 3 > LISManpower Then
-                portaltic = LISStep / 3
-                LISManpower += portaltic
-                LISStep -= portaltic
+                creditShift = LISStep / 3
+                LISManpower += creditShift
+                LISStep -= creditShift
             ElseIf LISStep > 11000 And LISStep / 4 > LISManpower Then
-                portaltic = LISStep / 4
-                LISManpower += portaltic
-                LISStep -= portaltic
+                creditShift = LISStep / 4
+                LISManpower += creditShift
+                LISStep -= creditShift
             ElseIf LISStep > 6000 And LISStep / 5 > LISManpower Then
-                portaltic = LISStep / 5
-                LISManpower += portaltic
-                LISStep -= portaltic
+                creditShift = LISStep / 5
+                LISManpower += creditShift
+                LISStep -= creditShift
             End If
             data.StringListObj(slotRegimeKeys).SetData2(0, RegimeId, 1, "credits", 2, LISManpower, False)
             data.StringListObj(slotRegimeKeys).SetData2(0, RegimeId, 1, "navyauxcredits", 2, LISStep, True)
@@ -535,14 +535,14 @@ Partial Public Class Shadow_Strategic_AI
                     newprice = LISStepTotal
 
                     'highest price already offered for this action
-                    For vontest = 0 To data.StringListObj(slotNavyShipGivenNotices).Length
-                        mthSlot = Val(ai.game.Data.StringListObj(slotNavyShipGivenNotices).Data(vontest, 0))
+                    For listPos = 0 To data.StringListObj(slotNavyShipGivenNotices).Length
+                        mthSlot = Val(ai.game.Data.StringListObj(slotNavyShipGivenNotices).Data(listPos, 0))
 
                         If mthSlot = mthID Then
 
-                            mthPartner = Val(ai.game.Data.StringListObj(slotNavyShipGivenNotices).Data(vontest, 1))
-                            mthUser = Val(ai.game.Data.StringListObj(slotNavyShipGivenNotices).Data(vontest, 2))
-                            LISManpower = Val(ai.game.Data.StringListObj(slotNavyShipGivenNotices).Data(vontest, 3))
+                            mthPartner = Val(ai.game.Data.StringListObj(slotNavyShipGivenNotices).Data(listPos, 1))
+                            mthUser = Val(ai.game.Data.StringListObj(slotNavyShipGivenNotices).Data(listPos, 2))
+                            LISManpower = Val(ai.game.Data.StringListObj(slotNavyShipGivenNotices).Data(listPos, 3))
                             If LISManpower > newprice Then newprice = LISManpower
 
                         End If
@@ -572,9 +572,9 @@ Partial Public Class Shadow_Strategic_AI
 
 
                     ' FindNr gives -1 for a house missing from actualBidsOrdered, which also
-                    ' passes the <= bangList test. Within the list, only the top bangList + 1
+                    ' passes the <= topRankCutoff test. Within the list, only the top topRankCutoff + 1
                     ' positions qualify.
-                    If ((ok = True And takenton > newprice) Or (ok = False And takenton > newprice And newprice < relCap / 2) Or (ok = False And takenton > newprice * 3 And takenton - newprice > 1000) Or (RandyNumber.Next(0, 100) < 20 And takenton > newprice)) AndAlso actualBidsOrdered.FindNr(LISSupply, -1, -1, -1, -1, -1) <= bangList Then
+                    If ((ok = True And takenton > newprice) Or (ok = False And takenton > newprice And newprice < relCap / 2) Or (ok = False And takenton > newprice * 3 And takenton - newprice > 1000) Or (RandyNumber.Next(0, 100) < 20 And takenton > newprice)) AndAlso actualBidsOrdered.FindNr(LISSupply, -1, -1, -1, -1, -1) <= topRankCutoff Then
 
                         ' Priority falls with price and rank. Price 500 at rank 2 gives 100000 /
                         ' 500 / 2 = 100, and ranks 0 and 1 both divide by 1. newprice must be
@@ -666,16 +666,16 @@ Partial Public Class Shadow_Strategic_AI
         If actualBidsOrdered.Counter > -1 And bidDone = False And takenton > 800 + RandyNumber.Next(0, 1600) And RandyNumber.Next(0, 100) < reqChance Then
 
 
-            For vontest = 0 To bangList
-                reqID = actualBidsOrdered.Id(vontest)
+            For listPos = 0 To topRankCutoff
+                reqID = actualBidsOrdered.Id(listPos)
                 ' FindData returns Data1 of the iSeaZoneList entry, the positive sea zone stored
                 ' at 132, and only coastal houses yield zoneID > 0.
-                zoneID = iSeaZoneList.FindData(actualBidsOrdered.Id(vontest), 1)
+                zoneID = iSeaZoneList.FindData(actualBidsOrdered.Id(listPos), 1)
                 If zoneID > 0 And bidDone = False Then
 
                     freeCenteredUS = 0
                     fCUS = 0
-                    bidCounter = 0
+                    houseOwnStock = 0
 
 
                     ' Tally per house: our stock, rival stock (Data1 > 0), and the house's own
@@ -688,14 +688,14 @@ Partial Public Class Shadow_Strategic_AI
                             ElseIf actualBids.Data1(n) > 0 Then
                                 fCUS += actualBids.Weight(n)
                             Else
-                                bidCounter += actualBids.Weight(n)
+                                houseOwnStock += actualBids.Weight(n)
                             End If
                         End If
 
                     Next
 
 
-                    If (USAdd.FindWeight(actualBidsOrdered.Id(vontest), -1, -1, -1, -1, -1) > RandyNumber.Next(0, 500) Or USAddOthers.FindWeight(actualBidsOrdered.Id(vontest), -1, -1, -1, -1, -1) > RandyNumber.Next(0, 500)) AndAlso (fCUS / 2 > freeCenteredUS Or bidCounter / 3 > freeCenteredUS) Then
+                    If (USAdd.FindWeight(actualBidsOrdered.Id(listPos), -1, -1, -1, -1, -1) > RandyNumber.Next(0, 500) Or USAddOthers.FindWeight(actualBidsOrdered.Id(listPos), -1, -1, -1, -1, -1) > RandyNumber.Next(0, 500)) AndAlso (fCUS / 2 > freeCenteredUS Or houseOwnStock / 3 > freeCenteredUS) Then
 
                         For i = 0 To data.StringListObj(slotCards).Length
                             cellText = data.StringListObj(slotCards).Data(i, 0)
@@ -744,8 +744,8 @@ Partial Public Class Shadow_Strategic_AI
                 freeCenteredUS = 0
                 fCUS = 0
 
-                For vontest = 0 To bangList
-                    shortID = actualBidsOrdered.Id(vontest)
+                For listPos = 0 To topRankCutoff
+                    shortID = actualBidsOrdered.Id(listPos)
                     zoneID = iSeaZoneList.FindData(shortID, 1)
                     If zoneID > 0 Then
                         freeCenteredUS = 0
@@ -818,8 +818,8 @@ Partial Public Class Shadow_Strategic_AI
 
         'influence threshold
         Dim seededRandom As New Random(CInt(data.GameID / 100) + mthID * 1233)
-        Dim extraGrowth As Integer = seededRandom.Next(10, 40)
-        If seededRandom.Next(0, 100) < 33 Then extraGrowth += 40
+        Dim influenceThreshold As Integer = seededRandom.Next(10, 40)
+        If seededRandom.Next(0, 100) < 33 Then influenceThreshold += 40
 
         ' Next's upper bound is exclusive, so the draw is 1..5. Choice 6 is reached only by
         ' falling through from 5.
@@ -832,7 +832,7 @@ Partial Public Class Shadow_Strategic_AI
 
                 ' Only houses where our influence points beat the threshold get a policy. Most
                 ' sliders spend half the points, the POLICY_BEWARE_MTH ones 80%.
-                If mthRegime > extraGrowth Then
+                If mthRegime > influenceThreshold Then
                     relPartner1 = Val(data.StringListObj(slotTradeHouseReputation).GetData3(0, mthID, 1, RegimeId, 2, "relation", 3))
 
                     relPartner2 = Val(data.StringListObj(slotTradeHouseReputation).GetData3(0, mthID, 1, RegimeId, 2, "piracy", 3))
@@ -1083,15 +1083,15 @@ Partial Public Class Shadow_Strategic_AI
 
                                 iSLY.ReverseSortHighSpeed(False)
 
-                                For vontest = 0 To iSLY.Counter
-                                    If iSLY.Data1(vontest) > 0 Then
+                                For listPos = 0 To iSLY.Counter
+                                    If iSLY.Data1(listPos) > 0 Then
 
                                         ' Stops at the first row for that rival house or our own
                                         ' stock row.
-                                        If iSLY.Id(vontest) = iSLX.Id(y) OrElse iSLY.Data1(vontest) = RegimeId Then
+                                        If iSLY.Id(listPos) = iSLX.Id(y) OrElse iSLY.Data1(listPos) = RegimeId Then
                                             Exit For
                                         End If
-                                        relPartner2 = Val(data.StringListObj(slotRegRegKeys).GetData3(0, iSLY.Data1(vontest), 1, RegimeId, 2, "relation", 3))
+                                        relPartner2 = Val(data.StringListObj(slotRegRegKeys).GetData3(0, iSLY.Data1(listPos), 1, RegimeId, 2, "relation", 3))
 
                                         USID = Val(data.StringListObj(slotTradeHouseNeighsStock).GetData3(0, mthID, 1, iSLX.Id(y), 2, "relation", 3))
 
@@ -1200,15 +1200,15 @@ Partial Public Class Shadow_Strategic_AI
         data.StringListObj(slotRegimeKeys).SetData2(0, RegimeId, 1, "navyauxcredits", 2, takenton, False)
 
         ai.AddLog("")
-        ai.AddLog("BANG-FOR-BUCK LIST (bangLine=" + bangList.ToString + ")")
-        For vontest = 0 To actualBidsOrdered.Counter
-            ai.AddLog("MTH #" + actualBidsOrdered.Id(vontest).ToString + " = " + actualBidsOrdered.Weight(vontest).ToString + " pts")
+        ai.AddLog("BANG-FOR-BUCK LIST (bangLine=" + topRankCutoff.ToString + ")")
+        For listPos = 0 To actualBidsOrdered.Counter
+            ai.AddLog("MTH #" + actualBidsOrdered.Id(listPos).ToString + " = " + actualBidsOrdered.Weight(listPos).ToString + " pts")
         Next
 
         ai.AddLog("")
         ai.AddLog("FRIENDLY TRADEHOUSES")
-        For vontest = 0 To USAdd.Counter
-            ai.AddLog("MTH #" + USAdd.Id(vontest).ToString + " = " + USAdd.Weight(vontest).ToString + " pts")
+        For listPos = 0 To USAdd.Counter
+            ai.AddLog("MTH #" + USAdd.Id(listPos).ToString + " = " + USAdd.Weight(listPos).ToString + " pts")
         Next
 
         ai.AddLog("")
@@ -1228,8 +1228,8 @@ Partial Public Class Shadow_Strategic_AI
                     If mthRegime < 1 Then
                         iAux = "Own Stock"
                     Else
-                        mth = ai.game.HandyFunctionsObj.GetRegimeByID(mthRegime)
-                        iAux = data.RegimeObj(mth).Name & " Stock"
+                        regimeIdx = ai.game.HandyFunctionsObj.GetRegimeByID(mthRegime)
+                        iAux = data.RegimeObj(regimeIdx).Name & " Stock"
                     End If
                     ai.AddLog(iAux & " = " & actualBids.Weight(y).ToString)
                 End If
