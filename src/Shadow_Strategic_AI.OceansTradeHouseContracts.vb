@@ -21,7 +21,7 @@ Partial Public Class Shadow_Strategic_AI
         Dim tempslot As Integer
         Dim portBlocked As Integer
         Dim tempid As Integer
-        Dim index2 As Integer
+        Dim targetNodeKey As Integer
         Dim tempType As Integer
         Dim contractType As Integer
         Dim contractLIS As Integer
@@ -80,15 +80,15 @@ Partial Public Class Shadow_Strategic_AI
             tempvalue2 = .FindLibVar("Zones", "SE_Data")
         End With
 
-        Dim NrOfZones As Integer = 0
+        Dim highestIslandNr As Integer = 0
 
-        ' AIP takes each hex's "Zones" library value, which is its sea zone number. NrOfZones
+        ' AIP takes each hex's "Zones" library value, which is its sea zone number. highestIslandNr
         ' takes the highest island number in iMap, and it sizes the island arrays below.
         For x = 0 To AtsMapWidth
             For y = 0 To AtsMapHeight
                 AIP.Value(x, y) = data.MapObj(0).HexObj(x, y).GetHexLibVarValue(tempvalue2)
-                If iMap.Value(x, y) > NrOfZones Then
-                    NrOfZones = iMap.Value(x, y)
+                If iMap.Value(x, y) > highestIslandNr Then
+                    highestIslandNr = iMap.Value(x, y)
                 End If
             Next
         Next
@@ -195,29 +195,29 @@ Partial Public Class Shadow_Strategic_AI
         'CREATE ISLAND (WITH ISLAND SHQ) LISTS
 
         Dim TradeHouseCon As New SimpleList
-        Dim TargetZoneId As Integer = -1
+        Dim hubIslandId As Integer = -1
 
         ' If several islands have an SHQ at economic level 4, the highest numbered one wins. It
         ' becomes the trade hub that every other SHQ island is linked to.
-        For slotcounter = 1 To NrOfZones
+        For slotcounter = 1 To highestIslandNr
             If islandSHQNr(slotcounter) > 0 And islandEconomicLevel(slotcounter) = 4 Then
-                TargetZoneId = slotcounter
+                hubIslandId = slotcounter
             End If
         Next
 
-        Dim fromZone As Integer
+        Dim hubIslandNr As Integer
         Dim shqUnit As Integer
         Dim shqHistorical As Integer
 
-        If TargetZoneId > 0 Then
+        If hubIslandId > 0 Then
 
-            For slotcounter = 1 To NrOfZones
-                If islandSHQNr(slotcounter) > 0 And islandEconomicLevel(slotcounter) > 0 And Not slotcounter = TargetZoneId Then
+            For slotcounter = 1 To highestIslandNr
+                If islandSHQNr(slotcounter) > 0 And islandEconomicLevel(slotcounter) > 0 And Not slotcounter = hubIslandId Then
 
-                    fromZone = TargetZoneId
+                    hubIslandNr = hubIslandId
                     shqUnit = islandSHQNr(slotcounter)
 
-                    If fromZone <> shqUnit Then
+                    If hubIslandNr <> shqUnit Then
 
                         shqHistorical = data.UnitObj(shqUnit).Historical
 
@@ -264,8 +264,8 @@ Partial Public Class Shadow_Strategic_AI
                         ' and TradeHouseCon later decides which islands are checked for port up-
                         ' and downgrades.
                         If tempvalue3 > 0 Then
-                            TargetZonesWithTran.AddWeight(TargetZoneId, tempvalue3, slotcounter, 0, 0, 0, 0, True, True, False)
-                            TradeHouseCon.AddWeight(TargetZoneId, tempvalue3, slotcounter, 0, 0, 0, 0, True, True, False)
+                            TargetZonesWithTran.AddWeight(hubIslandId, tempvalue3, slotcounter, 0, 0, 0, 0, True, True, False)
+                            TradeHouseCon.AddWeight(hubIslandId, tempvalue3, slotcounter, 0, 0, 0, 0, True, True, False)
                         End If
 
                     End If
@@ -280,10 +280,10 @@ Partial Public Class Shadow_Strategic_AI
         Dim IslandPotentialTroopImportNeed(,) As Integer
         Dim IslandTroopsImportUnits(,) As Integer
 
-        ReDim IslandPotentialTroopImportNeed(NrOfZones, NrOfZones)
-        ReDim IslandTroopsImportUnits(NrOfZones, NrOfZones)
+        ReDim IslandPotentialTroopImportNeed(highestIslandNr, highestIslandNr)
+        ReDim IslandTroopsImportUnits(highestIslandNr, highestIslandNr)
 
-        Dim dupe As Boolean
+        Dim contractFound As Boolean
         Dim pindex As Integer
         Dim tindex As Integer
 
@@ -293,7 +293,7 @@ Partial Public Class Shadow_Strategic_AI
         For slotcounter = 0 To data.UnitCounter
             If data.UnitObj(slotcounter).Regime = data.Turn And data.UnitObj(slotcounter).PreDef = -1 Then
                 If data.UnitObj(slotcounter).AINavtargetX > -1 And data.UnitObj(slotcounter).AINavtargetY > -1 Then
-                    dupe = False
+                    contractFound = False
                     pindex = iMap.Value(data.UnitObj(slotcounter).X, data.UnitObj(slotcounter).Y)
                     tindex = iMap.Value(data.UnitObj(slotcounter).AINavtargetX, data.UnitObj(slotcounter).AINavtargetY)
 
@@ -306,8 +306,8 @@ Partial Public Class Shadow_Strategic_AI
             End If
         Next
 
-        For slotcounter = 1 To NrOfZones
-            For indexer = 1 To NrOfZones
+        For slotcounter = 1 To highestIslandNr
+            For indexer = 1 To highestIslandNr
                 If IslandTroopsImportUnits(slotcounter, indexer) > 0 Then
                     ' This is the average unit weight on the route, rounded by CInt. For example,
                     ' three units weighing 900 in total give 300.
@@ -317,7 +317,7 @@ Partial Public Class Shadow_Strategic_AI
         Next
 
         Dim IslandTroopsImportNeed(,) As Integer
-        ReDim IslandTroopsImportNeed(NrOfZones, NrOfZones)
+        ReDim IslandTroopsImportNeed(highestIslandNr, highestIslandNr)
 
         For slotcounter = 0 To DrawMod.TGame.Data.UnitCounter
             If DrawMod.TGame.Data.UnitObj(slotcounter).Regime = DrawMod.TGame.Data.Turn And DrawMod.TGame.Data.UnitObj(slotcounter).PreDef = -1 Then
@@ -373,7 +373,7 @@ Partial Public Class Shadow_Strategic_AI
         Dim SourceIslandNumber As Integer
         Dim TargetIslandNumber As Integer
         Dim ContractNeedsKill As Boolean
-        Dim TotalTransportPossible As Integer
+        Dim targetHexPower As Integer
         Dim FriendlyUnitsPowerPT As Integer
         Dim FriendlyUnitsPowerPTMax As Integer
         Dim eunits As Integer
@@ -432,11 +432,11 @@ Partial Public Class Shadow_Strategic_AI
 
                                 ContractNeedsKill = False
 
-                                TotalTransportPossible = 0
+                                targetHexPower = 0
                                 ' This is the total power standing on the target hex. When it is
                                 ' 0, none of the cancel rules below can fire.
                                 For indexer = 0 To data.MapObj(0).HexObj(hexX2, hexY2).UnitCounter
-                                    TotalTransportPossible += DrawMod.TGame.HandyFunctionsObj.GetPowerPtsAbsolute(data.MapObj(0).HexObj(hexX2, hexY2).UnitList(indexer), False, True)
+                                    targetHexPower += DrawMod.TGame.HandyFunctionsObj.GetPowerPtsAbsolute(data.MapObj(0).HexObj(hexX2, hexY2).UnitList(indexer), False, True)
                                 Next
 
                                 'and compare that with the units present where this contract is from.
@@ -464,8 +464,8 @@ Partial Public Class Shadow_Strategic_AI
                                 ' over the target's power. unitrisk is total source power over
                                 ' target power. Math.Max(1, ...) keeps each divisor at 1 or more.
                                 unitFactor = CSng(munits / Math.Max(1, eunits))
-                                sunitFactor = CSng(FriendlyUnitsPowerPTMax / Math.Max(1, TotalTransportPossible))
-                                unitrisk = CSng(FriendlyUnitsPowerPT / Math.Max(1, TotalTransportPossible))
+                                sunitFactor = CSng(FriendlyUnitsPowerPTMax / Math.Max(1, targetHexPower))
+                                unitrisk = CSng(FriendlyUnitsPowerPT / Math.Max(1, targetHexPower))
 
                                 ' Small contracts cannot claim a high power ratio. For example, a
                                 ' 400 LIS contract with unitrisk 4.5 is cut to 3 by the 500 tier,
@@ -486,7 +486,7 @@ Partial Public Class Shadow_Strategic_AI
                                     unitrisk = 5
                                 End If
 
-                                If TotalTransportPossible > 0 Then
+                                If targetHexPower > 0 Then
                                     ' The thresholds are drawn again on every turn, so a
                                     ' borderline contract may survive one turn and be cancelled on
                                     ' the next. Random.Next excludes its upper bound: Next(10, 20)
@@ -695,19 +695,19 @@ Partial Public Class Shadow_Strategic_AI
             If data.UnitObj(slotcounter).Regime = data.Turn And data.UnitObj(slotcounter).PreDef = -1 Then
                 If data.UnitObj(slotcounter).AINavtargetX > -1 And data.UnitObj(slotcounter).AINavtargetY > -1 Then
 
-                    dupe = False
+                    contractFound = False
 
                     pindex = iMap.Value(data.UnitObj(slotcounter).X, data.UnitObj(slotcounter).Y)
 
                     For indexer = 0 To TargetShipStorageList.Counter
                         If iMap.Value(TargetShipStorageList.Data1(indexer), TargetShipStorageList.Data2(indexer)) = pindex Then
                             If iMap.Value(data.UnitObj(slotcounter).AINavtargetX, data.UnitObj(slotcounter).AINavtargetY) = iMap.Value(TargetShipStorageList.Data3(indexer), TargetShipStorageList.Data4(indexer)) Then
-                                dupe = True
+                                contractFound = True
                             End If
                         End If
                         If iMap.Value(TargetShipStorageList.Data3(indexer), TargetShipStorageList.Data4(indexer)) = pindex Then
                             If iMap.Value(data.UnitObj(slotcounter).AINavtargetX, data.UnitObj(slotcounter).AINavtargetY) = iMap.Value(TargetShipStorageList.Data1(indexer), TargetShipStorageList.Data2(indexer)) Then
-                                dupe = True
+                                contractFound = True
                             End If
                         End If
                     Next
@@ -715,10 +715,10 @@ Partial Public Class Shadow_Strategic_AI
                     ' A target outside any island (iMap below 1) is always cleared, even when a
                     ' contract matched.
                     If iMap.Value(data.UnitObj(slotcounter).AINavtargetX, data.UnitObj(slotcounter).AINavtargetY) < 1 Then
-                        dupe = False
+                        contractFound = False
                     End If
 
-                    If Not dupe Then
+                    If Not contractFound Then
                         'Kill it!
                         data.UnitObj(slotcounter).AINavtargetX = -1
                         data.UnitObj(slotcounter).AINavtargetY = -1
@@ -734,7 +734,7 @@ Partial Public Class Shadow_Strategic_AI
         ai.AddLog("")
         ai.AddLog("Units AI NavTargets killed due too much weight for amphibious invasion")
 
-        Dim ImportNeedReservedForUnit(NrOfZones + 10) As Integer
+        Dim ImportNeedReservedForUnit(highestIslandNr + 10) As Integer
         Dim kill As Boolean
 
         For slotcounter = 0 To data.UnitCounter
@@ -1396,8 +1396,8 @@ Partial Public Class Shadow_Strategic_AI
         '----------------------------------------------------------------------------------------------------------------------
         'ADD NAVAL PORTS ETC.
 
-        Dim sourceEcoValues As AIMatrix = New AIMatrix(ai)
-        Dim targetEcoValues As AIMatrix = New AIMatrix(ai)
+        Dim foreignUnitsMap As AIMatrix = New AIMatrix(ai)
+        Dim ownUnitsMap As AIMatrix = New AIMatrix(ai)
 
         For x = 0 To AtsMapWidth
             For y = 0 To AtsMapHeight
@@ -1405,22 +1405,22 @@ Partial Public Class Shadow_Strategic_AI
                 ' own land. Both are spread outward before the port checks use them.
                 If Not ai.game.HandyFunctionsObj.IsHexSea(x, y, 0) And Not data.MapObj(0).HexObj(x, y).Regime = data.Turn Then
                     If ai.game.Data.MapObj(0).HexObj(x, y).UnitCounter > -1 Then
-                        sourceEcoValues.Value(x, y) = 1
+                        foreignUnitsMap.Value(x, y) = 1
                     End If
                 End If
                 If Not ai.game.HandyFunctionsObj.IsHexSea(x, y, 0) And data.MapObj(0).HexObj(x, y).Regime = data.Turn Then
                     If ai.game.Data.MapObj(0).HexObj(x, y).UnitCounter > -1 Then
-                        targetEcoValues.Value(x, y) = 1
+                        ownUnitsMap.Value(x, y) = 1
                     End If
                 End If
             Next
         Next
 
-        sourceEcoValues.ExpandAndAddValueForAnyRegime(19, True, 9999, False)
-        sourceEcoValues.SetValueXToValueY(0, 99)
+        foreignUnitsMap.ExpandAndAddValueForAnyRegime(19, True, 9999, False)
+        foreignUnitsMap.SetValueXToValueY(0, 99)
 
-        targetEcoValues.ExpandAndAddValueForAnyRegime(19, True, 9999, False)
-        targetEcoValues.SetValueXToValueY(0, 99)
+        ownUnitsMap.ExpandAndAddValueForAnyRegime(19, True, 9999, False)
+        ownUnitsMap.SetValueXToValueY(0, 99)
 
         Dim ImportNodes As SimpleList = New SimpleList()
         For slotcounter = 0 To ai.game.Data.StringListObj(slotContracts).Length
@@ -1443,8 +1443,8 @@ Partial Public Class Shadow_Strategic_AI
                     tempid = hexX * 1000 + hexY
                     ImportNodes.AddWeight(tempid, contractLIS, hexX, hexY, 0, 0, 0, True, False, False)
 
-                    index2 = hexX2 * 1000 + hexY2
-                    ImportNodes.AddWeight(index2, contractLIS, hexX2, hexY2, 0, 0, 0, True, False, False)
+                    targetNodeKey = hexX2 * 1000 + hexY2
+                    ImportNodes.AddWeight(targetNodeKey, contractLIS, hexX2, hexY2, 0, 0, 0, True, False, False)
 
                 End If
 
@@ -1500,7 +1500,7 @@ Partial Public Class Shadow_Strategic_AI
                 If seaPortLevel = 0 And PrivateSeaPortLevel = 0 And Not DontAdd Then
                     ' A makeshift port costs 200 from the local budget. It is placed only on an
                     ' own hex with no port, near units, and with a low value on the own-units map.
-                    If targetEcoValues.Value(hexX, hexY) < 3 And CrdAvAI >= 200 And (sourceEcoValues.Value(hexX, hexY) > 5 Or ai.game.Data.MapObj(0).HexObj(hexX, hexY).UnitCounter > -1) Then
+                    If ownUnitsMap.Value(hexX, hexY) < 3 And CrdAvAI >= 200 And (foreignUnitsMap.Value(hexX, hexY) > 5 Or ai.game.Data.MapObj(0).HexObj(hexX, hexY).UnitCounter > -1) Then
 
                         ai.AddLog("* Island #" & iMap.Value(hexX, hexY).ToString & ", Hex " & hexX.ToString & "," & hexY.ToString & ": No port at all => Placing Makeshift Port")
                         ' The island is removed from the free port to-do list, because it has just
@@ -1713,7 +1713,7 @@ Partial Public Class Shadow_Strategic_AI
 
                             ' The hub island's need is inflated before the downgrade test, to
                             ' (need + 250) * 2. Its port then shrinks less easily.
-                            If TargetZoneId = islandId Then
+                            If hubIslandId = islandId Then
                                 needed += 250
                                 needed *= 2
                             End If
@@ -2002,9 +2002,9 @@ Partial Public Class Shadow_Strategic_AI
         ai.AddLog("")
         ai.AddLog("Private Port for Seas without Port")
 
-        Dim newPortId As SimpleList = New SimpleList()
-        Dim privatePortId As SimpleList = New SimpleList()
-        Dim hasNavalPortId As SimpleList = New SimpleList()
+        Dim coastTradeZones As SimpleList = New SimpleList()
+        Dim privatePortCandidates As SimpleList = New SimpleList()
+        Dim tradeZonesWithPort As SimpleList = New SimpleList()
 
         Dim portTradeZone As Integer
         Dim hasMakeshiftPort As Boolean
@@ -2047,13 +2047,13 @@ Partial Public Class Shadow_Strategic_AI
                                     End If
                                 Next
 
-                                newPortId.AddWeight(portTradeZone, 1, 0, 0, 0, 0, 0, True, False, False)
+                                coastTradeZones.AddWeight(portTradeZone, 1, 0, 0, 0, 0, 0, True, False, False)
 
-                                If sourceEcoValues.Value(x, y) > 2 Then
-                                    privatePortId.Add(portTradeZone, 1, x, y, 0, 0, 0, False, False)
+                                If foreignUnitsMap.Value(x, y) > 2 Then
+                                    privatePortCandidates.Add(portTradeZone, 1, x, y, 0, 0, 0, False, False)
                                 End If
                                 If hasMakeshiftPort Or privatePortLevel > 0 Or navalPortLevel > 0 Then
-                                    hasNavalPortId.AddWeight(portTradeZone, 1 + privatePortLevel + navalPortLevel, 0, 0, 0, 0, 0, True, False, False)
+                                    tradeZonesWithPort.AddWeight(portTradeZone, 1 + privatePortLevel + navalPortLevel, 0, 0, 0, 0, 0, True, False, False)
                                 End If
                             End If
                         End If
@@ -2063,10 +2063,10 @@ Partial Public Class Shadow_Strategic_AI
             Next
         Next
 
-        For slotcounter = 0 To newPortId.Counter
+        For slotcounter = 0 To coastTradeZones.Counter
 
-            portTradeZone = newPortId.Id(slotcounter)
-            tempvalue = hasNavalPortId.FindWeight(portTradeZone, -1, -1, -1, -1, -1)
+            portTradeZone = coastTradeZones.Id(slotcounter)
+            tempvalue = tradeZonesWithPort.FindWeight(portTradeZone, -1, -1, -1, -1, -1)
 
             If tempvalue < 1 Then
 
@@ -2074,19 +2074,19 @@ Partial Public Class Shadow_Strategic_AI
 
                 ImportNodes = New SimpleList
 
-                For indexer = 0 To privatePortId.Counter
-                    If privatePortId.Id(indexer) = portTradeZone Then
+                For indexer = 0 To privatePortCandidates.Counter
+                    If privatePortCandidates.Id(indexer) = portTradeZone Then
 
-                        tempvalue2 = CInt(Val(data.StringListObj(slotZoneKeys).GetData2(0, AIP.Value(privatePortId.Data1(indexer), privatePortId.Data2(indexer)), 1, "pop", 2)))
+                        tempvalue2 = CInt(Val(data.StringListObj(slotZoneKeys).GetData2(0, AIP.Value(privatePortCandidates.Data1(indexer), privatePortCandidates.Data2(indexer)), 1, "pop", 2)))
 
                         ' A private port needs a zone population of at least 200 to 749, drawn
                         ' again each time. The chance is (diff + 10) out of 45. At diff 0 that is
                         ' 10 in 45, and at diff 35 or more it always passes.
-                        If tempvalue2 >= 150 + DrawMod.RandyNumber.Next(50, 600) And DrawMod.RandyNumber.Next(0, 45) < diff + 10 AndAlso data.MapObj(0).HexObj(privatePortId.Data1(indexer), privatePortId.Data2(indexer)).Regime = data.Turn Then
+                        If tempvalue2 >= 150 + DrawMod.RandyNumber.Next(50, 600) And DrawMod.RandyNumber.Next(0, 45) < diff + 10 AndAlso data.MapObj(0).HexObj(privatePortCandidates.Data1(indexer), privatePortCandidates.Data2(indexer)).Regime = data.Turn Then
 
-                            ImportNodes.Add(1, 1, privatePortId.Data1(indexer), privatePortId.Data2(indexer), 0, 0, 0, False, False)
+                            ImportNodes.Add(1, 1, privatePortCandidates.Data1(indexer), privatePortCandidates.Data2(indexer), 0, 0, 0, False, False)
 
-                            ai.AddLog("--Possible Hex for Port: " & privatePortId.Data1(indexer).ToString & "," & privatePortId.Data2(indexer).ToString & ".")
+                            ai.AddLog("--Possible Hex for Port: " & privatePortCandidates.Data1(indexer).ToString & "," & privatePortCandidates.Data2(indexer).ToString & ".")
 
                         End If
 
