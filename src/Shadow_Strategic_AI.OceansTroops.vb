@@ -50,7 +50,7 @@ Partial Public Class Shadow_Strategic_AI
 
         Dim islandNeed As SimpleList
         Dim islandTotal As Integer
-        Dim enemyHexCount, enemyTroops, otherTroops, friendlyTroops, transitTroops, enemyThreat, shippingQueue As SimpleList
+        Dim enemyUnitCount, enemyTroops, otherTroops, friendlyTroops, transitTroops, enemyThreat, shippingQueue As SimpleList
         Dim pass As Integer
         Dim hexPortLevel(,), hexAssetId(,), hexAssetLevel(,) As Integer
         Dim targetIsland As Integer
@@ -617,7 +617,7 @@ Partial Public Class Shadow_Strategic_AI
         otherTroops = New SimpleList()
         enemyThreat = New SimpleList()
         shippingQueue = New SimpleList()
-        enemyHexCount = New SimpleList()
+        enemyUnitCount = New SimpleList()
         transitTroops = New SimpleList()
         garrisonNeed = New SimpleList()
 
@@ -754,7 +754,7 @@ Partial Public Class Shadow_Strategic_AI
                                         tmp1 = CInt((tmp4 * tmp5 + tmp1 * (100 - tmp5)) / 100)
 
                                         enemyTroops.AddWeight(iMap.Value(x, y), CInt(tmp1 * 1.5), 0, 0, 0, 0, 0, True, False, False)
-                                        enemyHexCount.AddWeight(iMap.Value(x, y), 1, 0, 0, 0, 0, 0, True, False, False)
+                                        enemyUnitCount.AddWeight(iMap.Value(x, y), 1, 0, 0, 0, 0, 0, True, False, False)
                                     Else
                                         ' Without relation 0, power is cut by regimeRelation:
                                         ' below 20 it counts in full, and at 80 or more a
@@ -800,7 +800,7 @@ Partial Public Class Shadow_Strategic_AI
                                         End If
 
                                         enemyTroops.AddWeight(iMap.Value(x, y), tmp1, 0, 0, 0, 0, 0, True, False, False)
-                                        enemyHexCount.AddWeight(iMap.Value(x, y), 1, 0, 0, 0, 0, 0, True, False, False)
+                                        enemyUnitCount.AddWeight(iMap.Value(x, y), 1, 0, 0, 0, 0, 0, True, False, False)
                                     End If
 
                                     tmp1 = 0
@@ -905,7 +905,7 @@ Partial Public Class Shadow_Strategic_AI
                                     End If
 
                                     enemyTroops.AddWeight(iMap.Value(x, y), tmp1, 0, 0, 0, 0, 0, True, False, False)
-                                    enemyHexCount.AddWeight(iMap.Value(x, y), 1, 0, 0, 0, 0, 0, True, False, False)
+                                    enemyUnitCount.AddWeight(iMap.Value(x, y), 1, 0, 0, 0, 0, 0, True, False, False)
                                 End If
 
                                 ' The other two regime-type branches set tmp1 to 0, so only
@@ -989,15 +989,15 @@ Partial Public Class Shadow_Strategic_AI
             Next
         End If
 
-        ' enemyHexCount gets one entry per enemy unit, not one per hex. The ratio is therefore
+        ' enemyUnitCount gets one entry per enemy unit, not one per hex. The ratio is therefore
         ' entries per 100 of island size and can pass 100. Example: 12 entries on an island of
         ' size 4 give 300, which triples that island's enemy weight.
-        For i = 0 To enemyHexCount.Counter
-            tmp1 = enemyHexCount.Id(i)
+        For i = 0 To enemyUnitCount.Counter
+            tmp1 = enemyUnitCount.Id(i)
 
             If tmp1 > 0 Then
                 tmp2 = iAll.FindData(tmp1, 1)
-                tmp3 = CInt(100 * enemyHexCount.Weight(i) / tmp2)
+                tmp3 = CInt(100 * enemyUnitCount.Weight(i) / tmp2)
                 tmp4 = enemyTroops.FindNr(tmp1, -1, -1, -1, -1, -1)
 
                 If tmp4 > -1 And tmp3 > 100 Then
