@@ -33,10 +33,10 @@ Partial Public Class Shadow_Strategic_AI
         Dim totEnemyMilValue As Integer
         Dim newEcoAmerican As Integer
         Dim newEcoSoviet As Integer
-        Dim ecoRegimeCount As Integer
-        Dim enemyRegimeCount As Integer
-        Dim militaryRegimeCount As Integer
-        Dim intentionalRivals As Integer
+        Dim newEcoGerman As Integer
+        Dim newTechArtillery As Integer
+        Dim newTechEconomy As Integer
+        Dim newTechMilitary As Integer
         Dim offensiveIntention As Integer
         Dim defensiveIntention As Integer
 
@@ -220,19 +220,19 @@ Partial Public Class Shadow_Strategic_AI
             If totFriendMilValue >= 3 * totEnemyMilValue Then
                 newEcoSoviet = 25
                 newEcoAmerican = 25
-                ecoRegimeCount = 50
+                newEcoGerman = 50
                 offensiveIntention = Math.Min(100, offensiveIntention * 2)
                 defensiveIntention = 100 - offensiveIntention
             ElseIf totFriendMilValue >= 3 * totEnemyMilValue Then
                 newEcoSoviet = 50
                 newEcoAmerican = 50
-                ecoRegimeCount = 0
+                newEcoGerman = 0
                 offensiveIntention = Math.Min(100, CInt(offensiveIntention * 1.5))
                 defensiveIntention = 100 - offensiveIntention
             ElseIf totFriendMilValue >= totEnemyMilValue Then
                 newEcoSoviet = 75
                 newEcoAmerican = 25
-                ecoRegimeCount = 0
+                newEcoGerman = 0
                 defensiveIntention = Math.Min(100, CInt(defensiveIntention * 1.5))
                 offensiveIntention = 100 - defensiveIntention
             End If
@@ -240,25 +240,25 @@ Partial Public Class Shadow_Strategic_AI
             If totFriendMilValue >= 1.5 * totEnemyMilValue Then
                 newEcoSoviet = 100
                 newEcoAmerican = 0
-                ecoRegimeCount = 0
+                newEcoGerman = 0
                 ' For example, a base offensive of 10 becomes 30 + 30 = 60.
                 offensiveIntention = Math.Min(100, 30 + offensiveIntention * 3)
                 defensiveIntention = 100 - offensiveIntention
             ElseIf totFriendMilValue >= totEnemyMilValue Then
                 newEcoSoviet = 70
                 newEcoAmerican = 30
-                ecoRegimeCount = 0
+                newEcoGerman = 0
             Else
                 newEcoSoviet = 50
                 newEcoAmerican = 50
-                ecoRegimeCount = 0
+                newEcoGerman = 0
                 defensiveIntention = Math.Min(100, CInt(defensiveIntention * 1.5))
                 offensiveIntention = 100 - defensiveIntention
             End If
         Else
             newEcoSoviet = 33
             newEcoAmerican = 33
-            ecoRegimeCount = 33
+            newEcoGerman = 33
         End If
 
         ' An overrule adds 20 to 1.5 times the target, capped at 100. For example, 33 becomes 20 +
@@ -268,7 +268,7 @@ Partial Public Class Shadow_Strategic_AI
                 newEcoAmerican = Math.Min(100, 20 + CInt(newEcoAmerican * 1.5))
             End If
             If ecoPath_Intention = 2 Then
-                ecoRegimeCount = Math.Min(100, 20 + CInt(ecoRegimeCount * 1.5))
+                newEcoGerman = Math.Min(100, 20 + CInt(newEcoGerman * 1.5))
             End If
             If ecoPath_Intention = 3 Then
                 newEcoSoviet = Math.Min(100, 20 + CInt(newEcoSoviet * 1.5))
@@ -276,18 +276,18 @@ Partial Public Class Shadow_Strategic_AI
         End If
 
         ' Tech targets start even. An overrule doubles one of them to 66.
-        enemyRegimeCount = 33
-        militaryRegimeCount = 33
-        intentionalRivals = 33
+        newTechArtillery = 33
+        newTechEconomy = 33
+        newTechMilitary = 33
         If techPath_Intention > 0 Then
             If techPath_Intention = 1 Then
-                intentionalRivals = Math.Min(100, intentionalRivals * 2)
+                newTechMilitary = Math.Min(100, newTechMilitary * 2)
             End If
             If techPath_Intention = 2 Then
-                militaryRegimeCount = Math.Min(100, militaryRegimeCount * 2)
+                newTechEconomy = Math.Min(100, newTechEconomy * 2)
             End If
             If techPath_Intention = 3 Then
-                enemyRegimeCount = Math.Min(100, enemyRegimeCount * 2)
+                newTechArtillery = Math.Min(100, newTechArtillery * 2)
             End If
         End If
 
@@ -296,8 +296,8 @@ Partial Public Class Shadow_Strategic_AI
         If newEcoAmerican < 20 Then
             newEcoAmerican = 20
         End If
-        If ecoRegimeCount < 20 Then
-            ecoRegimeCount = 20
+        If newEcoGerman < 20 Then
+            newEcoGerman = 20
         End If
         If newEcoSoviet < 20 Then
             newEcoSoviet = 20
@@ -324,15 +324,15 @@ Partial Public Class Shadow_Strategic_AI
         ai.AddLog("PathWar_Offensive = " & pathWar_Offensive.ToString)
         ai.AddLog("PathWar_Defensive = " & pathWar_Defensive.ToString)
         ai.AddLog("")
-        ' The local names do not match the paths they feed. ecoRegimeCount is the German target.
-        ' intentionalRivals, militaryRegimeCount and enemyRegimeCount are the Military, Economy
+        ' newEcoGerman is the German target.
+        ' newTechMilitary, newTechEconomy and newTechArtillery are the Military, Economy
         ' and Artillery tech targets. This follows the smoothing lines below.
         ai.AddLog("NEW PathEco_American = " & newEcoAmerican.ToString)
-        ai.AddLog("NEW PathEco_German = " & ecoRegimeCount.ToString)
+        ai.AddLog("NEW PathEco_German = " & newEcoGerman.ToString)
         ai.AddLog("NEW PathEco_Soviet = " & newEcoSoviet.ToString)
-        ai.AddLog("NEW PathTech_Military = " & intentionalRivals.ToString)
-        ai.AddLog("NEW PathTech_Economy = " & militaryRegimeCount.ToString)
-        ai.AddLog("NEW PathTech_Artillery = " & enemyRegimeCount.ToString)
+        ai.AddLog("NEW PathTech_Military = " & newTechMilitary.ToString)
+        ai.AddLog("NEW PathTech_Economy = " & newTechEconomy.ToString)
+        ai.AddLog("NEW PathTech_Artillery = " & newTechArtillery.ToString)
         ai.AddLog("NEW PathWar_Offensive = " & offensiveIntention.ToString)
         ai.AddLog("NEW PathWar_Defensive = " & defensiveIntention.ToString)
         ai.AddLog("")
@@ -341,10 +341,10 @@ Partial Public Class Shadow_Strategic_AI
         ' 6 = 42.5, which CInt rounds half to even, giving 42.
         pathEco_American = CInt((pathEco_American * 5 + newEcoAmerican) / 6)
         pathEco_Soviet = CInt((pathEco_Soviet * 5 + newEcoSoviet) / 6)
-        pathEco_German = CInt((pathEco_German * 5 + ecoRegimeCount) / 6)
-        pathTech_Military = CInt((pathTech_Military * 5 + intentionalRivals) / 6)
-        pathTech_Economy = CInt((pathTech_Economy * 5 + militaryRegimeCount) / 6)
-        pathTech_Artillery = CInt((pathTech_Artillery * 5 + enemyRegimeCount) / 6)
+        pathEco_German = CInt((pathEco_German * 5 + newEcoGerman) / 6)
+        pathTech_Military = CInt((pathTech_Military * 5 + newTechMilitary) / 6)
+        pathTech_Economy = CInt((pathTech_Economy * 5 + newTechEconomy) / 6)
+        pathTech_Artillery = CInt((pathTech_Artillery * 5 + newTechArtillery) / 6)
         pathWar_Offensive = CInt((pathWar_Offensive * 5 + offensiveIntention) / 6)
         pathWar_Defensive = CInt((pathWar_Defensive * 5 + defensiveIntention) / 6)
 
@@ -394,7 +394,7 @@ Partial Public Class Shadow_Strategic_AI
         Dim aiIntent As Integer
         Dim rRegime As Integer
         Dim relVal As Integer
-        Dim hQuality As Boolean
+        Dim notInBattleGroup As Boolean
 
         If forEnemy = True Then
             For rN = 0 To data.RegimeCounter
@@ -475,11 +475,11 @@ Partial Public Class Shadow_Strategic_AI
                 ' Only units with PreDef -1 that belong to regT are counted. Units whose
                 ' historical entry has a BattleGroup above 0 are skipped.
                 If data.UnitObj(a).PreDef = -1 And data.UnitObj(a).Regime = regT Then
-                    hQuality = True
+                    notInBattleGroup = True
                     If data.HistoricalUnitObj(data.UnitObj(a).Historical).BattleGroup > 0 Then
-                        hQuality = False
+                        notInBattleGroup = False
                     End If
-                    If hQuality = True Then
+                    If notInBattleGroup = True Then
                         For z = 0 To data.UnitObj(a).SFCount
                             s1 = data.UnitObj(a).SFList(z)
                             t = data.SFObj(s1).Type
@@ -557,7 +557,7 @@ Partial Public Class Shadow_Strategic_AI
         ai.AddLog("")
         ' This is rebuilt on every call, so earlier ratings are discarded.
         OobRatingList = New SimpleList
-        Dim costList(,) As Integer
+        Dim sfTypeQty(,) As Integer
         Dim tName As String
 
         Dim id1 As Integer
@@ -584,7 +584,7 @@ Partial Public Class Shadow_Strategic_AI
 
         ' Column 0 sums the quantities of the current turn's regime, and column 1 sums all other
         ' regimes.
-        ReDim costList(data.SFTypeCounter, 2)
+        ReDim sfTypeQty(data.SFTypeCounter, 2)
         For a = 0 To data.UnitCounter
             If data.UnitObj(a).PreDef = -1 Then
                 For t = 0 To data.UnitObj(a).SFCount
@@ -592,10 +592,10 @@ Partial Public Class Shadow_Strategic_AI
                     fType = data.SFObj(id1).Type
                     fQty = data.SFObj(id1).Qty
                     If data.UnitObj(a).Regime = data.Turn And data.UnitObj(a).PreDef = -1 Then
-                        costList(fType, 0) += fQty
+                        sfTypeQty(fType, 0) += fQty
                     ElseIf data.UnitObj(a).PreDef = -1 Then
                         regId = data.UnitObj(a).Regime
-                        costList(fType, 1) += fQty
+                        sfTypeQty(fType, 1) += fQty
                     End If
                 Next t
             End If
@@ -609,20 +609,20 @@ Partial Public Class Shadow_Strategic_AI
             If data.SFTypeObj(fType).SFTypeVar(81) > 0 Then
                 qty = 0
                 For i = 0 To data.SFTypeCounter
-                    If costList(i, 1) > 0 Then
+                    If sfTypeQty(i, 1) > 0 Then
                         ' Only opposing types that this type can attack, by UnitGroup, enter the
                         ' average.
                         If data.SFTypeObj(fType).AttackPower(data.SFTypeObj(i).UnitGroup) > 0 Then
-                            qty += costList(i, 1)
+                            qty += sfTypeQty(i, 1)
                             If data.SFTypeObj(fType).BackBench = True And data.SFTypeObj(fType).ArtRange > 0 Then
-                                combatRatio(fType, 0) += ai.combatMatrix(fType, i) * costList(i, 1)
+                                combatRatio(fType, 0) += ai.combatMatrix(fType, i) * sfTypeQty(i, 1)
                             Else
                                 ' This averages this type's matrix value against i with the
                                 ' inverse of i's value against it. For example, 2 and 4 give (2 +
                                 ' 0.25) / 2 = 1.125. Back-bench artillery uses only its own value.
-                                combatRatio(fType, 0) += ((ai.combatMatrix(fType, i)) + (1 / ai.combatMatrix(i, fType))) / 2 * costList(i, 1)
+                                combatRatio(fType, 0) += ((ai.combatMatrix(fType, i)) + (1 / ai.combatMatrix(i, fType))) / 2 * sfTypeQty(i, 1)
                             End If
-                            combatTotQty(fType) = combatTotQty(fType) + ((1 / ai.combatMatrix(i, fType)) * costList(i, 1))
+                            combatTotQty(fType) = combatTotQty(fType) + ((1 / ai.combatMatrix(i, fType)) * sfTypeQty(i, 1))
                         End If
                     End If
                 Next i
