@@ -24,10 +24,10 @@ Partial Public Class Shadow_Strategic_AI
         Dim GoOn As Boolean
         Dim ii, iii As Integer
         Dim SkipThis As Boolean
-        Dim DipCount As Integer
+        Dim ppMultiplier As Integer
         Dim RandyNumber1 As System.Random
-        Dim DevX As String
-        Dim DevY As String
+        Dim scoreLogic As String
+        Dim gateLogic As String
 
         ' This list of zone pairs is used below to count shared land borders between regimes.
         Dim StringlistIDBaseValue As Integer = DrawMod.TGame.HandyFunctionsObj.GetStringListByID(DrawMod.TGame.EventRelatedObj.CheckStringlistID("SE_Data", 157, 0, 0))
@@ -115,7 +115,7 @@ Partial Public Class Shadow_Strategic_AI
                     Dim RelationValue1, RelationValue2 As Integer
                     Dim OldValue As Integer
                     Dim IntentionValue As Integer
-                    Dim newStoryMode1 As Integer
+                    Dim mutualRelation As Integer
 
                     Dim TID As Integer = data.RegimeObj(ii).id
                     Dim MainType2 As Integer = Val(data.StringListObj(slotRegimes).GetData(0, TID, 1))
@@ -124,7 +124,7 @@ Partial Public Class Shadow_Strategic_AI
                     RelationValue2 = Val(data.StringListObj(slotRegRegKeys).GetData3(0, TID, 1, pID, 2, "relation", 3))
 
                     ' Both directions are set to the lower value. For example, 40 and 55 both
-                    ' become 40. newStoryMode1 below takes this symmetric value.
+                    ' become 40. mutualRelation below takes this symmetric value.
                     If RelationValue1 <> RelationValue2 Then
                         RelationValue1 = Min(RelationValue1, RelationValue2)
                         data.StringListObj(slotRegRegKeys).SetData3(0, pID, 1, TID, 2, "relation", 3, RelationValue1, False)
@@ -148,7 +148,7 @@ Partial Public Class Shadow_Strategic_AI
                         ' AI intentions start -----------------------------
 
                         IntentionValue = Val(data.StringListObj(slotRegRegKeys).GetData3(0, pID, 1, TID, 2, "aiIntention", 3))
-                        newStoryMode1 = RelationValue1
+                        mutualRelation = RelationValue1
                         If data.RegimeObj(i).AI = True And data.RegimeObj(ii).AI = True Then
 
                             RelationValue1 = Val(data.StringListObj(slotRegRegKeys).GetData3(0, pID, 1, TID, 2, "aiStoryMode", 3))
@@ -158,7 +158,7 @@ Partial Public Class Shadow_Strategic_AI
                             ' previous rule wrote. For example, mode 1 with relation 10 goes to 3
                             ' here and then to 5 below. Every change is written to both directions
                             ' so the pair stays equal.
-                            If RelationValue1 < 3 And (newStoryMode1 < 30 Or IntentionValue < 30) Then
+                            If RelationValue1 < 3 And (mutualRelation < 30 Or IntentionValue < 30) Then
                                 RelationValue1 = 3
                                 data.StringListObj(slotRegRegKeys).SetData3(0, pID, 1, TID, 2, "aiStoryMode", 3, RelationValue1, True)
                                 data.StringListObj(slotRegRegKeys).SetData3(0, TID, 1, pID, 2, "aiStoryMode", 3, RelationValue1, True)
@@ -166,31 +166,31 @@ Partial Public Class Shadow_Strategic_AI
 
                             ' Modes 3 and 4 are also raised to 5 here when either value is below
                             ' 15.
-                            If RelationValue1 < 5 And (newStoryMode1 < 15 Or IntentionValue < 15) Then
+                            If RelationValue1 < 5 And (mutualRelation < 15 Or IntentionValue < 15) Then
                                 RelationValue1 = 5
                                 data.StringListObj(slotRegRegKeys).SetData3(0, pID, 1, TID, 2, "aiStoryMode", 3, RelationValue1, True)
                                 data.StringListObj(slotRegRegKeys).SetData3(0, TID, 1, pID, 2, "aiStoryMode", 3, RelationValue1, True)
                             End If
 
-                            If RelationValue1 = 3 And (IntentionValue >= 50 And newStoryMode1 >= 40) Then
+                            If RelationValue1 = 3 And (IntentionValue >= 50 And mutualRelation >= 40) Then
                                 RelationValue1 = 2
                                 data.StringListObj(slotRegRegKeys).SetData3(0, pID, 1, TID, 2, "aiStoryMode", 3, RelationValue1, True)
                                 data.StringListObj(slotRegRegKeys).SetData3(0, TID, 1, pID, 2, "aiStoryMode", 3, RelationValue1, True)
                             End If
 
-                            If RelationValue1 < 2 And (newStoryMode1 < 60 Or IntentionValue < 50) Then
+                            If RelationValue1 < 2 And (mutualRelation < 60 Or IntentionValue < 50) Then
                                 RelationValue1 = 2
                                 data.StringListObj(slotRegRegKeys).SetData3(0, pID, 1, TID, 2, "aiStoryMode", 3, RelationValue1, True)
                                 data.StringListObj(slotRegRegKeys).SetData3(0, TID, 1, pID, 2, "aiStoryMode", 3, RelationValue1, True)
                             End If
 
-                            If RelationValue1 = 2 And (IntentionValue > 80 And newStoryMode1 >= 50) Then
+                            If RelationValue1 = 2 And (IntentionValue > 80 And mutualRelation >= 50) Then
                                 RelationValue1 = 1
                                 data.StringListObj(slotRegRegKeys).SetData3(0, pID, 1, TID, 2, "aiStoryMode", 3, RelationValue1, True)
                                 data.StringListObj(slotRegRegKeys).SetData3(0, TID, 1, pID, 2, "aiStoryMode", 3, RelationValue1, True)
                             End If
 
-                            If RelationValue1 > 3 And (newStoryMode1 >= 30 And IntentionValue >= 25) Then
+                            If RelationValue1 > 3 And (mutualRelation >= 30 And IntentionValue >= 25) Then
                                 RelationValue1 = 3
                                 data.StringListObj(slotRegRegKeys).SetData3(0, pID, 1, TID, 2, "aiStoryMode", 3, RelationValue1, True)
                                 data.StringListObj(slotRegRegKeys).SetData3(0, TID, 1, pID, 2, "aiStoryMode", 3, RelationValue1, True)
@@ -206,7 +206,7 @@ Partial Public Class Shadow_Strategic_AI
                                     data.StringListObj(slotRegRegKeys).SetData3(0, TID, 1, pID, 2, "aiStoryMode", 3, RelationValue1, True)
                                 End If
 
-                                If RelationValue1 = 3 And newStoryMode1 < 20 And IntentionValue < 30 Then
+                                If RelationValue1 = 3 And mutualRelation < 20 And IntentionValue < 30 Then
                                     RelationValue1 = 5
                                     data.StringListObj(slotRegRegKeys).SetData3(0, pID, 1, TID, 2, "aiStoryMode", 3, RelationValue1, True)
                                     data.StringListObj(slotRegRegKeys).SetData3(0, TID, 1, pID, 2, "aiStoryMode", 3, RelationValue1, True)
@@ -297,7 +297,7 @@ Partial Public Class Shadow_Strategic_AI
         RandyNumber1 = New System.Random(data.GameID * (data.Round + data.Turn))
         ' Next(40, 100) gives 40 to 99. Divided by 10 and rounded into an Integer, that is a
         ' multiplier from 4 to 10.
-        DipCount = (RandyNumber1.Next(40, 100) / 10)
+        ppMultiplier = (RandyNumber1.Next(40, 100) / 10)
 
         ' These flags allow at most one card from {27, 101} and one from {102, 103, 105, 106} per
         ' call.
@@ -314,17 +314,17 @@ Partial Public Class Shadow_Strategic_AI
             For i = 0 To data.StringListObj(slotAiCards).Length
                 a = Val(data.StringListObj(slotAiCards).Data(i, 0)) 'action card id 
                 b = Val(data.StringListObj(slotAiCards).Data(i, 1)) 'min pp
-                DevX = data.StringListObj(slotAiCards).Data(i, 2)
-                DevY = data.StringListObj(slotAiCards).Data(i, 3)
+                scoreLogic = data.StringListObj(slotAiCards).Data(i, 2)
+                gateLogic = data.StringListObj(slotAiCards).Data(i, 3)
                 'find action card
                 GameKey1 = Val(data.StringListObj(slotDipCards).GetData(0, a, 7))
                 CardName = data.StringListObj(slotDipCards).GetData(0, a, 1)
 
                 ' Only cards whose target code in column 7 is 1 are considered. The multiplier
                 ' lets cards costing several times the current PP be scored. For example, 20 PP
-                ' with DipCount 6 allows a min pp of up to 120. Actually playing still needs
+                ' with ppMultiplier 6 allows a min pp of up to 120. Actually playing still needs
                 ' ResPts of at least the cost.
-                If GameKey1 = 1 And data.RegimeObj(data.Turn).ResPts * DipCount >= b Then
+                If GameKey1 = 1 And data.RegimeObj(data.Turn).ResPts * ppMultiplier >= b Then
                     ' The temporary card exists only for the map-select call and the flag
                     ' evaluation. It is always removed after the targets are scanned.
                     DrawMod.TGame.EditObj.DoCardSlot = -1
@@ -470,10 +470,10 @@ Partial Public Class Shadow_Strategic_AI
 
                                     'process
                                     GameKey1 = 0
-                                    ' DevY acts as a gate; when it is empty, the card is always
-                                    ' allowed. DevX below produces the actual score.
-                                    If DevY.Length > 0 Then
-                                        GameKey1 = DrawMod.TGame.EventRelatedObj.CheckLogicStringStart(data.StringListObj(slotFlags).ID, data.StringListObj(slotFlagInstructions).ID, DevY, 0, Nothing)
+                                    ' gateLogic acts as a gate; when it is empty, the card is always
+                                    ' allowed. scoreLogic below produces the actual score.
+                                    If gateLogic.Length > 0 Then
+                                        GameKey1 = DrawMod.TGame.EventRelatedObj.CheckLogicStringStart(data.StringListObj(slotFlags).ID, data.StringListObj(slotFlagInstructions).ID, gateLogic, 0, Nothing)
                                     Else
                                         GameKey1 = 1
                                     End If
@@ -506,7 +506,7 @@ Partial Public Class Shadow_Strategic_AI
                                     End If
 
                                     If GameKey1 > 0 Then
-                                        GameKey1 = DrawMod.TGame.EventRelatedObj.CheckLogicStringStart(data.StringListObj(slotFlags).ID, data.StringListObj(slotFlagInstructions).ID, DevX, 0, Nothing)
+                                        GameKey1 = DrawMod.TGame.EventRelatedObj.CheckLogicStringStart(data.StringListObj(slotFlags).ID, data.StringListObj(slotFlagInstructions).ID, scoreLogic, 0, Nothing)
                                         ' Without a land border, the score is divided by 15, so 60
                                         ' becomes 4. Cards 102, 103, 105 and 106 are dropped
                                         ' entirely.
