@@ -31,15 +31,15 @@ Partial Public Class Shadow_Strategic_AI
         Dim s As Integer
         Dim undamaged As Integer
         Dim SC2group As Integer
-        Dim SC2Count As Integer
+        Dim subordinateOobType As Integer
         Dim ii As Integer
         Dim unitSfType As Integer
-        Dim mutateToId As Integer
+        Dim unitOobType As Integer
         Dim pr As Integer
         Dim gr As Integer
         Dim iii As Integer
-        Dim kz As Integer
-        Dim insideFort As Integer
+        Dim unitHq As Integer
+        Dim zonePopValue As Integer
 
         Dim changes1 As Boolean = True
         Dim changes2 As Boolean
@@ -51,14 +51,14 @@ Partial Public Class Shadow_Strategic_AI
         Dim jj As Integer
         Dim removeSHQunit As Integer
         Dim sc2UnitNr As Integer
-        Dim ll As Integer
-        Dim ic As Integer = 0
-        Dim njb As Integer = 0
-        Dim reinfHQi As Integer
-        Dim mm As Integer
-        Dim stockPileSize As Integer
+        Dim minHeldNeed As Integer
+        Dim minHeld As Integer = 0
+        Dim heldCount As Integer = 0
+        Dim reportingUnits As Integer
+        Dim shqStage As Integer
+        Dim oobColumn4Value As Integer
         Dim textHistorical As Integer
-        Dim textLevel As Integer
+        Dim shqLocId As Integer
         Dim zx As Integer
         Dim ys As Integer
         Dim idx As Integer
@@ -66,40 +66,40 @@ Partial Public Class Shadow_Strategic_AI
 
         Dim cnt3 As Integer
         Dim R As Integer
-        Dim stuffNeededInTransaction As Integer
-        Dim idxBonusLevel As Integer
+        Dim missingType As Integer
+        Dim slotMaxCount As Integer
         Dim k As Integer
         Dim j As Integer
-        Dim bgItemList As SimpleList
-        Dim TSget1 As SimpleList
+        Dim toeReinfList As SimpleList
+        Dim reinfSfTypes As SimpleList
         Dim TSget1Cost As Integer
-        Dim lockCity As SimpleList
-        Dim priceSum1 As Integer
-        Dim it1 As Integer
-        Dim idxfreeTroopSlot As Integer
+        Dim reinfItems As SimpleList
+        Dim heldSum As Integer
+        Dim neededSum As Integer
+        Dim coveragePercent As Integer
         Dim idxfriendlySlot As Integer
         Dim listb As SimpleList
         Dim listc As SimpleList
-        Dim textThree As String = ""
+        Dim reinfEvent As String = ""
         Dim listd As SimpleList
         Dim neighbourZone As Integer
-        Dim filterOnLib As Boolean
-        Dim filterOnType As Boolean
-        Dim filterOnType2 As Boolean
-        Dim variable2 As Boolean
-        Dim variable As Boolean
+        Dim roadMade As Boolean
+        Dim keepHq As Boolean
+        Dim shqAllowed As Boolean
+        Dim existingShqFound As Boolean
+        Dim leaveUnitAlone As Boolean
         Dim zonesLibVar As Integer
-        Dim idxHomeRegime As Integer
-        Dim xNoideaWhat_mayRemoveThis As Integer
-        Dim idxHomeRegime3 As Integer
-        Dim yNoideaWhat_mayRemoveThis As Integer
+        Dim candidateCity As Integer
+        Dim keptWorker As Integer
+        Dim capitalLocationId As Integer
+        Dim candidateLoc As Integer
         Dim UnitCountry As Boolean
         Dim variable3 As Integer
-        Dim listToe As SimpleList
-        Dim unitPresent2 As Integer
-        Dim d2NoideaWhat_mayRemoveThis As Integer
+        Dim usedShqList As SimpleList
+        Dim usedRound As Integer
+        Dim candidateIsland As Integer
         Dim islandOfShq As Integer
-        Dim SeaList As SimpleList
+        Dim unusedShqList As SimpleList
         Dim h As Integer
         Dim PrioLevel As Integer
         Dim o As Integer
@@ -168,48 +168,48 @@ Partial Public Class Shadow_Strategic_AI
                 ' above, so the order of the tests matters. Example: 160 of type 2, 120 of type 1,
                 ' 160 of type 8, 110 of type 15 and 35 of type 3 give stage 4. Stage 5 follows
                 ' only if type 13 is above zero.
-                mm = 2
-                If mm = 2 And totalLis(2) >= 150 And totalLis(1) >= 100 And totalLis(8) >= 40 Then
-                    mm = 3
+                shqStage = 2
+                If shqStage = 2 And totalLis(2) >= 150 And totalLis(1) >= 100 And totalLis(8) >= 40 Then
+                    shqStage = 3
                 End If
 
                 ' Later rounds lower the requirements: past round 40, 40 of type 8 alone reach
                 ' stage 3.
-                If mm = 2 And DrawMod.TGame.Data.Round > 40 And totalLis(8) >= 40 Then
-                    mm = 3
+                If shqStage = 2 And DrawMod.TGame.Data.Round > 40 And totalLis(8) >= 40 Then
+                    shqStage = 3
                 End If
 
-                If mm = 2 And totalLis(15) >= 150 And totalLis(1) >= 100 And totalLis(8) >= 40 Then
-                    mm = 3
+                If shqStage = 2 And totalLis(15) >= 150 And totalLis(1) >= 100 And totalLis(8) >= 40 Then
+                    shqStage = 3
                 End If
 
-                If mm = 2 And DrawMod.TGame.Data.Round > 60 And totalLis(15) >= 150 Then
-                    mm = 3
-                End If
-
-
-                If mm = 3 And totalLis(15) >= 100 And totalLis(3) > 30 And totalLis(8) >= 150 Then
-                    mm = 4
-                End If
-
-                If mm = 3 And DrawMod.TGame.Data.Round > 100 And totalLis(3) >= 20 And totalLis(8) >= 90 Then
-                    mm = 4
+                If shqStage = 2 And DrawMod.TGame.Data.Round > 60 And totalLis(15) >= 150 Then
+                    shqStage = 3
                 End If
 
 
-                If mm = 4 And totalLis(13) > 0 Then
-                    mm = 5
+                If shqStage = 3 And totalLis(15) >= 100 And totalLis(3) > 30 And totalLis(8) >= 150 Then
+                    shqStage = 4
                 End If
 
-                If mm = 5 And totalLis(14) > 0 Then
-                    mm = 6
+                If shqStage = 3 And DrawMod.TGame.Data.Round > 100 And totalLis(3) >= 20 And totalLis(8) >= 90 Then
+                    shqStage = 4
                 End If
 
-                If mm = 6 And totalLis(4) > 0 Then
-                    mm = 7
+
+                If shqStage = 4 And totalLis(13) > 0 Then
+                    shqStage = 5
                 End If
 
-                ShqList.Data1(p) = mm
+                If shqStage = 5 And totalLis(14) > 0 Then
+                    shqStage = 6
+                End If
+
+                If shqStage = 6 And totalLis(4) > 0 Then
+                    shqStage = 7
+                End If
+
+                ShqList.Data1(p) = shqStage
             Next p
 
             ' Stages are stored for every regime, but only an AI regime goes on to reorganise.
@@ -235,18 +235,18 @@ Partial Public Class Shadow_Strategic_AI
                         If data.MapObj(0).HexObj(x, s).Regime <> data.Turn Then
                             Continue For
                         End If
-                        insideFort = Val(Me.data.StringListObj(slotZoneKeys).GetData2(0, keyZone, 1, "pop", 2))
-                        If insideFort > 0 Then
-                            listb.Add(keyZone, insideFort, 0, 0, 0, 0, 0, True, False)
+                        zonePopValue = Val(Me.data.StringListObj(slotZoneKeys).GetData2(0, keyZone, 1, "pop", 2))
+                        If zonePopValue > 0 Then
+                            listb.Add(keyZone, zonePopValue, 0, 0, 0, 0, 0, True, False)
                         End If
-                        listc.Add(keyZone, insideFort, 0, 0, 0, 0, 0, True, False)
+                        listc.Add(keyZone, zonePopValue, 0, 0, 0, 0, 0, True, False)
                     End If
                 End If
             Next i
 
 
             If data.Turn = 6 Then
-                insideFort = insideFort
+                zonePopValue = zonePopValue
             End If
 
             ' Runs backwards and allows one removal per kept SHQ, then Exit For, because
@@ -274,9 +274,9 @@ Partial Public Class Shadow_Strategic_AI
                             ' merged.
                             If DrawMod.TGame.EventRelatedObj.Helper_NavyEnabled Then
                                 If removeSHQunit > -1 AndAlso DrawMod.TGame.Data.RegimeObj(DrawMod.TGame.Data.Turn).AI AndAlso Not Me.iNotUsingNavy Then
-                                    d2NoideaWhat_mayRemoveThis = DrawMod.TGame.DC2AIObj.se1ai.iMap.Value(data.UnitObj(removeSHQunit).X, data.UnitObj(removeSHQunit).Y)
+                                    candidateIsland = DrawMod.TGame.DC2AIObj.se1ai.iMap.Value(data.UnitObj(removeSHQunit).X, data.UnitObj(removeSHQunit).Y)
                                     islandOfShq = DrawMod.TGame.DC2AIObj.se1ai.iMap.Value(data.UnitObj(sc2UnitNr).X, data.UnitObj(sc2UnitNr).Y)
-                                    If d2NoideaWhat_mayRemoveThis <> islandOfShq Then
+                                    If candidateIsland <> islandOfShq Then
                                         removeSHQunit = -1
                                     End If
                                 End If
@@ -290,12 +290,12 @@ Partial Public Class Shadow_Strategic_AI
                                 variable3 = 0
                                 undamaged = 0
                                 idxfriendlySlot = 0
-                                idxHomeRegime = 0
-                                xNoideaWhat_mayRemoveThis = 0
-                                idxHomeRegime3 = 0
-                                yNoideaWhat_mayRemoveThis = 0
+                                candidateCity = 0
+                                keptWorker = 0
+                                capitalLocationId = 0
+                                candidateLoc = 0
                                 If zone1 > 0 Then
-                                    idxHomeRegime = Val(data.StringListObj(slotZoneKeys).GetData2(0, zone1, 1, "city", 2))
+                                    candidateCity = Val(data.StringListObj(slotZoneKeys).GetData2(0, zone1, 1, "city", 2))
                                 End If
                                 If lis1 > 0 Then
                                     undamaged = Val(data.StringListObj(slotZoneKeys).GetData2(0, lis1, 1, "city", 2))
@@ -304,13 +304,13 @@ Partial Public Class Shadow_Strategic_AI
                                     idxfriendlySlot = Val(data.StringListObj(slotZoneKeys).GetData2(0, zone1, 1, "worker", 2))
                                 End If
                                 If lis1 > 0 Then
-                                    xNoideaWhat_mayRemoveThis = Val(data.StringListObj(slotZoneKeys).GetData2(0, lis1, 1, "worker", 2))
+                                    keptWorker = Val(data.StringListObj(slotZoneKeys).GetData2(0, lis1, 1, "worker", 2))
                                 End If
-                                idxHomeRegime3 = Val(data.StringListObj(slotRegimes).GetData(0, data.RegimeObj(data.Turn).id, 12))
-                                yNoideaWhat_mayRemoveThis = data.MapObj(0).HexObj(data.UnitObj(removeSHQunit).X, data.UnitObj(removeSHQunit).Y).Location
-                                If yNoideaWhat_mayRemoveThis > -1 Then
-                                    yNoideaWhat_mayRemoveThis = data.LocObj(yNoideaWhat_mayRemoveThis).ID
-                                    If yNoideaWhat_mayRemoveThis = idxHomeRegime3 Then
+                                capitalLocationId = Val(data.StringListObj(slotRegimes).GetData(0, data.RegimeObj(data.Turn).id, 12))
+                                candidateLoc = data.MapObj(0).HexObj(data.UnitObj(removeSHQunit).X, data.UnitObj(removeSHQunit).Y).Location
+                                If candidateLoc > -1 Then
+                                    candidateLoc = data.LocObj(candidateLoc).ID
+                                    If candidateLoc = capitalLocationId Then
                                         variable3 = 1
                                     End If
                                 End If
@@ -322,7 +322,7 @@ Partial Public Class Shadow_Strategic_AI
                                 ' regime's row. Example: city 2 against 3 goes; 3 against 3 with
                                 ' worker 1 against 4 goes; 4 against 3 stays. A zone key of 0
                                 ' leaves both values at 0.
-                                If Not ((idxHomeRegime < undamaged Or idxHomeRegime <= undamaged And idxfriendlySlot < xNoideaWhat_mayRemoveThis) And variable3 = 0) Then
+                                If Not ((candidateCity < undamaged Or candidateCity <= undamaged And idxfriendlySlot < keptWorker) And variable3 = 0) Then
                                     removeSHQunit = -1
                                 End If
                             End If
@@ -384,15 +384,15 @@ Partial Public Class Shadow_Strategic_AI
                                 undamaged = data.HistoricalUnitObj(removeHis).GiveHisVarValue(1025001)
                                 If undamaged = -1 And DrawMod.TGame.EditObj.TempValue(0).Value(data.UnitObj(removeSHQunit).X, data.UnitObj(removeSHQunit).Y) > 0 Then
                                     If DrawMod.TGame.EditObj.TempValue(0).Value(data.UnitObj(removeSHQunit).X, data.UnitObj(removeSHQunit).Y) > 0 Then
-                                        reinfHQi = 0
+                                        reportingUnits = 0
                                         For p = 0 To data.UnitCounter
                                             If data.UnitObj(p).HQ = removeSHQunit And data.UnitObj(p).Regime = data.Turn And data.UnitObj(p).PreDef = -1 Then
                                                 If iMap.Value(data.UnitObj(p).X, data.UnitObj(p).Y) = iMap.Value(data.UnitObj(removeSHQunit).X, data.UnitObj(removeSHQunit).Y) Then
-                                                    reinfHQi = reinfHQi + 1
+                                                    reportingUnits = reportingUnits + 1
                                                 End If
                                             End If
                                         Next
-                                        If reinfHQi < 1 Then
+                                        If reportingUnits < 1 Then
 
                                             lis1 = DrawMod.TGame.DC2AIObj.se1ai.iMap.Value(data.UnitObj(removeSHQunit).X, data.UnitObj(removeSHQunit).Y)
                                             If lis1 > 0 Then
@@ -447,8 +447,8 @@ Partial Public Class Shadow_Strategic_AI
                         If data.RegimeObj(data.Turn).id = homeRegime3 Then
                             loc = ai.game.HandyFunctionsObj.GetLocationByID(undamaged)
                             If loc > -1 Then
-                                filterOnLib = Helper_MakeRoad(zone1, loc, keyZone, neighbourZone)
-                                If filterOnLib = True Then
+                                roadMade = Helper_MakeRoad(zone1, loc, keyZone, neighbourZone)
+                                If roadMade = True Then
                                     changes1 = True
 
                                     DrawMod.TGame.ProcessingObj.LIS_SetNetwork(False, True, -1)
@@ -472,7 +472,7 @@ Partial Public Class Shadow_Strategic_AI
                         ' Reach is measured from the location outward. The HQ keeps the location
                         ' when its own hex gets a positive value.
                         DrawMod.TGame.HandyFunctionsObj.MakeMovePredictionLIS_Preview(data.LocObj(zone1).X, data.LocObj(zone1).Y, data.LocObj(zone1).Map, -1, False)
-                        filterOnType = True
+                        keepHq = True
                         If DrawMod.TGame.EventRelatedObj.Helper_NavyEnabled Then
                             If Not Me.iNotUsingNavy AndAlso DrawMod.TGame.EditObj.TempValue(0).Value(data.UnitObj(shqUnitNr).X, data.UnitObj(shqUnitNr).Y) > 0 Then
 
@@ -486,14 +486,14 @@ Partial Public Class Shadow_Strategic_AI
                                     ' island has economic level 1 or lower and the HQ's island is
                                     ' above 1.
                                     If DrawMod.TGame.DC2AIObj.se1ai.islandEconomicLevel(jj) > 1 Or DrawMod.TGame.DC2AIObj.se1ai.islandEconomicLevel(sc2UnitNr) <= 1 Then
-                                        filterOnType = False
+                                        keepHq = False
                                     End If
                                 End If
 
                             End If
                         End If
 
-                        If DrawMod.TGame.EditObj.TempValue(0).Value(data.UnitObj(shqUnitNr).X, data.UnitObj(shqUnitNr).Y) > 0 And filterOnType Then
+                        If DrawMod.TGame.EditObj.TempValue(0).Value(data.UnitObj(shqUnitNr).X, data.UnitObj(shqUnitNr).Y) > 0 And keepHq Then
                             jj = jj
                         Else
                             data.LocObj(zone1).HQ = -1
@@ -509,19 +509,19 @@ Partial Public Class Shadow_Strategic_AI
                                             jj = DrawMod.TGame.HandyFunctionsObj.GetHistoricalUnitByID(sftID)
                                             sc2UnitNr = DrawMod.TGame.HandyFunctionsObj.GetUnitByHistorical(jj)
                                             If sc2UnitNr > -1 Then
-                                                filterOnType2 = True
+                                                shqAllowed = True
 
                                                 lis1 = DrawMod.TGame.DC2AIObj.se1ai.iMap.Value(data.LocObj(zone1).X, data.LocObj(zone1).Y)
                                                 islandOfShq = DrawMod.TGame.DC2AIObj.se1ai.iMap.Value(data.UnitObj(sc2UnitNr).X, data.UnitObj(sc2UnitNr).Y)
                                                 If Not lis1 = islandOfShq And lis1 > 0 And islandOfShq > 0 Then
                                                     If DrawMod.TGame.DC2AIObj.se1ai.islandEconomicLevel(islandOfShq) <= 2 And PrioLevel = 2 Then
-                                                        filterOnType2 = False
+                                                        shqAllowed = False
                                                     End If
                                                     If PrioLevel = 1 Then
-                                                        filterOnType2 = False
+                                                        shqAllowed = False
                                                     End If
                                                 End If
-                                                If DrawMod.TGame.EditObj.TempValue(0).Value(data.UnitObj(sc2UnitNr).X, data.UnitObj(sc2UnitNr).Y) > 0 And filterOnType2 Then
+                                                If DrawMod.TGame.EditObj.TempValue(0).Value(data.UnitObj(sc2UnitNr).X, data.UnitObj(sc2UnitNr).Y) > 0 And shqAllowed Then
                                                     ai.AddLog("**Changed HQ of " & data.LocObj(zone1).Name & " to " & data.UnitObj(sc2UnitNr).Name)
                                                     data.LocObj(zone1).HQ = sc2UnitNr
                                                     shqUnitNr = sc2UnitNr
@@ -568,19 +568,19 @@ Partial Public Class Shadow_Strategic_AI
                                         jj = DrawMod.TGame.HandyFunctionsObj.GetHistoricalUnitByID(sftID)
                                         sc2UnitNr = DrawMod.TGame.HandyFunctionsObj.GetUnitByHistorical(jj)
                                         If sc2UnitNr > -1 Then
-                                            filterOnType2 = True
+                                            shqAllowed = True
 
                                             lis1 = DrawMod.TGame.DC2AIObj.se1ai.iMap.Value(data.LocObj(zone1).X, data.LocObj(zone1).Y)
                                             islandOfShq = DrawMod.TGame.DC2AIObj.se1ai.iMap.Value(data.UnitObj(sc2UnitNr).X, data.UnitObj(sc2UnitNr).Y)
                                             If Not lis1 = islandOfShq And lis1 > 0 And islandOfShq > 0 Then
                                                 If DrawMod.TGame.DC2AIObj.se1ai.islandEconomicLevel(islandOfShq) <= 2 And PrioLevel = 2 Then
-                                                    filterOnType2 = False
+                                                    shqAllowed = False
                                                 End If
                                                 If PrioLevel = 1 Then
-                                                    filterOnType2 = False
+                                                    shqAllowed = False
                                                 End If
                                             End If
-                                            If DrawMod.TGame.EditObj.TempValue(0).Value(data.UnitObj(sc2UnitNr).X, data.UnitObj(sc2UnitNr).Y) > 0 And filterOnType2 Then
+                                            If DrawMod.TGame.EditObj.TempValue(0).Value(data.UnitObj(sc2UnitNr).X, data.UnitObj(sc2UnitNr).Y) > 0 And shqAllowed Then
                                                 ai.AddLog("**Changed HQ of " & data.LocObj(zone1).Name & " to " & data.UnitObj(sc2UnitNr).Name)
                                                 data.LocObj(zone1).HQ = sc2UnitNr
                                                 shqUnitNr = sc2UnitNr
@@ -673,14 +673,14 @@ Partial Public Class Shadow_Strategic_AI
                         If data.LocObj(zone1).HQ = -1 And variable3 Or UnitCountry Then
 
                             DrawMod.TGame.HandyFunctionsObj.MakeMovePredictionLIS_Preview(data.LocObj(zone1).X, data.LocObj(zone1).Y, data.LocObj(zone1).Map, -1, False)
-                            variable2 = False
+                            existingShqFound = False
                             For o = 0 To data.UnitCounter
                                 If data.UnitObj(o).Regime = data.Turn AndAlso data.UnitObj(o).PreDef = -1 AndAlso data.UnitObj(o).Historical > -1 AndAlso data.HistoricalUnitObj(data.UnitObj(o).Historical).Type = 8 Then
                                     sc2UnitNr = o
                                     If sc2UnitNr > -1 Then
                                         lis1 = DrawMod.TGame.DC2AIObj.se1ai.iMap.Value(data.UnitObj(sc2UnitNr).X, data.UnitObj(sc2UnitNr).Y)
                                         If lis1 = jj AndAlso DrawMod.TGame.EditObj.TempValue(0).Value(data.UnitObj(sc2UnitNr).X, data.UnitObj(sc2UnitNr).Y) > 0 Then
-                                            variable2 = True
+                                            existingShqFound = True
                                             islandMustHaveNewSHQ(jj) = False
                                             ai.AddLog("----Set existing SHQ (" & data.UnitObj(sc2UnitNr).Name & ") for " & data.LocObj(zone1).Name & " (isl=" & jj.ToString & ").")
                                             data.LocObj(zone1).HQ = sc2UnitNr
@@ -694,7 +694,7 @@ Partial Public Class Shadow_Strategic_AI
                                     End If
                                 End If
                             Next
-                            If variable2 = False Then
+                            If existingShqFound = False Then
                                 If UnitCountry Then
                                     jj = jj
                                 End If
@@ -757,16 +757,16 @@ Partial Public Class Shadow_Strategic_AI
                         If data.UnitObj(p).Historical > -1 AndAlso data.UnitObj(p).PreDef = -1 AndAlso data.UnitObj(p).Regime = data.Turn AndAlso data.HistoricalUnitObj(data.UnitObj(p).Historical).Type < 8 AndAlso data.UnitObj(p).HQ = sc2UnitNr Then
 
                             sc2group = data.HistoricalUnitObj(data.UnitObj(p).Historical).GiveHisVarValue(11)
-                            SC2Count = data.HistoricalUnitObj(data.UnitObj(p).Historical).GiveHisVarValue(1)
+                            subordinateOobType = data.HistoricalUnitObj(data.UnitObj(p).Historical).GiveHisVarValue(1)
                             undamaged = data.HistoricalUnitObj(data.UnitObj(p).Historical).GiveHisVarValue(3)
 
                             ' Only own, non-predefined units below type 8 that report to this SHQ,
                             ' have variable 11 below 1 and have an OOB type are checked for
                             ' missing types.
-                            If sc2group < 1 And SC2Count > 0 Then
+                            If sc2group < 1 And subordinateOobType > 0 Then
                                 Dim toeItemList = New SimpleList
                                 Dim availableItemList = New SimpleList
-                                jj = data.StringListObj(slotOobTypes).FindRow(0, SC2Count)
+                                jj = data.StringListObj(slotOobTypes).FindRow(0, subordinateOobType)
 
                                 Dim orderedMaxCount As Integer = 0
                                 Dim unitsInTOE As Integer = 0
@@ -797,13 +797,13 @@ Partial Public Class Shadow_Strategic_AI
                                     For ii = 0 To data.UnitCounter
                                         sc2group = data.UnitObj(ii).Historical
                                         If sc2group > -1 AndAlso data.UnitObj(ii).PreDef = -1 AndAlso data.UnitObj(ii).Regime = data.Turn Then
-                                            mutateToId = data.HistoricalUnitObj(sc2group).GiveHisVarValue(1)
+                                            unitOobType = data.HistoricalUnitObj(sc2group).GiveHisVarValue(1)
                                             unitSfType = data.HistoricalUnitObj(sc2group).GiveHisVarValue(2)
                                             pr = data.HistoricalUnitObj(sc2group).GiveHisVarValue(3)
                                             ' Units that share the subordinate's variable 3 value
                                             ' and OOB type count as its formation. Their type in
                                             ' variable 2 is treated as already present.
-                                            If undamaged = pr AndAlso mutateToId = SC2Count Then
+                                            If undamaged = pr AndAlso unitOobType = subordinateOobType Then
                                                 availableItemList.AddWeight(unitSfType, 1, 0, 0, 0, 0, 0, True, False, False)
                                             End If
                                         End If
@@ -838,67 +838,67 @@ Partial Public Class Shadow_Strategic_AI
                     ' At most five requests go out per SHQ per priority level, for the first five
                     ' missing types found. An empty list has Counter -1 and sends none.
                     For R = 0 To Min(cnt3, C2toeList.Counter)
-                        stuffNeededInTransaction = C2toeList.Id(R)
-                        idxBonusLevel = C2toeList.Data1(R)
+                        missingType = C2toeList.Id(R)
+                        slotMaxCount = C2toeList.Data1(R)
                         u = C2toeList.Weight(R)
                         h = data.UnitObj(u).Historical
-                        mutateToId = data.HistoricalUnitObj(h).GiveHisVarValue(1)
-                        bgItemList = DrawMod.TGame.EventRelatedObj.Helper_GetReinfListForToe(stuffNeededInTransaction)
-                        TSget1 = DrawMod.TGame.EventRelatedObj.Helper_GetSFtypes_ForReinfList(bgItemList, True, True, True, True, RegimeId, False, True, Nothing, False)
-                        lockCity = DrawMod.TGame.EventRelatedObj.Helper_ItemList_ForSFTypeList(TSget1, False, 1.0F, -1)
-                        priceSum1 = 0
-                        it1 = 0
-                        ic = 99999999
-                        ll = 0
+                        unitOobType = data.HistoricalUnitObj(h).GiveHisVarValue(1)
+                        toeReinfList = DrawMod.TGame.EventRelatedObj.Helper_GetReinfListForToe(missingType)
+                        reinfSfTypes = DrawMod.TGame.EventRelatedObj.Helper_GetSFtypes_ForReinfList(toeReinfList, True, True, True, True, RegimeId, False, True, Nothing, False)
+                        reinfItems = DrawMod.TGame.EventRelatedObj.Helper_ItemList_ForSFTypeList(reinfSfTypes, False, 1.0F, -1)
+                        heldSum = 0
+                        neededSum = 0
+                        minHeld = 99999999
+                        minHeldNeed = 0
                         ' Coverage comes from the item with the smallest stock on hand, each stock
                         ' capped at what is required, not from the lowest ratio. Example: A needs
                         ' 10 with 6 held and B needs 2 with 2 held. The smallest capped stock is
                         ' B's 2 of 2, giving 100 although A is at 60%. An empty item list leaves
-                        ' ll at 0 and coverage at 100.
-                        For j = 0 To lockCity.Counter
-                            njb = newTemp(z).list.FindWeight(lockCity.Id(j), -1, -1, -1, -1, -1)
-                            If njb > lockCity.Weight(j) Then
-                                njb = lockCity.Weight(j)
+                        ' minHeldNeed at 0 and coverage at 100.
+                        For j = 0 To reinfItems.Counter
+                            heldCount = newTemp(z).list.FindWeight(reinfItems.Id(j), -1, -1, -1, -1, -1)
+                            If heldCount > reinfItems.Weight(j) Then
+                                heldCount = reinfItems.Weight(j)
                             End If
-                            priceSum1 += njb
-                            it1 += lockCity.Weight(j)
-                            If ic > njb Then
-                                ic = njb
-                                ll = lockCity.Weight(j)
+                            heldSum += heldCount
+                            neededSum += reinfItems.Weight(j)
+                            If minHeld > heldCount Then
+                                minHeld = heldCount
+                                minHeldNeed = reinfItems.Weight(j)
                             End If
                         Next j
-                        For j = 0 To TSget1.Counter
-                            TSget1Cost += data.SFTypeObj(TSget1.Id(j)).Weight * TSget1.Weight(j)
+                        For j = 0 To reinfSfTypes.Counter
+                            TSget1Cost += data.SFTypeObj(reinfSfTypes.Id(j)).Weight * reinfSfTypes.Weight(j)
                         Next
 
                         ' Items leave the working copy whether or not a request is sent, so later
                         ' requests from the same SHQ see only what remains.
-                        newTemp(z).list.RemoveWeight(lockCity)
+                        newTemp(z).list.RemoveWeight(reinfItems)
                         newTemp(z).list.removeWeight0orLower()
 
-                        idxfreeTroopSlot = 100
-                        If ll > 0 Then
+                        coveragePercent = 100
+                        If minHeldNeed > 0 Then
                             ' CInt rounds, so 2 of 3 gives 67 and passes the 66 threshold below,
                             ' while 1 of 2 gives 50 and does not.
-                            idxfreeTroopSlot = CInt((ic * 100) / ll)
+                            coveragePercent = CInt((minHeld * 100) / minHeldNeed)
                         End If
-                        If idxfreeTroopSlot > 100 Then
-                            idxfreeTroopSlot = 100
+                        If coveragePercent > 100 Then
+                            coveragePercent = 100
                         End If
 
 
                         ' Packs the requesting unit index and the missing type into one input:
                         ' unit 12 and type 345 give 120345. Splitting it by 10000 holds only while
                         ' type IDs stay below 10000.
-                        iii = u * 10000 + stuffNeededInTransaction
+                        iii = u * 10000 + missingType
 
 
-                        If idxfreeTroopSlot >= 66 Then
+                        If coveragePercent >= 66 Then
                             zx = data.UnitObj(sc2UnitNr).X
                             ys = data.UnitObj(sc2UnitNr).Y
                             If zoneMap(zx, ys) > 0 Then
-                                textLevel = Val(DrawMod.TGame.Data.StringListObj(slotZones).GetData(0, zoneMap(zx, ys), 6))
-                                idx = DrawMod.TGame.HandyFunctionsObj.GetLocationByID(textLevel)
+                                shqLocId = Val(DrawMod.TGame.Data.StringListObj(slotZones).GetData(0, zoneMap(zx, ys), 6))
+                                idx = DrawMod.TGame.HandyFunctionsObj.GetLocationByID(shqLocId)
                                 ' A request is sent only if the SHQ stands in a zone with a
                                 ' location and its hex holds fewer than 24 units.
                                 If idx > -1 AndAlso data.MapObj(0).HexObj(zx, ys).UnitCounter < 24 Then
@@ -924,9 +924,9 @@ Partial Public Class Shadow_Strategic_AI
                                     If PrioLevel = 1 Then
                                         DrawMod.TGame.EditObj.UDSAddInput("CHOICE4", iii)
                                     End If
-                                    textThree = DrawMod.TGame.EventRelatedObj.CheckGetEventByLib("SE_Present", 522, 0, 0)
+                                    reinfEvent = DrawMod.TGame.EventRelatedObj.CheckGetEventByLib("SE_Present", 522, 0, 0)
 
-                                    DrawMod.TGame.EventRelatedObj.DoCheckSpecificEvent(textThree, 0, -1, -1, -1, 0, 0, 0, 0, False)
+                                    DrawMod.TGame.EventRelatedObj.DoCheckSpecificEvent(reinfEvent, 0, -1, -1, -1, 0, 0, 0, 0, False)
                                     ' A sent request forces another pass, which rebuilds the SHQ
                                     ' list and takes fresh item copies.
                                     changes1 = True
@@ -965,25 +965,25 @@ Partial Public Class Shadow_Strategic_AI
                             jj = jj
                         End If
                         homeRegime3 = data.UnitObj(p).Historical
-                        variable = False
+                        leaveUnitAlone = False
                         ' With navy active, this loop leaves alone any unit with a naval target,
                         ' any unit whose HQ has one, and any unit on a different island from its
                         ' HQ.
                         If DrawMod.TGame.EventRelatedObj.Helper_NavyEnabled AndAlso homeRegime3 > -1 AndAlso data.UnitObj(p).PreDef = -1 AndAlso data.UnitObj(p).Regime = data.Turn Then
 
                             If data.UnitObj(p).AINavtargetX > -1 Then
-                                variable = True
+                                leaveUnitAlone = True
                             End If
                             If Not data.UnitObj(p).IsHQ AndAlso data.UnitObj(p).HQ > -1 Then
                                 If data.UnitObj(data.UnitObj(p).HQ).AINavtargetX > -1 Then
-                                    variable = True
+                                    leaveUnitAlone = True
                                 ElseIf iMap.Value(data.UnitObj(p).X, data.UnitObj(p).Y) <> iMap.Value(data.UnitObj(data.UnitObj(p).HQ).X, data.UnitObj(data.UnitObj(p).HQ).Y) Then
-                                    variable = True
+                                    leaveUnitAlone = True
                                 End If
                             End If
                         End If
 
-                        If homeRegime3 > -1 AndAlso data.UnitObj(p).PreDef = -1 AndAlso data.UnitObj(p).Regime = data.Turn AndAlso variable = False AndAlso data.HistoricalUnitObj(homeRegime3).Type < 8 Then
+                        If homeRegime3 > -1 AndAlso data.UnitObj(p).PreDef = -1 AndAlso data.UnitObj(p).Regime = data.Turn AndAlso leaveUnitAlone = False AndAlso data.HistoricalUnitObj(homeRegime3).Type < 8 Then
                             ' A TempValue above 999 counts as out of range of this SHQ and one
                             ' below 999 as within range. A hex at exactly 999 passes neither test,
                             ' so a unit there is neither detached nor attached here.
@@ -995,9 +995,9 @@ Partial Public Class Shadow_Strategic_AI
                             If data.UnitObj(p).HQ > -1 Then
 
                                 textHistorical = data.UnitObj(data.UnitObj(p).HQ).Historical
-                                kz = data.UnitObj(p).HQ
+                                unitHq = data.UnitObj(p).HQ
                                 If textHistorical > -1 AndAlso data.HistoricalUnitObj(textHistorical).Type <= 5 Then
-                                    If DrawMod.TGame.EditObj.TempValue(0).Value(data.UnitObj(kz).X, data.UnitObj(kz).Y) > 999 Then
+                                    If DrawMod.TGame.EditObj.TempValue(0).Value(data.UnitObj(unitHq).X, data.UnitObj(unitHq).Y) > 999 Then
                                         If DrawMod.TGame.EditObj.TempValue(0).Value(data.UnitObj(p).X, data.UnitObj(p).Y) < 999 Then
                                             ' Units with a positive variable 11, with an OOB type
                                             ' whose column 4 is positive, or with no OOB type are
@@ -1009,10 +1009,10 @@ Partial Public Class Shadow_Strategic_AI
                                             If data.HistoricalUnitObj(homeRegime3).GiveHisVarValue(11) > 0 Then
                                                 UnitCountry = True
                                             End If
-                                            SC2Count = data.HistoricalUnitObj(homeRegime3).GiveHisVarValue(1)
-                                            If SC2Count > 0 Then
-                                                stockPileSize = Val(data.StringListObj(slotOobTypes).GetData(0, SC2Count, 4))
-                                                If stockPileSize > 0 Then
+                                            subordinateOobType = data.HistoricalUnitObj(homeRegime3).GiveHisVarValue(1)
+                                            If subordinateOobType > 0 Then
+                                                oobColumn4Value = Val(data.StringListObj(slotOobTypes).GetData(0, subordinateOobType, 4))
+                                                If oobColumn4Value > 0 Then
                                                     UnitCountry = True
                                                 End If
                                             Else
@@ -1083,8 +1083,8 @@ Partial Public Class Shadow_Strategic_AI
 
         ' SHQs in use are every listed SHQ plus every type 8 or higher top HQ over an own unit of
         ' type 5 or below. Clone leaves ShqList itself unchanged.
-        SeaList = New SimpleList
-        listToe = ShqList.Clone
+        unusedShqList = New SimpleList
+        usedShqList = ShqList.Clone
         For p = 0 To data.UnitCounter
             If data.UnitObj(p).PreDef = -1 AndAlso data.UnitObj(p).Regime = data.Turn AndAlso data.UnitObj(p).HQ > -1 Then
                 textHistorical = data.UnitObj(p).Historical
@@ -1093,7 +1093,7 @@ Partial Public Class Shadow_Strategic_AI
                     If z > -1 Then
                         textHistorical = data.UnitObj(z).Historical
                         If data.HistoricalUnitObj(textHistorical).Type >= 8 Then
-                            listToe.AddWeight(data.HistoricalUnitObj(textHistorical).ID, 1, 0, 0, 0, 0, 0, True, False, False)
+                            usedShqList.AddWeight(data.HistoricalUnitObj(textHistorical).ID, 1, 0, 0, 0, 0, 0, True, False, False)
                         End If
                     End If
                 End If
@@ -1105,24 +1105,24 @@ Partial Public Class Shadow_Strategic_AI
             If data.UnitObj(p).PreDef = -1 AndAlso data.UnitObj(p).Regime = data.Turn AndAlso data.UnitObj(p).HQ = -1 Then
                 textHistorical = data.UnitObj(p).Historical
                 If textHistorical > -1 AndAlso data.HistoricalUnitObj(textHistorical).Type >= 8 Then
-                    If listToe.FindNr(data.HistoricalUnitObj(textHistorical).ID, -1, -1, -1, -1, -1) = -1 Then
-                        SeaList.AddWeight(data.HistoricalUnitObj(textHistorical).ID, 1, 0, 0, 0, 0, 0, True, False, False)
+                    If usedShqList.FindNr(data.HistoricalUnitObj(textHistorical).ID, -1, -1, -1, -1, -1) = -1 Then
+                        unusedShqList.AddWeight(data.HistoricalUnitObj(textHistorical).ID, 1, 0, 0, 0, 0, 0, True, False, False)
                     End If
                 End If
             End If
         Next
 
-        If SeaList.Counter > -1 Then
-            For p = 0 To SeaList.Counter
-                textHistorical = SeaList.Id(p)
+        If unusedShqList.Counter > -1 Then
+            For p = 0 To unusedShqList.Counter
+                textHistorical = unusedShqList.Id(p)
                 jj = DrawMod.TGame.HandyFunctionsObj.GetHistoricalUnitByID(textHistorical)
                 If jj > -1 Then
-                    unitPresent2 = data.HistoricalUnitObj(jj).GiveHisVarValue(1025005)
+                    usedRound = data.HistoricalUnitObj(jj).GiveHisVarValue(1025005)
                     homeRegime = DrawMod.TGame.HandyFunctionsObj.GetUnitByHistorical(jj)
                     ' An SHQ stamped this round is kept. Otherwise, if it stands on a location
                     ' with an HQ, its items go to that HQ first; if not, they are removed along
                     ' with it.
-                    If homeRegime > -1 And unitPresent2 < data.Round Then
+                    If homeRegime > -1 And usedRound < data.Round Then
                         loc = data.MapObj(0).HexObj(data.UnitObj(homeRegime).X, data.UnitObj(homeRegime).Y).Location
                         ii1 = -1
                         If loc > -1 AndAlso data.LocObj(loc).HQ > -1 Then
