@@ -15,33 +15,33 @@ Partial Public Class Shadow_Strategic_AI
 
         Dim a As Integer
         Dim dipStatus As Integer
-        Dim HumanDataRequired As Boolean
-        Dim shrOw As Boolean
+        Dim fowBackup As Boolean
+        Dim shroudBackup As Boolean
         Dim i As Integer
         Dim TregimeID As Integer
-        Dim zoneID As Integer
+        Dim ownerRegimeID As Integer
         Dim Fname As String
         Dim mapValue(,) As Integer
         Dim TregimeSlotList As New SimpleList
         Dim df As Integer = 0
-        Dim ft As Single
+        Dim savedRuleVar941 As Single
 
         Dim modelName As String
         Dim zaID As Integer
 
         Dim col As Integer
         Dim row As Integer
-        Dim controlID As Integer
+        Dim constrRounds As Integer
         Dim tempString As String
-        Dim TtextKey As String
+        Dim changeText As String
         Dim tregimeKeys As Integer
         Dim version As Integer
-        Dim UHQ As Integer
+        Dim zoneLocIdx As Integer
         Dim NoDataYet As Boolean
         Dim Tstring As String
-        Dim zaTypeID As Integer
+        Dim assetZoneID As Integer
         Dim zaID2 As Integer
-        Dim volleyValue As Integer
+        Dim assetDamage As Integer
         Dim tempValue As Integer
         Dim tradercredit As Integer
         Dim locZoneID As Integer
@@ -50,13 +50,13 @@ Partial Public Class Shadow_Strategic_AI
         Dim casualties As Integer
         Dim totalCas As Integer
 
-        Dim regPairID As Integer
+        Dim aiIntentionValue As Integer
         Dim popHap As Integer
         Dim workerHap As Integer
         Dim popHung As Integer
         Dim workerHung As Integer
         Dim qol As Integer
-        Dim creditStock As Integer
+        Dim assetStatus As Integer
         Dim pop As Integer
         Dim workers As Integer
         Dim freeFolks As Integer
@@ -75,11 +75,11 @@ Partial Public Class Shadow_Strategic_AI
 
         Dim modelTypeID As Integer
         Dim FileTemp As String
-        Dim modelTypeTemp As Integer
+        Dim modelSfType As Integer
 
-        Dim capStr As Integer
+        Dim assetTypeLevel As Integer
 
-        Dim StrataStCount As Integer = -1
+        Dim firstAiSlot As Integer = -1
         Dim modelCap, modelTot As Integer
         Dim textModel As String
         Dim sfTypeID As Integer
@@ -90,7 +90,7 @@ Partial Public Class Shadow_Strategic_AI
 
         Dim zoneProvText As String
         Dim casMobX As Integer
-        Dim casMobY As Integer
+        Dim lastProdPct As Integer
 
 
         'Write one log file for each Round
@@ -110,9 +110,9 @@ Partial Public Class Shadow_Strategic_AI
                 If data.RegimeObj(TregimeID).AI = True Then
                     ' Slots are scanned upward, so the lowest active AI slot becomes the one whose
                     ' turn triggers the log.
-                    If StrataStCount = -1 Then
+                    If firstAiSlot = -1 Then
                         'set STRAT AI to first AI only
-                        StrataStCount = TregimeID
+                        firstAiSlot = TregimeID
                     End If
                     'add this faction(SLOT) to the AI factions list
                     TregimeSlotList.Add(TregimeID, 1)
@@ -123,14 +123,14 @@ Partial Public Class Shadow_Strategic_AI
 
         'select ONLY FIRST TURN of the AI
         If ai.game.EventRelatedObj.Helper_IsDebug() = False Then Exit Sub
-        ' StrataStCount is the slot of the first active AI regime, so this passes once per round.
+        ' firstAiSlot is the slot of the first active AI regime, so this passes once per round.
         ' With no active AI regime it stays -1, and the turn is compared against -1.
-        If data.Turn <> StrataStCount Then Exit Sub
+        If data.Turn <> firstAiSlot Then Exit Sub
 
 
         'SWITCH OFF ALL OPTIONS WHICH PREVENT FULL ANALYSIS (like new Fog of war)
-        HumanDataRequired = data.FOWOn
-        shrOw = data.ShrowdOn
+        fowBackup = data.FOWOn
+        shroudBackup = data.ShrowdOn
         aiBackup = ai.VAR_DEBUG_ON
         ai.VAR_DEBUG_ON = True
 
@@ -150,7 +150,7 @@ Partial Public Class Shadow_Strategic_AI
         Next col
 
         'make the AI detect everything at 100% (or not depending on actual conditions below)
-        ft = data.RuleVar(941)
+        savedRuleVar941 = data.RuleVar(941)
         data.RuleVar(941) = 1
 
         ' Zero-pads the round to four digits so files sort by name: round 7 gives
@@ -184,7 +184,7 @@ Partial Public Class Shadow_Strategic_AI
 
         ' The turn test always holds here, because other turns already left the method. So this
         ' block runs every fifth round: 5, 10, 15 and so on.
-        If data.Round Mod 5 = 0 And data.Turn = StrataStCount Then
+        If data.Round Mod 5 = 0 And data.Turn = firstAiSlot Then
             ReDim objectDataBackup(data.RegimeCounter)
             'back up AI status
             For TregimeID = 0 To data.RegimeCounter
@@ -224,9 +224,9 @@ Partial Public Class Shadow_Strategic_AI
             For a = 0 To data.StringListObj(slotZones).Length
                 ' Column 8 holds the owning regime's id, compared with RegimeObj.id. Units further
                 ' down are matched by slot index instead.
-                zoneID = Val(data.StringListObj(slotZones).Data(a, 8))
+                ownerRegimeID = Val(data.StringListObj(slotZones).Data(a, 8))
                 'search linked zones
-                If zoneID = tregimeKeys Then
+                If ownerRegimeID = tregimeKeys Then
                     locZoneID = Val(data.StringListObj(slotZones).Data(a, 0))
                     pop = pop + Val(data.StringListObj(slotZoneKeys).GetData2(0, locZoneID, 1, "pop", 2))
                     workers = workers + Val(data.StringListObj(slotZoneKeys).GetData2(0, locZoneID, 1, "worker", 2))
@@ -284,15 +284,15 @@ Partial Public Class Shadow_Strategic_AI
             ' Starts at 1, so regime 0 never appears as a relation partner.
             For TregimeID2 = 1 To data.RegimeCounter
                 If Tregime <> TregimeID2 Then
-                    ' regPairID, casualties and Trank only hold the four pair values for the log
+                    ' aiIntentionValue, casualties and Trank only hold the four pair values for the log
                     ' line below.
-                    regPairID = Val(data.StringListObj(slotRegRegKeys).GetData3(0, tregimeKeys, 1, data.RegimeObj(TregimeID2).id, 2, "aiIntention", 3))
+                    aiIntentionValue = Val(data.StringListObj(slotRegRegKeys).GetData3(0, tregimeKeys, 1, data.RegimeObj(TregimeID2).id, 2, "aiIntention", 3))
                     tempValue = Val(data.StringListObj(slotRegRegKeys).GetData3(0, tregimeKeys, 1, data.RegimeObj(TregimeID2).id, 2, "relation", 3))
                     casualties = Val(data.StringListObj(slotRegRegKeys).GetData3(0, tregimeKeys, 1, data.RegimeObj(TregimeID2).id, 2, "dipRel", 3))
                     Trank = Val(data.StringListObj(slotRegRegKeys).GetData3(0, tregimeKeys, 1, data.RegimeObj(TregimeID2).id, 2, "dipPact", 3))
 
                     ' RegimeRel is indexed by slot, while the pair keys above use regime ids.
-                    ai.AddLog("Relation with " + data.RegimeObj(TregimeID2).Name + " = " + tempValue.ToString + ". Intention = " + regPairID.ToString + ". dipRel = " + casualties.ToString + ", dipPact = " + Trank.ToString + ", Peace = " + data.RegimeObj(Tregime).RegimeRel(TregimeID2).ToString)
+                    ai.AddLog("Relation with " + data.RegimeObj(TregimeID2).Name + " = " + tempValue.ToString + ". Intention = " + aiIntentionValue.ToString + ". dipRel = " + casualties.ToString + ", dipPact = " + Trank.ToString + ", Peace = " + data.RegimeObj(Tregime).RegimeRel(TregimeID2).ToString)
                 End If
             Next TregimeID2
 
@@ -309,10 +309,10 @@ Partial Public Class Shadow_Strategic_AI
             ' with no matching rows therefore gets no header at all.
             NoDataYet = False
             For a = 0 To data.StringListObj(slotZones).Length
-                zoneID = Val(data.StringListObj(slotZones).Data(a, 8))
-                UHQ = Val(data.StringListObj(slotZones).Data(a, 6))
+                ownerRegimeID = Val(data.StringListObj(slotZones).Data(a, 8))
+                zoneLocIdx = Val(data.StringListObj(slotZones).Data(a, 6))
                 'search linked zones
-                If zoneID = tregimeKeys Then
+                If ownerRegimeID = tregimeKeys Then
                     If NoDataYet = False Then
                         ai.AddLog(data.RegimeObj(Tregime).Name + " ---------------------------")
                         NoDataYet = True
@@ -322,11 +322,11 @@ Partial Public Class Shadow_Strategic_AI
                     ' Column 6 holds a location ID, not an index. GetLocationByID turns it into an
                     ' index, and -1 means the location is gone. A value of 0 or less keeps "No
                     ' loc".
-                    If UHQ > 0 Then
-                        UHQ = TGame.HandyFunctionsObj.GetLocationByID(UHQ)
-                        If UHQ > -1 Then
+                    If zoneLocIdx > 0 Then
+                        zoneLocIdx = TGame.HandyFunctionsObj.GetLocationByID(zoneLocIdx)
+                        If zoneLocIdx > -1 Then
                             'found its placeholder slot ID !!!
-                            TunitFound = data.LocObj(UHQ).HQ
+                            TunitFound = data.LocObj(zoneLocIdx).HQ
                             ' A location with HQ -1 shows "No Hq".
                             If TunitFound > -1 Then shqDisp = data.UnitObj(TunitFound).Name Else shqDisp = "No Hq"
                         Else
@@ -364,9 +364,9 @@ Partial Public Class Shadow_Strategic_AI
 
             NoDataYet = False
             For a = 0 To data.StringListObj(slotZones).Length
-                zoneID = Val(data.StringListObj(slotZones).Data(a, 8))
+                ownerRegimeID = Val(data.StringListObj(slotZones).Data(a, 8))
                 'search linked zones
-                If zoneID = tregimeKeys Then
+                If ownerRegimeID = tregimeKeys Then
                     If NoDataYet = False Then
                         ai.AddLog(data.RegimeObj(Tregime).Name + " ---------------------------")
                         NoDataYet = True
@@ -376,29 +376,29 @@ Partial Public Class Shadow_Strategic_AI
                     ai.AddLog("-------- Zone #" + zaID.ToString + ", " + zoneProvText + " -------")
 
                     For ii = 0 To data.StringListObj(slotAssets).Length
-                        zaTypeID = Val(data.StringListObj(slotAssets).Data(ii, 0))
+                        assetZoneID = Val(data.StringListObj(slotAssets).Data(ii, 0))
                         ' Asset rows are tied to a zone by column 0 matching the zone ID from
                         ' column 0 of the zones list.
-                        If zaTypeID = zaID Then
+                        If assetZoneID = zaID Then
                             zaID2 = Val(data.StringListObj(slotAssets).Data(ii, 1))
-                            capStr = Val(data.StringListObj(slotAssetTypes).GetData(0, zaID2, 2))
+                            assetTypeLevel = Val(data.StringListObj(slotAssetTypes).GetData(0, zaID2, 2))
 
-                            creditStock = Val(data.StringListObj(slotAssets).Data(ii, 5))
-                            volleyValue = Val(data.StringListObj(slotAssets).Data(ii, 6))
-                            casMobY = Val(data.StringListObj(slotAssets).Data(ii, 11))
-                            controlID = Val(data.StringListObj(slotAssets).Data(ii, 7))
+                            assetStatus = Val(data.StringListObj(slotAssets).Data(ii, 5))
+                            assetDamage = Val(data.StringListObj(slotAssets).Data(ii, 6))
+                            lastProdPct = Val(data.StringListObj(slotAssets).Data(ii, 11))
+                            constrRounds = Val(data.StringListObj(slotAssets).Data(ii, 7))
 
                             Tstring = data.StringListObj(slotAssetTypes).GetData(0, zaID2, 1)
 
                             ' Example output: "CONSTR ROUNDS 3 : Mine [lvl2]  CLOSED, last PROD% =
                             ' 80%, dam: 5". A credit stock of -1 adds MOTBALLED and -2 adds
                             ' CLOSED. A stock of 0 or more adds neither.
-                            modelName = Tstring + " [lvl" + capStr.ToString + "] "
-                            If controlID > 0 Then modelName = "CONSTR ROUNDS " + controlID.ToString + " : " + modelName
-                            If creditStock = -1 Then modelName = modelName + " MOTBALLED"
-                            If creditStock = -2 Then modelName = modelName + " CLOSED"
-                            modelName = modelName + ", last PROD% = " + casMobY.ToString + "%"
-                            If volleyValue > 0 Then modelName = modelName + ", dam: " + volleyValue.ToString
+                            modelName = Tstring + " [lvl" + assetTypeLevel.ToString + "] "
+                            If constrRounds > 0 Then modelName = "CONSTR ROUNDS " + constrRounds.ToString + " : " + modelName
+                            If assetStatus = -1 Then modelName = modelName + " MOTBALLED"
+                            If assetStatus = -2 Then modelName = modelName + " CLOSED"
+                            modelName = modelName + ", last PROD% = " + lastProdPct.ToString + "%"
+                            If assetDamage > 0 Then modelName = modelName + ", dam: " + assetDamage.ToString
                             ai.AddLog(modelName)
                         End If
                     Next ii
@@ -412,7 +412,7 @@ Partial Public Class Shadow_Strategic_AI
         ai.AddLog("--------------------------------- ZONE KEYS : FREEFOLK ----------------------------------------------------------")
         ' Lists every zone row whatever its owner, so it is not grouped by regime.
         For a = 0 To data.StringListObj(slotZones).Length
-            zoneID = Val(data.StringListObj(slotZones).Data(a, 8))
+            ownerRegimeID = Val(data.StringListObj(slotZones).Data(a, 8))
             locZoneID = Val(data.StringListObj(slotZones).Data(a, 0))
             zoneProvText = data.StringListObj(slotZones).Data(a, 7)
             casMobX = Val(data.StringListObj(slotZoneKeys).GetData2(0, locZoneID, 1, "freeFolk", 2))
@@ -433,9 +433,9 @@ Partial Public Class Shadow_Strategic_AI
                 NoDataYet = False
                 'zones
                 For a = 0 To data.StringListObj(slotZones).Length
-                    zoneID = Val(data.StringListObj(slotZones).Data(a, 8))
+                    ownerRegimeID = Val(data.StringListObj(slotZones).Data(a, 8))
 
-                    If (p = 1 And zoneID = tregimeKeys) Or (p = 2 And zoneID <> tregimeKeys) Then
+                    If (p = 1 And ownerRegimeID = tregimeKeys) Or (p = 2 And ownerRegimeID <> tregimeKeys) Then
                         If NoDataYet = False Then
                             ai.AddLog(data.RegimeObj(Tregime).Name + " ---------------------------")
                             NoDataYet = True
@@ -493,10 +493,10 @@ Partial Public Class Shadow_Strategic_AI
                     ' The model row stores an SF type ID, which is turned into an index before
                     ' SFTypeObj is read. Only an index of 0 or above is used to look up the
                     ' reinforcement name; below 0 prints "?".
-                    modelTypeTemp = TGame.HandyFunctionsObj.GetSFTypeByID(sfTypeID)
-                    zaID2 = TGame.EventRelatedObj.Checksftypeinarea(-1, -1, modelTypeTemp, Tregime)
-                    If modelTypeTemp > -1 Then
-                        ai.AddLog("Model #" + locZoneID.ToString + ", " + textModel + " (" + tempString + "). Version = " + version.ToString + ". Res = " + modelCap.ToString + "/" + modelTot.ToString + ". ReinfTyp = " + TGame.Data.ReinfName(TGame.Data.SFTypeObj(modelTypeTemp).ReinforcementType) + "  Qty = " + zaID2.ToString)
+                    modelSfType = TGame.HandyFunctionsObj.GetSFTypeByID(sfTypeID)
+                    zaID2 = TGame.EventRelatedObj.Checksftypeinarea(-1, -1, modelSfType, Tregime)
+                    If modelSfType > -1 Then
+                        ai.AddLog("Model #" + locZoneID.ToString + ", " + textModel + " (" + tempString + "). Version = " + version.ToString + ". Res = " + modelCap.ToString + "/" + modelTot.ToString + ". ReinfTyp = " + TGame.Data.ReinfName(TGame.Data.SFTypeObj(modelSfType).ReinforcementType) + "  Qty = " + zaID2.ToString)
                     Else
                         ai.AddLog("Model #" + locZoneID.ToString + ", " + textModel + " (" + tempString + "). Version = " + version.ToString + ". Res = " + modelCap.ToString + "/" + modelTot.ToString + ". ReinfTyp = ?  Qty = " + zaID2.ToString)
                     End If
@@ -648,19 +648,19 @@ Partial Public Class Shadow_Strategic_AI
                             ' Items with a weight of 0 or less are not listed.
                             If popHung > 0 Then
                                 tempString = data.StringListObj(slotItemType).GetData(0, locZoneID, 1)
-                                TtextKey = ""
+                                changeText = ""
                                 ' The change is shown only from round 2 onward and only for the
                                 ' first active AI regime. Example: 120 held against 100 stored
                                 ' gives "(+20)", and 85 against 100 gives "(-15)". No change gives
                                 ' "(0)" because only positive values get a plus sign.
-                                If data.Round > 1 And Tregime = StrataStCount Then
+                                If data.Round > 1 And Tregime = firstAiSlot Then
                                     workerHung = Val(data.StringListObj(strListID).GetData2(0, data.HistoricalUnitObj(data.UnitObj(B).Historical).ID, 2, locZoneID, 3))
                                     workerHung = popHung - workerHung
-                                    If workerHung > 0 Then TtextKey = "+" + workerHung.ToString Else TtextKey = "" + workerHung.ToString
-                                    TtextKey = " (" + TtextKey + ")"
+                                    If workerHung > 0 Then changeText = "+" + workerHung.ToString Else changeText = "" + workerHung.ToString
+                                    changeText = " (" + changeText + ")"
                                 End If
 
-                                ai.AddLog(popHung.ToString + " " + tempString + TtextKey)
+                                ai.AddLog(popHung.ToString + " " + tempString + changeText)
                             End If
                         Next a
 
@@ -674,10 +674,10 @@ Partial Public Class Shadow_Strategic_AI
         ' The file is written before any of the lifted settings are restored.
         ai.WriteLog(Fname)
 
-        data.RuleVar(941) = ft
+        data.RuleVar(941) = savedRuleVar941
 
-        data.FOWOn = HumanDataRequired
-        data.ShrowdOn = shrOw
+        data.FOWOn = fowBackup
+        data.ShrowdOn = shroudBackup
         ai.VAR_DEBUG_ON = aiBackup
 
 
