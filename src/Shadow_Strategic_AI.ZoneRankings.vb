@@ -10,9 +10,9 @@ Partial Public Class Shadow_Strategic_AI
         Dim TmpSL As SimpleList ' result SimpleList
         Dim zoneWidth As Integer
         Dim zoneHeight As Integer
-        Dim zonePop As Integer
-        Dim zoneVegetationKey As Integer
-        Dim zoneClimateKey As Integer
+        Dim hexZone As Integer
+        Dim zonesKey As Integer
+        Dim vegetationKey As Integer
         Dim markerWidth As Integer
         Dim markerHeight As Integer
         Dim vegetationType As Integer
@@ -34,17 +34,17 @@ Partial Public Class Shadow_Strategic_AI
 
         zoneWidth = data.MapObj(0).MapWidth
         zoneHeight = data.MapObj(0).MapHeight
-        zoneVegetationKey = data.FindLibVar("Zones", "SE_Data")
-        zoneClimateKey = data.FindLibVar("Vegetation", "SE_Data")
+        zonesKey = data.FindLibVar("Zones", "SE_Data")
+        vegetationKey = data.FindLibVar("Vegetation", "SE_Data")
         ' Both bounds are inclusive, so the scan covers MapWidth+1 by MapHeight+1 hexes.
         For markerWidth = 0 To zoneWidth
             For markerHeight = 0 To zoneHeight
                 ' The hex's Zones value serves as the list Id. Hexes with 0 or less are skipped.
-                zonePop = data.MapObj(0).HexObj(markerWidth, markerHeight).GetHexLibVarValue(zoneVegetationKey)
-                If zonePop > 0 Then
+                hexZone = data.MapObj(0).HexObj(markerWidth, markerHeight).GetHexLibVarValue(zonesKey)
+                If hexZone > 0 Then
                     ' Vegetation 4..8 maps to 100..300, and every other value keeps the base of
                     ' 10.
-                    vegetationType = data.MapObj(0).HexObj(markerWidth, markerHeight).GetHexLibVarValue(zoneClimateKey)
+                    vegetationType = data.MapObj(0).HexObj(markerWidth, markerHeight).GetHexLibVarValue(vegetationKey)
 
                     valueTmp = 10
                     If vegetationType = 4 Then
@@ -109,10 +109,10 @@ Partial Public Class Shadow_Strategic_AI
                         End If
                     End If
 
-                    ii = TmpSL.FindNr(zonePop, -1, -1, -1, -1, -1)
+                    ii = TmpSL.FindNr(hexZone, -1, -1, -1, -1, -1)
                     If ii = -1 Then
                         ' Weight accumulates the score and Data1 counts the hexes per zone.
-                        TmpSL.Add(zonePop, valueTmp, 1, 0, 0, 0, 0, True, False)
+                        TmpSL.Add(hexZone, valueTmp, 1, 0, 0, 0, 0, True, False)
                     Else
                         TmpSL.Weight(ii) += valueTmp
                         TmpSL.Data1(ii) += 1
@@ -219,14 +219,14 @@ Partial Public Class Shadow_Strategic_AI
     End Function
 
     Public Function GetZoneMineRankingList(ByVal subSubType As Integer, ByVal allowScavenge As Boolean) As SimpleList
-        Dim is_office As Integer
-        Dim is_popCenter As Integer
-        Dim getPercentOfTryingToDo As Integer
+        Dim assetTypeCol4 As Integer
+        Dim assetTypeCol7 As Integer
+        Dim assetMiningType As Integer
         Dim TmpSL As SimpleList ' result SimpleList
         Dim zoneWidth As Integer
         Dim zoneHeight As Integer
-        Dim zonePop As Integer
-        Dim zoneVegetationKey As Integer
+        Dim hexZoneNr As Integer
+        Dim zonesLibKey As Integer
         Dim zoneMiningTypeKey As Integer
         Dim zoneMiningEaseKey As Integer
         Dim zoneMiningReserveKey As Integer
@@ -258,14 +258,14 @@ Partial Public Class Shadow_Strategic_AI
 
         zoneWidth = data.MapObj(0).MapWidth
         zoneHeight = data.MapObj(0).MapHeight
-        zoneVegetationKey = data.FindLibVar("Zones", "SE_Data")
+        zonesLibKey = data.FindLibVar("Zones", "SE_Data")
         zoneMiningTypeKey = data.FindLibVar("MiningType", "SE_Data")
         zoneMiningEaseKey = data.FindLibVar("MiningEase", "SE_Data")
         zoneMiningReserveKey = data.FindLibVar("MiningReserve", "SE_Data")
         zoneMiningZScavengeKey = data.FindLibVar("Scavenge", "SE_Data")
         For markerWidth = 0 To zoneWidth
             For markerHeight = 0 To zoneHeight
-                zonePop = data.MapObj(0).HexObj(markerWidth, markerHeight).GetHexLibVarValue(zoneVegetationKey)
+                hexZoneNr = data.MapObj(0).HexObj(markerWidth, markerHeight).GetHexLibVarValue(zonesLibKey)
                 zoneMiningType = data.MapObj(0).HexObj(markerWidth, markerHeight).GetHexLibVarValue(zoneMiningTypeKey)
                 zoneMiningEase = data.MapObj(0).HexObj(markerWidth, markerHeight).GetHexLibVarValue(zoneMiningEaseKey)
                 zoneMiningReserve = data.MapObj(0).HexObj(markerWidth, markerHeight).GetHexLibVarValue(zoneMiningReserveKey)
@@ -278,9 +278,9 @@ Partial Public Class Shadow_Strategic_AI
                     ' Ease 5 with reserve 20000 gives 50, stored as 500 weight.
                     valueTmp = (((((100 * zoneMiningEase) / 10) * System.Math.Min(10000, zoneMiningReserve)) / 10000))
                     If valueTmp > 0 Then
-                        ii = TmpSL.FindNr(zonePop, -1, -1, -1, -1, -1)
+                        ii = TmpSL.FindNr(hexZoneNr, -1, -1, -1, -1, -1)
                         If ii = -1 Then
-                            TmpSL.Add(zonePop, (valueTmp * 10), 10, 0, 0, 0, 0, True, False)
+                            TmpSL.Add(hexZoneNr, (valueTmp * 10), 10, 0, 0, 0, 0, True, False)
                         Else
                             TmpSL.Weight(ii) += (valueTmp * 10)
                             TmpSL.Data1(ii) += 10
@@ -292,9 +292,9 @@ Partial Public Class Shadow_Strategic_AI
                     ' gives 5, far below a mining hit.
                     valueTmp = ((10 * System.Math.Min(5000, zoneMiningZScavenge)) / 5000)
                     If valueTmp > 0 Then
-                        ii = TmpSL.FindNr(zonePop, -1, -1, -1, -1, -1)
+                        ii = TmpSL.FindNr(hexZoneNr, -1, -1, -1, -1, -1)
                         If ii = -1 Then
-                            TmpSL.Add(zonePop, (valueTmp), 10, 0, 0, 0, 0, True, False)
+                            TmpSL.Add(hexZoneNr, (valueTmp), 10, 0, 0, 0, 0, True, False)
                         Else
                             TmpSL.Weight(ii) += (valueTmp)
                             TmpSL.Data1(ii) += 10
@@ -309,9 +309,9 @@ Partial Public Class Shadow_Strategic_AI
                     If islandTile > 0 Then
                         valueTmp = (((((100 * islandTile) / 10))))
                         If valueTmp > 0 Then
-                            ii = TmpSL.FindNr(zonePop, -1, -1, -1, -1, -1)
+                            ii = TmpSL.FindNr(hexZoneNr, -1, -1, -1, -1, -1)
                             If ii = -1 Then
-                                TmpSL.Add(zonePop, (valueTmp * 10), 10, 0, 0, 0, 0, True, False)
+                                TmpSL.Add(hexZoneNr, (valueTmp * 10), 10, 0, 0, 0, 0, True, False)
                             Else
                                 TmpSL.Weight(ii) += (valueTmp * 10)
                                 TmpSL.Data1(ii) += 10
@@ -327,13 +327,13 @@ Partial Public Class Shadow_Strategic_AI
         For i = 0 To data.StringListObj(slotAssets).Length Step 1
             markerWidth = Val(data.StringListObj(slotAssets).Data(i, 0))
             markerHeight = Val(data.StringListObj(slotAssets).Data(i, 1))
-            is_office = Val(data.StringListObj(slotAssetTypes).GetData(0, markerHeight, 4))
-            is_popCenter = Val(data.StringListObj(slotAssetTypes).GetData(0, markerHeight, 7))
-            getPercentOfTryingToDo = Val(data.StringListObj(slotAssetTypes).GetData(0, markerHeight, 9))
+            assetTypeCol4 = Val(data.StringListObj(slotAssetTypes).GetData(0, markerHeight, 4))
+            assetTypeCol7 = Val(data.StringListObj(slotAssetTypes).GetData(0, markerHeight, 7))
+            assetMiningType = Val(data.StringListObj(slotAssetTypes).GetData(0, markerHeight, 9))
             ' Only asset types whose column 4 or 7 equals 2 and whose column 9 matches subSubType
             ' add the flat 300.
-            If is_office = 2 Or is_popCenter = 2 Then
-                If getPercentOfTryingToDo = subSubType Then
+            If assetTypeCol4 = 2 Or assetTypeCol7 = 2 Then
+                If assetMiningType = subSubType Then
                     TmpSL.AddWeight(markerWidth, 300, 0, 0, 0, 0, 0, True, False, False)
                 End If
             End If
@@ -364,25 +364,25 @@ Partial Public Class Shadow_Strategic_AI
         Dim workingSomevar As SimpleList
         Dim zoneNeighbours As SimpleList
 
-        Dim zone As Integer
-        Dim markerWidth As Integer
-        Dim vegetationType As Integer
+        Dim lastZoneRow As Integer
+        Dim zoneNumber As Integer
+        Dim zoneKind As Integer
         Dim zonePop As Integer
         Dim zoneWorker As Integer
         Dim neighbourPop As Integer
         Dim popSum As Integer
         Dim zonePopTotal As Integer
 
-        zone = data.StringListObj(slotZones).Length
-        For i = 0 To zone Step 1
-            markerWidth = Val(data.StringListObj(slotZones).Data(i, 0))
-            vegetationType = Val(data.StringListObj(slotZones).Data(i, 1))
+        lastZoneRow = data.StringListObj(slotZones).Length
+        For i = 0 To lastZoneRow Step 1
+            zoneNumber = Val(data.StringListObj(slotZones).Data(i, 0))
+            zoneKind = Val(data.StringListObj(slotZones).Data(i, 1))
             ' Only rows whose column 1 is 1 enter the list. Their weight is pop plus worker.
-            If vegetationType = 1 Then
-                zonePop = Val(data.StringListObj(slotZoneKeys).GetData2(0, markerWidth, 1, "pop", 2))
-                zoneWorker = Val(data.StringListObj(slotZoneKeys).GetData2(0, markerWidth, 1, "worker", 2))
+            If zoneKind = 1 Then
+                zonePop = Val(data.StringListObj(slotZoneKeys).GetData2(0, zoneNumber, 1, "pop", 2))
+                zoneWorker = Val(data.StringListObj(slotZoneKeys).GetData2(0, zoneNumber, 1, "worker", 2))
                 zonePopTotal = zonePop + zoneWorker
-                somevar.Add(markerWidth, zonePopTotal, 0, 0, 0, 0, 0, True, False)
+                somevar.Add(zoneNumber, zonePopTotal, 0, 0, 0, 0, 0, True, False)
             End If
         Next
 
@@ -400,11 +400,11 @@ Partial Public Class Shadow_Strategic_AI
                     popSum = fuzzyPopStepI * fuzzyPopStepI
 
                     For Autoi3 = 0 To zoneNeighbours.Counter Step 1
-                        markerWidth = Val(data.StringListObj(slotZones).Data(zoneNeighbours.Id(Autoi3), 0))
+                        zoneNumber = Val(data.StringListObj(slotZones).Data(zoneNeighbours.Id(Autoi3), 0))
                         ' Neighbour totals are always read fresh from the zone key table. Only a
                         ' zone's own weight carries the smoothing from earlier steps.
-                        neighbourPop = Val(data.StringListObj(slotZoneKeys).GetData2(0, markerWidth, 1, "pop", 2))
-                        zoneWorker = Val(data.StringListObj(slotZoneKeys).GetData2(0, markerWidth, 1, "worker", 2))
+                        neighbourPop = Val(data.StringListObj(slotZoneKeys).GetData2(0, zoneNumber, 1, "pop", 2))
+                        zoneWorker = Val(data.StringListObj(slotZoneKeys).GetData2(0, zoneNumber, 1, "worker", 2))
                         zonePopTotal = neighbourPop + zoneWorker
                         zonePop += zonePopTotal
                         popSum += 1
