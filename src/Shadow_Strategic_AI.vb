@@ -63,7 +63,7 @@ Partial Public Class Shadow_Strategic_AI
         data.RuleVar(995) = 0
         data.RuleVar(993) = 0
 
-        Dim i, j, k, c1, r1, cps, accuracy, slotHeader, victoryScore As Integer
+        Dim i, j, k, cityZoneID, zoneOwner, cityLoc, cityVpValue, cityLevel, victoryScore As Integer
         Dim c As Coordinate
         Dim oldRuleVar941 As Single
         Dim oldDebugOn As Boolean
@@ -269,21 +269,21 @@ Partial Public Class Shadow_Strategic_AI
             ' Column 0 is the zone id, 8 its owner and 6 a location id. Location 0 or an id not
             ' found skips the row.
             For k = 0 To data.StringListObj(slotZones).Length
-                c1 = CInt(Val(data.StringListObj(slotZones).Data(k, 0)))
-                r1 = CInt(Val(data.StringListObj(slotZones).Data(k, 8)))
-                cps = CInt(Val(data.StringListObj(slotZones).Data(k, 6)))
-                accuracy = 0
-                If r1 = RegimeId Then
-                    If cps > 0 Then
-                        cps = DrawMod.TGame.HandyFunctionsObj.GetLocationByID(cps)
-                        If cps > -1 Then
-                            slotHeader = CInt(Val(data.StringListObj(slotZoneKeys).GetData2(0, c1, 1, "city", 2)))
+                cityZoneID = CInt(Val(data.StringListObj(slotZones).Data(k, 0)))
+                zoneOwner = CInt(Val(data.StringListObj(slotZones).Data(k, 8)))
+                cityLoc = CInt(Val(data.StringListObj(slotZones).Data(k, 6)))
+                cityVpValue = 0
+                If zoneOwner = RegimeId Then
+                    If cityLoc > 0 Then
+                        cityLoc = DrawMod.TGame.HandyFunctionsObj.GetLocationByID(cityLoc)
+                        If cityLoc > -1 Then
+                            cityLevel = CInt(Val(data.StringListObj(slotZoneKeys).GetData2(0, cityZoneID, 1, "city", 2)))
                             ' Own city: (10 + 3 x header) x 2 is added to the AI value of the city
                             ' hex, and a quarter of it to the hex VP. Header 1 gives 26, and
                             ' CInt(6.5) rounds to the even 6.
-                            accuracy = 10 + (slotHeader * 3)
+                            cityVpValue = 10 + (cityLevel * 3)
                             For j = 1 To 6
-                                c = DrawMod.TGame.HandyFunctionsObj.HexNeighbour(data.LocObj(cps).X, data.LocObj(cps).Y, 0, j)
+                                c = DrawMod.TGame.HandyFunctionsObj.HexNeighbour(data.LocObj(cityLoc).X, data.LocObj(cityLoc).Y, 0, j)
                                 If c.onmap Then
                                     ' Neighbours are set to 2 in the AI matrix but added to in the
                                     ' map VP.
@@ -291,20 +291,20 @@ Partial Public Class Shadow_Strategic_AI
                                     data.MapObj(0).HexObj(c.x, c.y).VP = data.MapObj(0).HexObj(c.x, c.y).VP + 2
                                 End If
                             Next j
-                            accuracy = accuracy * 2
-                            data.RegimeObj(data.Turn).AIVP(0).Value(data.LocObj(cps).X, data.LocObj(cps).Y) = data.RegimeObj(data.Turn).AIVP(0).Value(data.LocObj(cps).X, data.LocObj(cps).Y) + accuracy
-                            data.MapObj(0).HexObj(data.LocObj(cps).X, data.LocObj(cps).Y).VP = data.MapObj(0).HexObj(data.LocObj(cps).X, data.LocObj(cps).Y).VP + CInt(accuracy / 4)
+                            cityVpValue = cityVpValue * 2
+                            data.RegimeObj(data.Turn).AIVP(0).Value(data.LocObj(cityLoc).X, data.LocObj(cityLoc).Y) = data.RegimeObj(data.Turn).AIVP(0).Value(data.LocObj(cityLoc).X, data.LocObj(cityLoc).Y) + cityVpValue
+                            data.MapObj(0).HexObj(data.LocObj(cityLoc).X, data.LocObj(cityLoc).Y).VP = data.MapObj(0).HexObj(data.LocObj(cityLoc).X, data.LocObj(cityLoc).Y).VP + CInt(cityVpValue / 4)
                         End If
                     End If
                 Else
-                    If cps > 0 Then
-                        cps = DrawMod.TGame.HandyFunctionsObj.GetLocationByID(cps)
-                        If cps > -1 Then
-                            slotHeader = CInt(Val(data.StringListObj(slotZoneKeys).GetData2(0, c1, 1, "city", 2)))
-                            accuracy = 5 + (slotHeader * 2)
+                    If cityLoc > 0 Then
+                        cityLoc = DrawMod.TGame.HandyFunctionsObj.GetLocationByID(cityLoc)
+                        If cityLoc > -1 Then
+                            cityLevel = CInt(Val(data.StringListObj(slotZoneKeys).GetData2(0, cityZoneID, 1, "city", 2)))
+                            cityVpValue = 5 + (cityLevel * 2)
                             ' For other regimes' cities the value is assigned, not added. Header 2
                             ' gives 9, and map VP is left alone.
-                            data.RegimeObj(data.Turn).AIVP(0).Value(data.LocObj(cps).X, data.LocObj(cps).Y) = accuracy
+                            data.RegimeObj(data.Turn).AIVP(0).Value(data.LocObj(cityLoc).X, data.LocObj(cityLoc).Y) = cityVpValue
                         End If
                     End If
                 End If
@@ -421,14 +421,14 @@ Partial Public Class Shadow_Strategic_AI
 
     Public Sub InitializeAir2(ByRef ecoAi As Shadow_Economic_AI)
         Dim rnd1 As System.Random
-        Dim xloop, yloop, c1, r1, x1, y1, cps, airdef, targetqty As Integer
+        Dim xloop, yloop, c1, r1, x1, y1, aiDifficulty, airdef, targetqty As Integer
         Dim loopAirs As Integer
         Dim losmod As Integer
         Dim airmatrix As AIMatrix
         Dim slot, j1, k1, range, x2, y2, qty As Integer
 
         Const sub_name As String = "8602b_AI_InitializeAir2"
-        cps = CInt(Val(data.StringListObj(slotGameKeys).GetData(0, 42, 2))) 'get difficulty ai from mod
+        aiDifficulty = CInt(Val(data.StringListObj(slotGameKeys).GetData(0, 42, 2))) 'get difficulty ai from mod
 
         ai.ClearLog()
 
@@ -440,7 +440,7 @@ Partial Public Class Shadow_Strategic_AI
         Dim a1Production As Integer = ecoAi.itemProduction(1)
         Dim a1Need As Integer = ecoAi.itemNeed(1)
         Dim a1Reserve As Integer = CInt(data.UnitObj(shqUnitNr).items.list.FindWeight(1, -1, -1, -1, -1, -1) / 2)
-        Dim aErf As Single = 1
+        Dim reserveRatio As Single = 1
 
         ' Skipped when need is 0, which also keeps the division below from running with a zero
         ' divisor.
@@ -455,10 +455,10 @@ Partial Public Class Shadow_Strategic_AI
             ' Reserve is half the item 1 weight held by the SHQ. Example: reserve 300 and need 600
             ' give 0.5, so a share of 40 drops to 20. A ratio of 1 or more leaves the share
             ' unchanged.
-            aErf = a1Reserve / a1Need
-            If aErf < 1 Then
-                Air_Aircraft_AsPercentage_Of_Land *= aErf
-                ai.AddLog("Oil Shortage Modifier due to SHQ reserves vs Need = " & aErf.ToString())
+            reserveRatio = a1Reserve / a1Need
+            If reserveRatio < 1 Then
+                Air_Aircraft_AsPercentage_Of_Land *= reserveRatio
+                ai.AddLog("Oil Shortage Modifier due to SHQ reserves vs Need = " & reserveRatio.ToString())
                 ai.AddLog("Adjusted Air_Aircraft_Of_Land% = " & Air_Aircraft_AsPercentage_Of_Land.ToString())
             End If
         End If
@@ -499,7 +499,7 @@ Partial Public Class Shadow_Strategic_AI
                                 ' The threshold is -2 x difficulty plus a draw from -50 to 49. At
                                 ' difficulty 20 it ranges from -90 to 9. Higher difficulty lowers
                                 ' it, so more enemy units pass the recon test.
-                                losmod = cps * -2 + rnd1.Next(0, 100) - 50
+                                losmod = aiDifficulty * -2 + rnd1.Next(0, 100) - 50
                                 If data.MapObj(0).HexObj(x1, y1).ReconPts(data.Turn) > losmod Then
                                     ' The square scan is clipped to a hex radius by the Distance
                                     ' test. Rows beyond the map are dropped, while columns wrap,
@@ -566,7 +566,7 @@ Partial Public Class Shadow_Strategic_AI
                                 ' the regime does not see. The random draw below is also made for
                                 ' every air subformation.
                                 qty += data.SFObj(slot).Qty
-                                losmod = cps * -2 + rnd1.Next(0, 100) - 50
+                                losmod = aiDifficulty * -2 + rnd1.Next(0, 100) - 50
                                 If data.MapObj(0).HexObj(x1, y1).ReconPts(data.Turn) > losmod Then
                                     For xloop = x1 - range To x1 + range
                                         For yloop = y1 - range To y1 + range
@@ -610,7 +610,7 @@ Partial Public Class Shadow_Strategic_AI
                             If data.SFTypeObj(j1).Theater = 2 Then
                                 x1 = data.UnitObj(loopAirs).X
                                 y1 = data.UnitObj(loopAirs).Y
-                                losmod = cps * -2 + rnd1.Next(0, 100) - 50
+                                losmod = aiDifficulty * -2 + rnd1.Next(0, 100) - 50
                                 If data.MapObj(0).HexObj(x1, y1).ReconPts(data.Turn) > losmod Then
                                     ' Power points are not used here, unlike the flak value. Each
                                     ' visible air subformation adds once, at its unit hex only.
