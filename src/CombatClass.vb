@@ -214,7 +214,7 @@ Public Class CombatClass
             Note("Startup", s9, a)
             Dim early As Integer = If(CombatRound = 1, 50, If(CombatRound = 2, 25, 0))
             Dim attval As Single = CSng(att.AttackPower(def.UnitGroup) * IList(a).IRdn / 100 * (100 - early * penalty / 100) / 100)
-            ' A value of 0 would make the rules' percentage logs divide by 0, so the mods stop there.
+            ' A value of 0 has nothing left to modify, so the mods stop there.
             For modNr As Integer = 1 To CustomCalls.NumberOfMods()
                 If attval <= 0 Then Exit For
                 s9 = "" : attval = CustomCalls.IndividualCombatCall_AttValModder(modNr, Me, game, a, d, isCounterAttack, attval, s9) : Note(CustomCalls.GetModName(modNr), s9, a)

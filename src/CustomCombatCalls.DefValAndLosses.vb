@@ -75,9 +75,9 @@ Partial Public Class CustomCombatCalls
         If hist1 > -1 Then ownHistorical = game.Data.HistoricalUnitObj(hist1).ID
         Dim FOturn As Boolean = False
 
-        Dim defHisObj As HistoricalClass = game.Data.HistoricalUnitObj(hist1)
+        Dim defHisObj As HistoricalClass = If(hist1 > -1, game.Data.HistoricalUnitObj(hist1), Nothing)
 
-        If defHisObj.GiveHisVarValue(11) > 0 Then FOturn = True
+        If defHisObj IsNot Nothing AndAlso defHisObj.GiveHisVarValue(11) > 0 Then FOturn = True
         If CInt(Val(game.Data.StringListObj(slotRegimes).GetData(0, defRegimeId, 1))) > 1 Then FOturn = True
         regime = CInt(Val(game.Data.StringListObj(slotRegimes).GetData(0, defRegimeId, 1)))
 
@@ -317,7 +317,7 @@ Partial Public Class CustomCombatCalls
                 End If
             End If
             ' Percentage change for the log: 200 raised to 260 logs 30.
-            localPTS = CInt(((defval - origVal) * 100) / origVal)
+            If origVal > 0 Then localPTS = CInt(((defval - origVal) * 100) / origVal) Else localPTS = 0
 
             If origVal > 0 And modifier > 0 Then
                 ' The entry is looked up by character and skill number so repeated bonuses add to
@@ -346,7 +346,7 @@ Partial Public Class CustomCombatCalls
                 modifier = 18
             End If
 
-            localPTS = CInt(((defval - origVal) * 100) / origVal)
+            If origVal > 0 Then localPTS = CInt(((defval - origVal) * 100) / origVal) Else localPTS = 0
             If origVal > 0 And modifier > 0 Then
                 bonusEntry = logLeaderBonusDef.FindNr(commandoChar, -1, modifier, -1, -1, -1)
                 If bonusEntry <= -1 Then
@@ -447,7 +447,7 @@ Partial Public Class CustomCombatCalls
                     If DrawMod.RandyNumber.Next(0, 1000) < 500 Then defval = 0
                 End If
 
-                localPTS = CInt(((defval - origVal) * 100) / origVal)
+                If origVal > 0 Then localPTS = CInt(((defval - origVal) * 100) / origVal) Else localPTS = 0
                 bonusEntry = otherBonusDef.FindNr(cc.IList(defnr).IAttacker, -1, 1, -1, -1, -1)
                 If bonusEntry <= -1 Then
                     otherBonusDef.AddWeight(cc.IList(defnr).IAttacker, localPTS, 1, 1, 0, 0, 0, False, False, False)

@@ -30,7 +30,7 @@ Partial Public Class CustomCombatCalls
             ' With unr = -1 there is no unit chain, and only the hex loss check can act.
             hisid = game.Data.UnitObj(unr).Historical
             regid = game.Data.RegimeObj(game.Data.UnitObj(unr).Regime).id
-            his_personID = game.Data.HistoricalUnitObj(hisid).ID
+            If hisid > -1 Then his_personID = game.Data.HistoricalUnitObj(hisid).ID
         End If
 
         hqPersonID = -1
@@ -523,7 +523,7 @@ Partial Public Class CustomCombatCalls
             ' -1), so they cannot retreat.
             If cc.UList(ut).Uattacker = 0 Then 'only the defenders
                 defHistorical = game.Data.UnitObj(x).Historical
-                If game.Data.HistoricalUnitObj(defHistorical).Type >= 8 Then
+                If defHistorical > -1 AndAlso game.Data.HistoricalUnitObj(defHistorical).Type >= 8 Then
                     cc.UList(ut).UCanRetreat.x = -1
                     cc.UList(ut).UCanRetreat.y = -1
                     cc.UList(ut).UCanRetreat.onmap = False

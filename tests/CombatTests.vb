@@ -136,11 +136,13 @@ Public Class CombatTests
     ' A unit that has no historical unit (Historical -1) still fights: its feat and leader rules
     ' skip the historical look-ups instead of failing.
     <Fact>
-    Public Sub AnAttackerWithoutAHistoricalUnitFights()
-        Dim game As GameClass = NewGame()
-        game.Data.UnitObj(3).Historical = -1
-        Dim report As String = CombatClass.AttackHex(game, 4, 1)
-        Assert.StartsWith("Alpha attacks Border Town (4,1).", report)
-        Assert.True(game.TempCombat.CombatRound > 0)
+    Public Sub UnitsWithoutAHistoricalUnitFight()
+        For Each unitNr As Integer In {3, 7, 11}
+            Dim game As GameClass = NewGame()
+            game.Data.UnitObj(unitNr).Historical = -1
+            Dim report As String = CombatClass.AttackHex(game, 4, 1)
+            Assert.StartsWith("Alpha attacks Border Town (4,1).", report)
+            Assert.True(game.TempCombat.CombatRound > 0)
+        Next
     End Sub
 End Class
