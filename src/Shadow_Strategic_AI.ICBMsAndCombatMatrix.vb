@@ -561,9 +561,9 @@ Partial Public Class Shadow_Strategic_AI
             yfa = Val(data.StringListObj(slotAssets).Data(counter, 4))
             buildingLevel = Val(data.StringListObj(slotAssetTypes).GetData(0, AssetId, 2))
             Durability = Val(data.StringListObj(slotAssetTypes).GetData(0, AssetId, 5))
-            ' Asset types 551 to 559 add 10 + (type - 550) * 2, from 12 for 551 to 28 for 559,
-            ' whether or not the checks below pass.
-            If AssetId >= 551 And AssetId <= 559 Then
+            ' Asset types 551 to 559 on a hex add 10 + (type - 550) * 2, from 12 for 551 to 28 for
+            ' 559, whether or not the unit and durability checks below pass.
+            If AssetId >= 551 And AssetId <= 559 And xfa > -1 And yfa > -1 Then
                 data.RegimeObj(data.Turn).AIVP(0).Value(xfa, yfa) = data.RegimeObj(data.Turn).AIVP(0).Value(xfa, yfa) + 10 + (AssetId - 550) * 2
             End If
 

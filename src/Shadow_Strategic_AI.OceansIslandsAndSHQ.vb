@@ -302,8 +302,7 @@ Partial Public Class Shadow_Strategic_AI
         Next
 
 
-        ' When the zone population total is zero, the division at 290 gives a non-finite Double
-        ' and CInt throws OverflowException.
+        ' When no island holds people, every island's share is 0.
         Dim iPopTotal As Integer = 0
         For s = 0 To iAll.Counter
             iPopTotal += iAll.Data2(s)
@@ -317,7 +316,7 @@ Partial Public Class Shadow_Strategic_AI
             w = iAll.Data1(s)
             w = CInt(10 * Math.Sqrt(Math.Sqrt(w)))
             Y = CInt(Y / (w ^ 0.75))
-            h = CInt(100 * iAll.Data2(s) / iPopTotal) + 1
+            If iPopTotal > 0 Then h = CInt(100 * iAll.Data2(s) / iPopTotal) + 1 Else h = 1
             Y = CInt(Y * Math.Sqrt(h))
             iAll.Weight(s) = Y
         Next
@@ -512,6 +511,7 @@ Partial Public Class Shadow_Strategic_AI
                                                         ' is kept.
                                                         If iDistancesActual(ic, reachedIslandId) < 1 Then
                                                             iDistancesActual(ic, reachedIslandId) = K
+                                                            iDistancesVia(ic, reachedIslandId) = iVisitedOcea.Value(X, Y)
                                                         Else
                                                             If K < iDistancesActual(ic, reachedIslandId) Then
                                                                 iDistancesActual(ic, reachedIslandId) = K

@@ -625,7 +625,7 @@ Partial Public Class Shadow_Strategic_AI
                         End Try
 
                         'execute
-                        DrawMod.TGame.EventRelatedObj.DoCheckSpecificEvent(ExecuteEvent, a, -1, -1, -1, 0, 0, 0, 0, False)
+                        DrawMod.TGame.EventRelatedObj.DoCheckSpecificEvent(ExecuteEvent, ActionCardList.Data3(0), -1, -1, -1, 0, 0, 0, 0, False)
                         DrawMod.TGame.EventRelatedObj.IO_AddClear()
 
                         If ActionCardList.Data3(0) = 101 Or ActionCardList.Data3(0) = 27 Then PlayedAntiCasis = True

@@ -255,14 +255,39 @@ Public Class AITests
         Assert.Equal(1, Enumerable.Range(0, chars.Length + 1).Count(Function(r) chars.Data(r, 6) = "4"))
     End Sub
 
-    ' A unit of the AI regime that has no historical unit (Historical -1) is passed over by the
-    ' steps that read historical values; the turn still runs through.
+    ' A unit of the AI regime that has no historical unit (Historical -1) and an airbase asset
+    ' without a hex (-1, -1) are passed over by the steps that read them; the turn still runs through.
     <Fact>
-    Public Sub Run_AUnitWithoutAHistoricalUnitIsPassedOver()
+    Public Sub Run_AUnitWithoutAHistoricalUnitOrAnAssetWithoutAHexIsPassedOver()
         Dim game As GameClass = NewGame()
         game.Data.UnitObj(4).Historical = -1 ' Alpha 2nd Rifles
+        SetCell(game, 148, 1, "551", 3, "-1")
+        SetCell(game, 148, 1, "551", 4, "-1")
         RunFor(game, MajorSlot)
         Assert.Equal(100 + 6 - 60, game.Data.RegimeObj(MajorSlot).ResPts)
+    End Sub
+
+    ' DoOceansAnalysis rates each island by its share of all island people; with no people on any
+    ' island every share is 0 and the turn still runs through to its last step.
+    <Fact>
+    Public Sub OceansAnalysis_IslandsWithoutPeopleAreRated()
+        Dim game As GameClass = NewGame()
+        Dim zoneKeys As StringListClass = List(game, "SE_Data", 902)
+        For r As Integer = 0 To zoneKeys.Length
+            If {"pop", "worker", "freefolk"}.Contains(zoneKeys.Data(r, 1).ToLower()) Then zoneKeys.Data(r, 2) = "0"
+        Next
+        RunFor(game, MajorSlot)
+        Assert.NotNull(game.TempCombat)
+    End Sub
+
+    ' DoOceansAnalysis hangs every island into one tree rooted at the AI's own island. Alpha's
+    ' island reaches Beta's (the root) at its lowest cost on the first Beta hex found.
+    <Fact>
+    Public Sub OceansAnalysis_EveryIslandJoinsTheTree()
+        Dim game As GameClass = NewGame()
+        game.Data.RegimeObj(2).AI = True ' Beta
+        RunFor(game, 2)
+        Assert.Equal(4, game.DC2AIObj.se1ai.iAttach.Counter)
     End Sub
 
     ' PlayCards works (PP gain, card plays) only when (CInt(GameID / 1000 * Turn) + Round) Mod 3 = 0:
